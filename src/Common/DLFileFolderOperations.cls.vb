@@ -1,0 +1,230 @@
+Imports System.IO
+Imports System.Threading
+Imports Microsoft
+Imports System.ComponentModel
+
+Namespace Common
+    ''' <summary>
+    ''' Walks the folder tree under RootPath, adding one FolderInfoType to folderList and raising
+    ''' FolderAdded for each folder found, on worker threads when UseThreads is True.
+    ''' </summary>
+    Public Class DLFileFolderOperations
+        Private ReadOnly com As New DLCommonFunctions
+        Private ReadOnly dlt As New DLThreading()
+        Private tList As Thread()
+
+        ' properties
+        Public Property loggerObject As DLLogger
+        Public Property RootPath As String = "c:\"                      ' directory to start searching from
+        Public Property UseThreads As Boolean = True
+        Private _maxThreads As Integer = 20
+        Public Property maxThreads As Integer
+            Get
+                Return _maxThreads
+            End Get
+            Set(value As Integer)
+                ' Setting this replaces the thread array, so threads already in the old array are
+                ' no longer waited on. ReDim gives _maxThreads + 1 slots: 20 gives indexes 0 to
+                ' 20.
+                _maxThreads = value
+                initThreadList()
+            End Set
+        End Property
+        Public Property folderList As List(Of FolderInfoType) = New List(Of FolderInfoType)
+        Public ReadOnly Property folderNum As Integer
+            Get
+                Return _folderNum
+            End Get
+        End Property
+        Public ReadOnly Property numErrors As Integer
+            Get
+                Return _numErrors
+            End Get
+        End Property
+
+        'events
+        Public Event FolderAdded(FolderInfo As FolderInfoType, totalFolders As Integer)
+
+        ' parameters for GetAllFolders STRUCT
+        Public Structure getAllFoldersParams
+            Dim clearExistingList As Boolean
+            Dim startPath As String
+            Dim id As Integer
+            Dim parentId As Integer
+            Dim WorkerId As String
+        End Structure
+
+        ' folder info type for folderList
+        Public Structure FolderInfoType
+            Dim folderName As String
+            Dim id As Integer
+            Dim parentId As Integer
+            Dim distanceFromRoot As Integer
+            Dim WorkerId As String
+        End Structure
+
+        ' internal variables
+        Dim _folderNum As Integer = 0
+        Dim _numErrors As Integer = 0
+        Dim _id As Integer = 0
+
+        Friend Function distanceFromRoot(ByVal dir As String) As Integer
+            Return com.StringOccurance(dir, "\") - com.StringOccurance(RootPath, "\")
+        End Function
+
+        ''' <summary>
+        ''' The caller sets f.id from _id before this increments it, so ids follow insertion order:
+        ''' the root gets 0 and the first subfolder 1. Errors here are logged but never counted in
+        ''' numErrors.
+        ''' </summary>
+        Private Sub addToList(ByVal f As FolderInfoType)
+            Try
+                _id += 1
+                _folderNum += 1
+                folderList.Add(f)
+                ' Handlers run on the thread that found the folder, which may be a worker thread,
+                ' so form code must marshal back to the UI thread.
+                RaiseEvent FolderAdded(f, _folderNum)
+            Catch ex As Exception
+                loggerObject.ReportError(ex, "addToList", False)
+            End Try
+        End Sub
+
+        Private Sub clearList()
+            ' A new list is created, so a caller still holding the old folderList keeps the old
+            ' contents.
+            folderList = New List(Of FolderInfoType)
+            _folderNum = 0
+            _numErrors = 0
+            _id = 0
+            folderList.Clear()
+        End Sub
+
+        ''' <summary>
+        ''' Only the isMain call resets the thread array and waits for workers. Passing no params
+        ''' adds RootPath as id 0 and scans from there. It returns False only when WaitForAllThreads
+        ''' returns 10 or more.
+        ''' </summary>
+        <MTAThread>
+        Public Function GetAllFolders(Optional p As getAllFoldersParams = Nothing, Optional isMain As Boolean = False) As Boolean
+            Dim res As Boolean = True
+
+            Dim f As New FolderInfoType
+            If (isMain And UseThreads) Then
+                initThreadList()
+            End If
+
+            ' WorkerId is set only on calls started as a thread. Such a call keeps its whole
+            ' subtree on that thread.
+            If (Not p.WorkerId Is Nothing) Then
+                Console.WriteLine("Thread " & p.WorkerId & " starting for " & p.startPath)
+            End If
+
+            If p.clearExistingList Then
+                ' load up the root directory
+                clearList()
+            End If
+
+            ' The root entry is added only when no start path was given. The root has no WorkerId.
+            If p.startPath Is Nothing Then
+                p.startPath = RootPath
+                f.folderName = p.startPath
+                f.id = _id
+                f.parentId = p.parentId
+                f.distanceFromRoot = 0
+                addToList(f)
+            End If
+
+            Try
+
+                Dim o() As String
+                o = Directory.GetDirectories(p.startPath)
+
+                For Each d In o
+                    f.folderName = d
+                    f.id = _id
+                    f.parentId = p.id
+                    f.distanceFromRoot = distanceFromRoot(d)
+                    f.WorkerId = p.WorkerId
+                    addToList(f)
+
+                    ' This call must never clear the list, or each child call would wipe the
+                    ' folders found so far.
+                    p.clearExistingList = False
+                    p.startPath = f.folderName
+                    p.id = f.id
+
+                    Dim tIndex As Integer = -1
+                    ' Recursion stays on the current thread when threads are off or this call is
+                    ' already a worker.
+                    If Not UseThreads Or Not p.WorkerId Is Nothing Then
+                        ' run this recursively withOUT threads
+                        GetAllFolders(p)
+                    Else
+                        ' A negative index means no free slot, so the folder is scanned inline
+                        ' below.
+                        tIndex = dlt.GetNextAvailableThread(tList, True, True)
+
+                        If tIndex >= 0 Then
+                            tList(tIndex) = Nothing
+                            ' The boxed gap arrives as p with isMain False, so a worker never
+                            ' waits on the thread list.
+                            tList(tIndex) = New Thread(AddressOf GetAllFolders)
+                            tList(tIndex).Name = "T" & tIndex
+                            Dim gap As New getAllFoldersParams
+                            gap.clearExistingList = False
+                            gap.parentId = p.id
+                            ' p.id now holds this subfolder's id, so the worker's children get it
+                            ' as their parent.
+                            gap.id = p.id
+                            gap.startPath = p.startPath
+                            gap.WorkerId = tList(tIndex).Name
+
+                            Try
+                                tList(tIndex).Start(gap)
+                            Catch ex As ThreadStateException
+                                loggerObject.ReportError(ex, "{0}", False)
+                                ' If the thread cannot start, the same folder is scanned on the
+                                ' current thread instead.
+                                GetAllFolders(p)
+                            End Try
+                            Continue For
+                        End If
+
+                        ' just run this recursively without a new thread
+                        GetAllFolders(p)
+                    End If
+
+                Next
+            Catch ex As Exception
+                ' An unreadable folder, such as one with access denied, is counted once and its
+                ' whole subtree is skipped.
+                _numErrors += 1
+                loggerObject.ReportError(ex, "", False)
+            End Try
+
+            If (isMain) Then
+                If dlt.WaitForAllThreads(tList, True, 0, True) >= 10 Then
+                    res = False
+                End If
+            End If
+
+            Return res
+        End Function
+
+
+        Private Sub initThreadList()
+            If (UseThreads) Then
+                ' With UseThreads False the array is left as it is.
+                ReDim tList(_maxThreads)
+            End If
+        End Sub
+
+        Public Sub New()
+            initThreadList()
+        End Sub
+
+
+    End Class
+
+End Namespace
