@@ -225,6 +225,7 @@ Public Class DLLogger
     End Sub
 
     Sub WriteDebug(message As string, Optional messageSource As String = "", Optional severity As LogSeverity_Enum = LogSeverity_Enum.LogSeverity_Verbose)
+        WriteToLog(message, severity, messageSource)
     End Sub
 
     Public Sub RecycleLog()

@@ -370,7 +370,7 @@ Partial Public Class SqlLib
                                 connectionString = connectionString.Replace("{Encrypt}", "")
                             End If
 
-                            If .Server_Protocol = SQLLibConnectionSettings.Server_Protocol_Enum.Server_Protocol_SharedMemory Then
+                            If .Server_Protocol = SQLLibConnectionSettings.Server_Protocol_Enum.adProtocolSharedMemory Then
                                 connectionString = Replace(connectionString, ";{Protocol}", "")
                             Else
                                 connectionString = Replace(connectionString, ";{Protocol}", "")
@@ -413,7 +413,7 @@ Partial Public Class SqlLib
                         connectionString = Replace(connectionString, ";{DatabaseName}", "")
                     End If
 
-                    If .Server_Protocol = SQLLibConnectionSettings.Server_Protocol_Enum.Server_Protocol_SharedMemory Then
+                    If .Server_Protocol = SQLLibConnectionSettings.Server_Protocol_Enum.adProtocolSharedMemory Then
                         connectionString = Replace(connectionString, ";{Protocol}", "")
                     Else
                         connectionString = Replace(connectionString, ";{Protocol}", "")

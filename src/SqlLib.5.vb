@@ -1,4 +1,4 @@
-Imports DLLogger
+Imports GalteZa.DLLogger
 Imports DLPipeClientServer
 Imports System.Threading
 Imports Microsoft.Win32

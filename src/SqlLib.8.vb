@@ -298,7 +298,7 @@ Partial Public Class SqlLib
                 sSql = Config.sql_rowcount_tablequery_SQLServer.ToString
             End If
         Else
-            sSql = Config.sql_rowcount_tablequery_SQLServer.ToString
+            sSql = If(bIsQuery, Config.sql_rowcount_tablequery_SQLServer, Config.sql_rowcount_table_regular_SQLServer).ToString
         End If
         sSql = Replace(sSql, "{object_name}", TableOrQuery)
         Return CLng(ExecuteCommand_GetSingleResult(sSql))

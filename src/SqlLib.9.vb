@@ -377,7 +377,7 @@ Partial Public Class SqlLib
             ' If this folder cannot be listed, the exception skips all selection and "" is
             ' returned, even when the PATH search found Ssms.exe.
             Dim dirs As String() = Directory.GetDirectories(tmppath)
-            For Each dir In dirs
+            For Each dir As String In dirs
                 ' The folder name match is case-sensitive.
                 If dir.Contains("Microsoft SQL Server Management Studio") Then
                     Dim newfile As String = dir & "\Common7\IDE\Ssms.exe"

@@ -53,6 +53,7 @@ Namespace Common
         End Function
 
         Public Sub WriteDebug(message As String, Optional messageSource As String = "", Optional severity As DLLogger.LogSeverity_Enum = DLLogger.LogSeverity_Enum.LogSeverity_Verbose)
+            If myLogger IsNot Nothing Then myLogger.WriteDebug(message, messageSource, severity)
         End Sub
 
         Public Sub New()
