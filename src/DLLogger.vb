@@ -362,7 +362,7 @@ Public Class DLLogger
     End Function
 
     Private Function CreateObjectWith64BitSupport(ProgId As String, Optional ServerName As String = "") As Object
-        Return Nothing
+        Return CreateObject(ProgId, ServerName)
     End Function
 
     Dim LogDBObject As SqlLib
