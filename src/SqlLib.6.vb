@@ -288,6 +288,8 @@ Partial Public Class SqlLib
                 End If
             Case "Double", "Single"
                 stRet = "FLOAT"
+                ' MySQL's FLOAT is single precision; DOUBLE keeps a Double's value.
+                If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then stRet = "DOUBLE"
             Case "Decimal"
                 stRet = "FLOAT"
                 If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Oracle Then stRet = "NUMBER(6)"
@@ -306,6 +308,8 @@ Partial Public Class SqlLib
                 End If
                 If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then
                     stRet = "NVARCHAR (" & sizeAsString & ")"
+                    ' MySQL has no NVARCHAR (max); LONGTEXT holds text of any length.
+                    If sizeAsString = "max" And Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then stRet = "LONGTEXT"
                 Else
                     If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Oracle Then
                         stRet = "NVARCHAR2 (" & sizeAsString & ")"
