@@ -481,8 +481,7 @@ Partial Public Class SqlLib
                 ' result. If the query fails, the error is reported and Nothing is returned.
                 Dim filteredRows() As DataRow = dt.Select("table_name='" & specificTable.Replace("'", "''") & "'")
                 'CLONE RESULTS TO A NEW DATASET
-                dt = Nothing
-                dt = New DataTable()
+                dt = dt.Clone()
                 For Each row As DataRow In filteredRows
                     dt.ImportRow(row)
                 Next
@@ -503,8 +502,7 @@ Partial Public Class SqlLib
                 ' result. If the query fails, the error is reported and Nothing is returned.
                 Dim filteredRows() As DataRow = dt.Select("table_name='" & specificTable.Replace("'", "''") & "'")
                 'CLONE RESULTS TO A NEW DATASET
-                dt = Nothing
-                dt = New DataTable()
+                dt = dt.Clone()
                 For Each row As DataRow In filteredRows
                     dt.ImportRow(row)
                 Next

@@ -649,9 +649,6 @@ Partial Public Class SqlLib
             End Try
         End If
 
-        If currValue IsNot Nothing Then
-            currValue.Close()
-        End If
     End Function
 
     ''' <summary>
