@@ -30,7 +30,7 @@ Public Class SQLLibMultiplier
 
 #Region "   Properties  "
 
-    Private Config As SQLLibMultiplierConfig
+    Private Config As SQLLibMultiplierConfig = SQLLibMultiplierConfig.Default
 
     Private _LastQueryExecutionOK As New List(Of SQLLibConnectionSettings)
     Private _LastQueryExecutionFailed As New List(Of SQLLibConnectionSettings)
@@ -1175,9 +1175,36 @@ Public Class SQLLibMultiplier
             initConnectionStatusAndVersion()
 
             _InitNewQueue()
-
+            Dim MyThreads(_SQLLibCollection.Count - 1) As Thread
+            For I = 0 To _SQLLibCollection.Count - 1
+                MyThreads(I) = New Thread(AddressOf ConnectionStatusAndVersionThread)
+                MyThreads(I).Name = "ConnectionStatusAndVersionThread." & I
+                MyThreads(I).Start()
+            Next
+            _WaitForAllThreads(MyThreads)
+            RaiseEvent ServerConnectionStatusAndVersionReady(dtConnectionStatusAndVersion)
+            IsRunning_GetConnectionStatusAndVersion_EventBased = False
         End If
+    End Sub
 
+    ''' <summary>
+    ''' One row per server: its connection status and, when it is online, its version.
+    ''' </summary>
+    Private Sub ConnectionStatusAndVersionThread()
+        Dim index As Integer = _RequestQueue.Dequeue
+        Dim dr = dtConnectionStatusAndVersion.NewRow
+        With _SQLLibCollection(index)
+            dr("ServerName") = .Settings.Server_Address
+            dr("StatusEnum") = .ValidateConnectionStatus()
+            dr("Status") = .LastConnectionStatusString
+            If .CurrentConnectionStatus = SqlLib.Connection_Status_Enum.Connection_Status_Online Then
+                dr("VersionEnum") = .SQLServerVersion
+                dr("VersionString") = .SQLServerVersionString
+            End If
+        End With
+        SyncLock dtConnectionStatusAndVersion
+            dtConnectionStatusAndVersion.Rows.Add(dr)
+        End SyncLock
     End Sub
 
 

@@ -12,7 +12,7 @@ Public Module Servers
     Public Function NewSettings(serverType As String) As SQLLibConnectionSettings
         Dim s As New SQLLibConnectionSettings
         s.SetAll(If(serverType = "MySQL", SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL, SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL),
-                 Env(If(serverType = "MySQL", "GALTEZA_MYSQL_SERVER", "GALTEZA_PG_SERVER"), "localhost"),
+                 If(serverType = "MySQL", Env("GALTEZA_MYSQL_SERVER", "127.0.0.1"), Env("GALTEZA_PG_SERVER", "localhost")),
                  SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_SQL,
                  Env("GALTEZA_DB_USER", "galteza"), Env("GALTEZA_DB_PASSWORD", "galteza"), Env("GALTEZA_DB_NAME", "galteza"))
         Return s

@@ -1,0 +1,125 @@
+Public Class MultiplierTests
+    ''' <summary>PostgreSQL (localhost) and MariaDB (127.0.0.1), and optionally a refused login.</summary>
+    Private Shared Function Both(Optional withRefusedLogin As Boolean = False) As SQLLibMultiplier
+        Dim multi As New SQLLibMultiplier(New DLLogger(DLLogger.LogDataType_Enum.LogNULL))
+        multi.SQLLibCollection.Add(Connect("PostgreSQL"))
+        multi.SQLLibCollection.Add(Connect("MySQL"))
+        If withRefusedLogin Then
+            Dim refused As SqlLib = Connect("PostgreSQL")
+            refused.Settings.Server_Address = "127.0.0.1"
+            refused.Settings.Password = "wrong"
+            multi.SQLLibCollection.Add(refused)
+        End If
+        Return multi
+    End Function
+
+    Private Shared Function ServersOf(dt As DataTable) As List(Of String)
+        Return dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ServerName"))).OrderBy(Function(s) s).ToList()
+    End Function
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub OpensADataTableOnEveryServer(threaded As Boolean)
+        Dim multi As SQLLibMultiplier = Both(True)
+        Dim ok As New List(Of String), failed As New List(Of String), total As Integer = 0
+        AddHandler multi.LastQueryExecutionOK, Sub(servers, n)
+                                                   ok.AddRange(servers.Select(Function(s) s.Server_Address))
+                                                   total = n
+                                               End Sub
+        AddHandler multi.LastQueryExecutionFailed, Sub(servers, n) failed.AddRange(servers.Select(Function(s) s.Server_Address))
+        Dim dt As DataTable = multi.OpenDataTable("SELECT CAST(42 AS INT) AS answer", Async:=threaded, IncludeServerNameInResults:=True)
+        Assert.Equal({"127.0.0.1", "localhost"}, ServersOf(dt))
+        Assert.All(dt.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(42, CInt(r("answer"))))
+        If threaded Then
+            Assert.Equal({"127.0.0.1", "localhost"}, ok.OrderBy(Function(s) s))
+            Assert.Equal({"127.0.0.1"}, failed)
+            Assert.Equal(3, total)
+        End If
+    End Sub
+
+    <Fact>
+    Public Sub OpensADataTableOnEveryDatabaseOfEveryServer()
+        Dim multi As SQLLibMultiplier = Both()
+        Dim dt As DataTable = multi.OpenDataTable("SELECT CAST(1 AS INT) AS one", RunOnAllDatabases:=True, IncludeServerNameInResults:=True)
+        Dim perServer = dt.Rows.Cast(Of DataRow).GroupBy(Function(r) CStr(r("ServerName"))).ToDictionary(Function(g) g.Key, Function(g) g.Count())
+        Assert.Equal(multi.SQLLibCollection(0).GetDatabasesList(False).Rows.Count, perServer("localhost"))
+        Assert.Equal(multi.SQLLibCollection(1).GetDatabasesList(False).Rows.Count, perServer("127.0.0.1"))
+    End Sub
+
+    <Fact>
+    Public Sub ValidatesAndOpensEveryConnection()
+        Dim multi As SQLLibMultiplier = Both(True)
+        Dim dt As DataTable = multi.ValidateConnectionStatus()
+        Dim online As Integer = SqlLib.Connection_Status_Enum.Connection_Status_Online
+        Assert.Equal(3, dt.Rows.Count)
+        Assert.Equal(2, dt.Select("StatusEnum=" & online & " AND Status='Online'").Length)
+        Assert.Equal(online, CInt(dt.Select("ServerName='localhost'")(0)("StatusEnum")))
+
+        Dim fresh As SQLLibMultiplier = Both(True)
+        fresh.OpenMultipleConnections()
+        Assert.Equal(SqlLib.Connection_Status_Enum.Connection_Status_Online, fresh.SQLLibCollection(0).CurrentConnectionStatus)
+        Assert.Equal(SqlLib.Connection_Status_Enum.Connection_Status_Online, fresh.SQLLibCollection(1).CurrentConnectionStatus)
+        Assert.NotEqual(SqlLib.Connection_Status_Enum.Connection_Status_Online, fresh.SQLLibCollection(2).CurrentConnectionStatus)
+    End Sub
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ReadsEveryServerVersion(threaded As Boolean)
+        Dim dt As DataTable = Both().getSQLServerVersion(threaded)
+        Assert.Equal(2, dt.Rows.Count)
+        Assert.StartsWith("PostgreSQL", CStr(dt.Select("ServerName='localhost'")(0)("VersionString")))
+        Assert.StartsWith("MySQL", CStr(dt.Select("ServerName='127.0.0.1'")(0)("VersionString")))
+    End Sub
+
+    <Fact>
+    Public Sub RaisesConnectionStatusAndVersionWhenReady()
+        Dim multi As SQLLibMultiplier = Both(True)
+        Dim ready As DataTable = Nothing
+        AddHandler multi.ServerConnectionStatusAndVersionReady, Sub(dt) ready = dt
+        multi.GetConnectionStatusAndVersion_EventBased()
+        Assert.Equal(3, ready.Rows.Count)
+        Dim pg As DataRow = ready.Select("ServerName='localhost'")(0)
+        Assert.Equal("Online", pg("Status"))
+        Assert.Equal(SqlLib.SQLServerVersion_Enum.Version_PostgreSQL_Unknown.ToString, pg("VersionEnum"))
+        Assert.StartsWith("PostgreSQL", CStr(pg("VersionString")))
+        Assert.Equal(1, ready.Select("Status <> 'Online' AND VersionString IS NULL").Length)
+        ready = Nothing
+        multi.GetConnectionStatusAndVersion_EventBased()
+        Assert.Equal(3, ready.Rows.Count)
+    End Sub
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub SearchesObjectsOnEveryServer(withTasks As Boolean)
+        Dim multi As SQLLibMultiplier = Both()
+        For Each sql As SqlLib In multi.SQLLibCollection
+            sql.ExecuteCommand("DROP TABLE IF EXISTS multi_search_me")
+            sql.ExecuteCommand("CREATE TABLE multi_search_me (id INT)")
+        Next
+        Dim p As New SqlLib.StructObjectSearchParameters With {.SearchString = "multi_search", .SearchWildCardSwitch = SqlLib.EnumSearchWildCardSwitch.BeginsWith}
+        Dim dt As DataTable = multi.ObjectSearch(p, withTasks)
+        Assert.Equal({"127.0.0.1", "localhost"}, ServersOf(dt))
+        Assert.All(dt.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("multi_search_me", r("object_name")))
+    End Sub
+
+    <Fact>
+    Public Sub RequestCancelSkipsTheServersNotYetStarted()
+        Dim multi As SQLLibMultiplier = Both()
+        AddHandler multi.ServerQueryExecutionResult, Sub(result, server, text, extra) multi.RequestCancel = True
+        Dim p As New SqlLib.StructObjectSearchParameters With {.SearchString = "%", .SearchWildCardSwitch = SqlLib.EnumSearchWildCardSwitch.ExactMatch}
+        Assert.Equal({"localhost"}, ServersOf(multi.ObjectSearch(p, False)).Distinct())
+    End Sub
+
+    <Fact>
+    Public Sub CancelAllThreadsAbortsTheThreadsBeingWaitedOn()
+        Dim multi As SQLLibMultiplier = Both()
+        Dim sleeper As New Threading.Thread(Sub() Threading.Thread.Sleep(60000))
+        sleeper.Start()
+        multi.DLT.ActiveThreads = {sleeper, Nothing}
+        Assert.True(multi.CancelAllThreads())
+        Assert.True(sleeper.Join(5000))
+    End Sub
+End Class
