@@ -221,7 +221,7 @@ Public Class MasterBrowseList
                 ' stays empty and a zero-length array is returned.
                 For i = 0 To dwEntriesRead - 1
                     ' Records lie sz bytes apart, so record 2 starts at bufptr + 2 * sz.
-                    si101 = CType(Marshal.PtrToStructure(New System.IntPtr(bufptr.ToInt32 + (sz * i)), GetType(SERVER_INFO_101)), SERVER_INFO_101)
+                    si101 = CType(Marshal.PtrToStructure(New System.IntPtr(bufptr.ToInt64 + (sz * i)), GetType(SERVER_INFO_101)), SERVER_INFO_101)
                     'Call the latest information into our return array.
                     objMachine.Name = Marshal.PtrToStringUni(si101.Name)
                     objMachine.Comment = Marshal.PtrToStringUni(si101.Comment)

@@ -139,11 +139,13 @@ Namespace Common
 
                 Dim o() As String
                 o = Directory.GetDirectories(p.startPath)
+                ' p.id is moved to each subfolder below, so the parent's id is kept for its siblings.
+                Dim parentId As Integer = p.id
 
                 For Each d In o
                     f.folderName = d
                     f.id = _id
-                    f.parentId = p.id
+                    f.parentId = parentId
                     f.distanceFromRoot = distanceFromRoot(d)
                     f.WorkerId = p.WorkerId
                     addToList(f)
@@ -169,7 +171,7 @@ Namespace Common
                             tList(tIndex) = Nothing
                             ' The boxed gap arrives as p with isMain False, so a worker never
                             ' waits on the thread list.
-                            tList(tIndex) = New Thread(AddressOf GetAllFolders)
+                            tList(tIndex) = New Thread(Sub(gapParams As Object) GetAllFolders(CType(gapParams, getAllFoldersParams)))
                             tList(tIndex).Name = "T" & tIndex
                             Dim gap As New getAllFoldersParams
                             gap.clearExistingList = False
