@@ -639,7 +639,7 @@ Public Class SQLLibMultiplier
         End If
 
         If CopyObjectParameters.ObjectType = SqlLib.EnumDatabaseObjectInternalType.USER_TABLE And CopyObjectParameters.CopyMethod = EnumCopyMethod.TwoDataTables Then
-            copyStats = _copyObjectTableBulkCopy(CopyObjectParameters)
+            copyStats = _copyObjectTableTwoDataTables(CopyObjectParameters)
         End If
 
         ' RowsCopied is the source row count taken before the copy, not a count of rows confirmed

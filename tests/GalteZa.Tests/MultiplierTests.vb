@@ -122,4 +122,9 @@ Public Class MultiplierTests
         Assert.True(multi.CancelAllThreads())
         Assert.True(sleeper.Join(5000))
     End Sub
+
+    <Fact>
+    Public Sub CanSourceSeeDestinationAnswersFalseWhereOpenRowsetIsUnknown()
+        Assert.False(Both().CanSourceSeeDestination(0, 1))
+    End Sub
 End Class
