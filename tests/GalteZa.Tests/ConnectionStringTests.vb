@@ -29,6 +29,19 @@ Public Class ConnectionStringTests
     End Sub
 
     <Fact>
+    Public Sub SqlServerTemplatesFillOrDropEveryPlaceholder()
+        Dim sql As SqlLib = SqlServer("db01", SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_SQL)
+        sql.Settings.Encrypt = True
+        Assert.Equal("Provider=SQLNCLI10;Data Source=db01;Initial Catalog=sales;User Id=sa;Password=pw;1;Encrypt=True;TrustServerCertificate=True;Persist Security Info=False;Connection Timeout=10",
+                     sql.BuildConnectionString(False, SqlLib.EnumSQLServerConnectionStringProvider.ProviderNativeClient10))
+        Dim windows As SqlLib = SqlServer("db01", SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_Windows)
+        windows.Settings.Use_Mars = True
+        windows.Settings.ConnectionTimeout = 0
+        Assert.Equal("Data Source=db01;Initial Catalog=sales;Integrated Security=SSPI;MultipleActiveResultSets=True",
+                     windows.BuildConnectionString(False, SqlLib.EnumSQLServerConnectionStringProvider.ProviderDotNet))
+    End Sub
+
+    <Fact>
     Public Sub PostgreSqlStringTakesThePortFromTheAddressAndMapsMaster()
         Dim sql As New SqlLib
         sql.Settings.SetAll(SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL, "pg.example,6543", SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_SQL, "u", "p", "master")
