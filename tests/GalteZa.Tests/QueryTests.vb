@@ -22,4 +22,21 @@ Public Class QueryTests
         Assert.Equal(2L, CLng(sql.ExecuteCommand_GetSingleResult("SELECT COUNT(*) FROM q_test")))
         Assert.Equal("t", dt.TableName)
     End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MySQL")>
+    Public Sub ReportsEachQueryAndItsFailure(serverType As String)
+        Dim sql As SqlLib = Connect(serverType)
+        Dim events As New List(Of SqlLib.QueryExecutionResultEnum)
+        AddHandler sql.ServerQueryExecutionResult, Sub(result, server, text, extra) events.Add(result)
+        Assert.Equal(7, CInt(sql.OpenDataTableAsync("SELECT CAST(7 AS INT) AS seven").Rows(0)(0)))
+        Assert.Equal({SqlLib.QueryExecutionResultEnum.QueryResultExecuting, SqlLib.QueryExecutionResultEnum.QueryResultExecuting,
+                      SqlLib.QueryExecutionResultEnum.QueryResultOK, SqlLib.QueryExecutionResultEnum.QueryResultOK}, events.ToArray())
+        events.Clear()
+        Assert.Null(sql.OpenDataTable("SELECT * FROM no_such_table"))
+        Assert.Contains(SqlLib.QueryExecutionResultEnum.QueryResultFailed, events)
+        Assert.ThrowsAny(Of Exception)(Function() sql.OpenDataTable("SELECT * FROM no_such_table", ThrowException:=True))
+        Assert.False(sql.ExecuteCommand("DELETE FROM no_such_table"))
+    End Sub
 End Class
