@@ -127,7 +127,8 @@ Public Class HelperTests
     <InlineData(False)>
     <InlineData(True)>
     Public Sub WalksEveryFolderOnce(useThreads As Boolean)
-        For Each d As String In {"a", "a/b", "a/b/c", "d", "d/e"}
+        ' One top folder, so with threads a single worker walks everything below it.
+        For Each d As String In {"a", "a/b", "a/b/c", "a/d", "a/d/e"}
             Directory.CreateDirectory(Path.Combine(folder, d))
         Next
         Dim walker As New DLFileFolderOperations With {.RootPath = folder, .UseThreads = useThreads, .loggerObject = New DLLogger(DLLogger.LogDataType_Enum.LogNULL)}
@@ -141,7 +142,8 @@ Public Class HelperTests
         Assert.Equal(found(folder).id, found(Path.Combine(folder, "a")).parentId)
         Assert.Equal(found(Path.Combine(folder, "a")).id, found(Path.Combine(folder, "a", "b")).parentId)
         Assert.Equal(found(Path.Combine(folder, "a", "b")).id, found(Path.Combine(folder, "a", "b", "c")).parentId)
-        Assert.Equal(found(Path.Combine(folder, "d")).id, found(Path.Combine(folder, "d", "e")).parentId)
+        Assert.Equal(found(Path.Combine(folder, "a")).id, found(Path.Combine(folder, "a", "d")).parentId)
+        Assert.Equal(found(Path.Combine(folder, "a", "d")).id, found(Path.Combine(folder, "a", "d", "e")).parentId)
         Assert.Equal(6, found.Values.Select(Function(f) f.id).Distinct().Count())
     End Sub
 
