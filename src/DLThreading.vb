@@ -112,8 +112,9 @@ Public Class DLThreading
                 If Threads(ThreadIndex) IsNot Nothing Then
 
                     ' Unstarted threads count as active. One that is never started keeps the loop
-                    ' going until the loop limit, or forever if there is none.
-                    If (Threads(ThreadIndex).ThreadState <> ThreadState.Stopped) Then
+                    ' going until the loop limit, or forever if there is none. A started thread
+                    ' that was aborted is done, even while a native call it is in has not returned.
+                    If (Threads(ThreadIndex).ThreadState And (ThreadState.Stopped Or ThreadState.Aborted Or ThreadState.AbortRequested)) = 0 OrElse (Threads(ThreadIndex).ThreadState And ThreadState.Unstarted) <> 0 Then
                         bLoopJoinForAllThreads = True ' we keep on looping while at least one thread is still active
                         ' With the 10 ms sleep, 250 passes are roughly 2.5 seconds.
                         If lCurrentLoop Mod 250 = 0 Then 'for every 250 cycles

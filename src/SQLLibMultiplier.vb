@@ -200,42 +200,47 @@ Public Class SQLLibMultiplier
         Try
             ' The dequeued index, not the thread's launch number, decides which server and which
             ' DTArray slot this thread owns.
-            I = _RequestQueue.Dequeue
+            I = _DequeueRequest()
             DTArray(I) = New DataTable
             AddHandler _SQLLibCollection(I).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
             ' Each server uses its own QueryTimeout from Settings.
             DTArray(I) = _SQLLibCollection(I).OpenDataTable(_SqlText, "", _SQLLibCollection(I).Settings.QueryTimeout, False, Nothing, False)
 
+            _RecordQueryExecution(I)
+            Console.WriteLine("ThreadInfo: DTArray(" & I.ToString & ") ready")
+        Catch ex As Exception
+            ReportError(ex, , DLLogger.LogSeverity_Enum.LogSeverity_Error)
+        End Try
+    End Sub
+    ''' <summary>
+    ''' Adds server I to the OK or the failed list by whether its DTArray slot holds a table.
+    ''' Workers call this at the same time, so the lists are changed under one lock.
+    ''' </summary>
+    Private Sub _RecordQueryExecution(ByVal I As Integer)
+        SyncLock _RequestQueue
             If DTArray(I) IsNot Nothing Then
                 _LastQueryExecutionOK.Add(_SQLLibCollection(I).Settings)
             Else
                 _LastQueryExecutionFailed.Add(_SQLLibCollection(I).Settings)
             End If
-            Console.WriteLine("ThreadInfo: DTArray(" & I.ToString & ") ready")
-        Catch ex As Exception
-            ReportError(ex, , DLLogger.LogSeverity_Enum.LogSeverity_Error)
-        End Try
+        End SyncLock
     End Sub
     Private Sub ServerQueryExecutionResultRaised(ByVal QueryExecutionResult As SqlLib.QueryExecutionResultEnum, ByVal ServerDetails As SQLLibConnectionSettings, ByVal QueryText As String, ByVal ExtraInfo As String)
         RaiseEvent ServerQueryExecutionResult(QueryExecutionResult, ServerDetails, QueryText, ExtraInfo)
     End Sub
     Private Sub OpenDataTableOnAllDatabasesThread()
         Dim I As Integer
-        I = _RequestQueue.Dequeue
+        I = _DequeueRequest()
         DTArray(I) = New DataTable
         AddHandler _SQLLibCollection(I).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
         ' A timeout of -1 and the shared _useUnion flag are used for every server.
         DTArray(I) = _SQLLibCollection(I).OpenDataTableOnAllDatabases(_SqlText, "", -1, False, True, _useUnion)
-        If DTArray(I) IsNot Nothing Then
-            _LastQueryExecutionOK.Add(_SQLLibCollection(I).Settings)
-        Else
-            _LastQueryExecutionFailed.Add(_SQLLibCollection(I).Settings)
-        End If
+        _RecordQueryExecution(I)
         Console.WriteLine("ThreadInfo: DTArray(" & I.ToString & ") ready")
     End Sub
     Private Sub _GetMemoryInfoThread()
         Dim I As Integer
-        I = _RequestQueue.Dequeue
+        I = _DequeueRequest()
         ' The connection mode is changed on the shared Settings object and stays changed after the
         ' call.
         _SQLLibCollection(I).Settings.AsyncConnection = False
@@ -245,7 +250,7 @@ Public Class SQLLibMultiplier
 
     Private Sub _GetDatabasePropertiesThread()
         Dim I As Integer
-        I = _RequestQueue.Dequeue
+        I = _DequeueRequest()
         _SQLLibCollection(I).Settings.AsyncConnection = False
         DTArray(I) = New DataTable
         DTArray(I) = _SQLLibCollection(I).GetAllDatabasesProperties(True)
@@ -253,7 +258,7 @@ Public Class SQLLibMultiplier
 
     Private Sub _openConnectionThreadQueue()
         Dim I As Integer
-        I = _RequestQueue.Dequeue
+        I = _DequeueRequest()
         _SQLLibCollection(I).ValidateConnectionStatus()
     End Sub
 
@@ -293,6 +298,14 @@ Public Class SQLLibMultiplier
         _LastQueryExecutionFailed = New List(Of SQLLibConnectionSettings)
 
     End Sub
+    ''' <summary>
+    ''' Workers take their index here: Queue(Of T) is not safe for two threads at once.
+    ''' </summary>
+    Private Function _DequeueRequest() As Integer
+        SyncLock _RequestQueue
+            Return _RequestQueue.Dequeue
+        End SyncLock
+    End Function
     Private Sub _InitDTArray()
         ReDim DTArray(_SQLLibCollection.Count - 1)
     End Sub
@@ -701,7 +714,7 @@ Public Class SQLLibMultiplier
 
     Private Sub _ObjectSearchThread(ObjectSearchParameters As SqlLib.StructObjectSearchParameters, Optional bRunAsync As Boolean = True, Optional bUseUNION As Boolean = True)
         Try
-            Dim i = _RequestQueue.Dequeue
+            Dim i = _DequeueRequest()
 
             ' The index is dequeued even when cancelled, so the queue still drains and the
             ' synchronous loop ends.
@@ -1058,7 +1071,7 @@ Public Class SQLLibMultiplier
 
         ' Each thread asks for its single index only, so DTArray gets a one-row table per server
         ' that is merged afterwards.
-        Dim index = _RequestQueue.Dequeue
+        Dim index = _DequeueRequest()
         DTArray(index) = getSQLServerVersionSync(index)
         Console.WriteLine("ThreadInfo: DTArray(" & index.ToString & ") ready")
 
@@ -1144,8 +1157,11 @@ Public Class SQLLibMultiplier
 
     Private Sub ValidateConnectionStatusThread()
 
-        Dim index As Integer = _RequestQueue.Dequeue
-        Dim dr = dtConnectionStatus.NewRow
+        Dim index As Integer = _DequeueRequest()
+        Dim dr As DataRow
+        SyncLock dtConnectionStatus
+            dr = dtConnectionStatus.NewRow
+        End SyncLock
 
         With _SQLLibCollection(index)
 
@@ -1158,7 +1174,9 @@ Public Class SQLLibMultiplier
         End With
         ' Rows are added as threads finish, so row order follows completion order, not collection
         ' order.
-        dtConnectionStatus.Rows.Add(dr)
+        SyncLock dtConnectionStatus
+            dtConnectionStatus.Rows.Add(dr)
+        End SyncLock
 
         Console.WriteLine("ThreadInfo: DTArray(" & index.ToString & ") ready")
 
@@ -1191,8 +1209,11 @@ Public Class SQLLibMultiplier
     ''' One row per server: its connection status and, when it is online, its version.
     ''' </summary>
     Private Sub ConnectionStatusAndVersionThread()
-        Dim index As Integer = _RequestQueue.Dequeue
-        Dim dr = dtConnectionStatusAndVersion.NewRow
+        Dim index As Integer = _DequeueRequest()
+        Dim dr As DataRow
+        SyncLock dtConnectionStatusAndVersion
+            dr = dtConnectionStatusAndVersion.NewRow
+        End SyncLock
         With _SQLLibCollection(index)
             dr("ServerName") = .Settings.Server_Address
             dr("StatusEnum") = .ValidateConnectionStatus()

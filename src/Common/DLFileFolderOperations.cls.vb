@@ -67,24 +67,31 @@ Namespace Common
         Dim _folderNum As Integer = 0
         Dim _numErrors As Integer = 0
         Dim _id As Integer = 0
+        Private ReadOnly listLock As New Object
 
         Friend Function distanceFromRoot(ByVal dir As String) As Integer
             Return com.StringOccurance(dir, "\") - com.StringOccurance(RootPath, "\")
         End Function
 
         ''' <summary>
-        ''' The caller sets f.id from _id before this increments it, so ids follow insertion order:
-        ''' the root gets 0 and the first subfolder 1. Errors here are logged but never counted in
+        ''' f.id is taken from _id as it is incremented, so ids follow insertion order: the root
+        ''' gets 0 and the first subfolder 1. Workers add at the same time, so the id, the count and
+        ''' the list change as one step under one lock. Errors here are logged but never counted in
         ''' numErrors.
         ''' </summary>
-        Private Sub addToList(ByVal f As FolderInfoType)
+        Private Sub addToList(ByRef f As FolderInfoType)
             Try
-                _id += 1
-                _folderNum += 1
-                folderList.Add(f)
+                Dim total As Integer
+                SyncLock listLock
+                    f.id = _id
+                    _id += 1
+                    _folderNum += 1
+                    total = _folderNum
+                    folderList.Add(f)
+                End SyncLock
                 ' Handlers run on the thread that found the folder, which may be a worker thread,
                 ' so form code must marshal back to the UI thread.
-                RaiseEvent FolderAdded(f, _folderNum)
+                RaiseEvent FolderAdded(f, total)
             Catch ex As Exception
                 loggerObject.ReportError(ex, "addToList", False)
             End Try
@@ -129,7 +136,6 @@ Namespace Common
             If p.startPath Is Nothing Then
                 p.startPath = RootPath
                 f.folderName = p.startPath
-                f.id = _id
                 f.parentId = p.parentId
                 f.distanceFromRoot = 0
                 addToList(f)
@@ -144,7 +150,6 @@ Namespace Common
 
                 For Each d In o
                     f.folderName = d
-                    f.id = _id
                     f.parentId = parentId
                     f.distanceFromRoot = distanceFromRoot(d)
                     f.WorkerId = p.WorkerId

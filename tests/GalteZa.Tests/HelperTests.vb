@@ -127,24 +127,28 @@ Public Class HelperTests
     <InlineData(False)>
     <InlineData(True)>
     Public Sub WalksEveryFolderOnce(useThreads As Boolean)
-        ' One top folder, so with threads a single worker walks everything below it.
-        For Each d As String In {"a", "a/b", "a/b/c", "a/d", "a/d/e"}
-            Directory.CreateDirectory(Path.Combine(folder, d))
+        ' Many top folders, so with threads several workers add folders at the same time.
+        For top As Integer = 1 To 40
+            For child As Integer = 1 To 25
+                Directory.CreateDirectory(Path.Combine(folder, "t" & top, "c" & child))
+            Next
         Next
         Dim walker As New DLFileFolderOperations With {.RootPath = folder, .UseThreads = useThreads, .loggerObject = New DLLogger(DLLogger.LogDataType_Enum.LogNULL)}
         Dim added As Integer = 0
         AddHandler walker.FolderAdded, Sub(f, total) Interlocked.Increment(added)
-        walker.GetAllFolders(New DLFileFolderOperations.getAllFoldersParams With {.clearExistingList = True}, True)
-        Dim found = walker.folderList.ToDictionary(Function(f) f.folderName.TrimEnd("/"c))
-        Assert.Equal(6, found.Count)
-        Assert.Equal(6, added)
-        Assert.Equal(0, walker.numErrors)
-        Assert.Equal(found(folder).id, found(Path.Combine(folder, "a")).parentId)
-        Assert.Equal(found(Path.Combine(folder, "a")).id, found(Path.Combine(folder, "a", "b")).parentId)
-        Assert.Equal(found(Path.Combine(folder, "a", "b")).id, found(Path.Combine(folder, "a", "b", "c")).parentId)
-        Assert.Equal(found(Path.Combine(folder, "a")).id, found(Path.Combine(folder, "a", "d")).parentId)
-        Assert.Equal(found(Path.Combine(folder, "a", "d")).id, found(Path.Combine(folder, "a", "d", "e")).parentId)
-        Assert.Equal(6, found.Values.Select(Function(f) f.id).Distinct().Count())
+        For walk As Integer = 1 To 5
+            added = 0
+            walker.GetAllFolders(New DLFileFolderOperations.getAllFoldersParams With {.clearExistingList = True}, True)
+            Dim found = walker.folderList.ToDictionary(Function(f) f.folderName.TrimEnd("/"c))
+            Assert.Equal(1041, found.Count)
+            Assert.Equal(1041, added)
+            Assert.Equal(1041, walker.folderNum)
+            Assert.Equal(0, walker.numErrors)
+            Assert.Equal(1041, found.Values.Select(Function(f) f.id).Distinct().Count())
+            For Each f In found.Values.Where(Function(x) x.folderName <> folder)
+                Assert.Equal(found(Path.GetDirectoryName(f.folderName)).id, f.parentId)
+            Next
+        Next
     End Sub
 
     <Fact>

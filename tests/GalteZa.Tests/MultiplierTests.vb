@@ -113,14 +113,20 @@ Public Class MultiplierTests
         Assert.Equal({"localhost"}, ServersOf(multi.ObjectSearch(p, False)).Distinct())
     End Sub
 
-    <Fact>
-    Public Sub CancelAllThreadsAbortsTheThreadsBeingWaitedOn()
-        Dim multi As SQLLibMultiplier = Both()
-        Dim sleeper As New Threading.Thread(Sub() Threading.Thread.Sleep(60000))
-        sleeper.Start()
-        multi.DLT.ActiveThreads = {sleeper, Nothing}
-        Assert.True(multi.CancelAllThreads())
-        Assert.True(sleeper.Join(5000))
+    <Theory>
+    <InlineData("PostgreSQL", "SELECT CAST(1 AS INT) AS one FROM pg_sleep(30)")>
+    <InlineData("MySQL", "SELECT SLEEP(30) AS one")>
+    Public Sub CancelAllThreadsEndsAThreadedQuery(serverType As String, slowQuery As String)
+        Dim multi As New SQLLibMultiplier(New DLLogger(DLLogger.LogDataType_Enum.LogNULL))
+        multi.SQLLibCollection.Add(Connect(serverType))
+        Dim canceller As New Threading.Thread(Sub()
+                                                  Threading.Thread.Sleep(1000)
+                                                  multi.CancelAllThreads()
+                                              End Sub)
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        canceller.Start()
+        multi.OpenDataTable(slowQuery, Async:=True)
+        Assert.InRange(watch.Elapsed.TotalSeconds, 1, 6)
     End Sub
 
     <Fact>
