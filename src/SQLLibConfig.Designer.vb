@@ -945,13 +945,15 @@ Friend NotInheritable Class SQLLibConfig
         End Get
     End Property
 
+    ' MySQL and MariaDB run the text in /*! */, which keeps the connected database's objects;
+    ' other engines read it as a comment. Their catalog column is 'def', so the schema names the database.
     <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Configuration.DefaultSettingValueAttribute("SELECT table_catalog AS database_name, table_schema AS object_schema, table_name AS object_name, table_type AS object_type" & vbCrLf & _
-        "FROM information_schema.tables" & vbCrLf & _
+     Global.System.Configuration.DefaultSettingValueAttribute("SELECT COALESCE(NULLIF(table_catalog, 'def'), table_schema) AS database_name, table_schema AS object_schema, table_name AS object_name, table_type AS object_type" & vbCrLf & _
+        "FROM information_schema.tables WHERE 1 = 1 /*! AND table_schema = DATABASE() */" & vbCrLf & _
         "UNION ALL" & vbCrLf & _
-        "SELECT routine_catalog, routine_schema, routine_name, routine_type" & vbCrLf & _
-        "FROM information_schema.routines")>  _
+        "SELECT COALESCE(NULLIF(routine_catalog, 'def'), routine_schema), routine_schema, routine_name, routine_type" & vbCrLf & _
+        "FROM information_schema.routines WHERE 1 = 1 /*! AND routine_schema = DATABASE() */")>  _
     Public ReadOnly Property sql_GetObjects() As String
         Get
             Return CType(Me("sql_GetObjects"),String)

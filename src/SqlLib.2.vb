@@ -135,6 +135,7 @@ Partial Public Class SqlLib
         Catch ex As Exception
             WriteToLog(ex.Message.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
         Finally
+            If sqlCon IsNot Nothing Then sqlCon.Close()
             sqlCon = Nothing
         End Try
         Return retVal
@@ -191,6 +192,7 @@ Partial Public Class SqlLib
             RetVal = False
 
         Finally
+            If sqlCon IsNot Nothing Then sqlCon.Close()
             sqlCon = Nothing
         End Try
 

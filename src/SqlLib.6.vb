@@ -152,10 +152,11 @@ Partial Public Class SqlLib
         ' Settings.Database is left on the last listed database.
         For i = 0 To Cache.DatabasesList(False, True).Rows.Count - 1
             Settings.Database = CType(Cache.DatabasesList(False, True).Rows(i)("DBName"), String)
-            strDB = Replace(strDB, "{db_name}", Settings.Database)
+            _ConnectionString = BuildConnectionString(True, EnumSQLServerConnectionStringProvider.ProviderDotNet)
+            strDB = Replace(SQLText, "{db_name}", Settings.Database)
             ' Errors other than DataException propagate and stop the loop. A database name that
             ' repeats in the list makes Dictionary.Add throw.
-            lastResult = ExecuteCommand(SQLText, False)
+            lastResult = ExecuteCommand(strDB, False)
             Result.Add(Settings.Database, lastResult)
         Next
         Return Result
@@ -292,6 +293,7 @@ Partial Public Class SqlLib
                 If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then stRet = "DOUBLE"
             Case "Decimal"
                 stRet = "FLOAT"
+                If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then stRet = "DOUBLE"
                 If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Oracle Then stRet = "NUMBER(6)"
             Case "Money"
                 stRet = "MONEY"
@@ -361,7 +363,8 @@ Partial Public Class SqlLib
     End Function
     ''' <summary>
     ''' Splits the mapped type at the first parentheses. "NUMBER(10)" gives DataType "NUMBER" and
-    ''' DataLength 10, and a type without parentheses gives DataLength -1.
+    ''' DataLength 10, and a type without a numeric length, such as "NVARCHAR (max)", gives
+    ''' DataLength -1.
     ''' </summary>
     Public Function ConvertDataTableTypeToSQLTypeAndSize(stDTType As String, MaxLength As Integer) As StructSQLDataType
         Dim RetVal As New StructSQLDataType
@@ -370,7 +373,7 @@ Partial Public Class SqlLib
         If openingPos > 0 Then
             RetVal.DataType = Trim(Left(st, openingPos))
             Dim closingPos As Integer = st.IndexOf(")")
-            If closingPos > 0 And closingPos > openingPos Then
+            If closingPos > openingPos AndAlso IsNumeric(st.Substring(openingPos + 1, closingPos - openingPos - 1)) Then
                 RetVal.DataLength = CInt(st.Substring(openingPos + 1, closingPos - openingPos - 1))
             Else
                 RetVal.DataLength = -1
@@ -387,6 +390,8 @@ Partial Public Class SqlLib
         If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then
             char1 = """"
             char2 = """"
+            ' MySQL reads a backslash in a quoted literal as an escape, so it is doubled.
+            st = Replace(st, "\", "\\")
         Else
             If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL Then
                 char1 = "'"

@@ -468,7 +468,7 @@ Partial Public Class SqlLib
                         RaiseEvent CancelRequestAccepted("ExportMemoryDataTableToServer", "Export has been cancelled after " & CurrentRowIndex.ToString & " Row/s")
                         Return CurrentRowIndex
                     End If
-                    RaiseEvent BulkCopyProgressChanged(_TableName, CurrentRowIndex, DT.Rows.Count)
+                    RaiseEvent BulkCopyProgressChanged(_TableName, CurrentRowIndex + 1, DT.Rows.Count)
                     Application.DoEvents()
                 Next
 
@@ -501,7 +501,7 @@ Partial Public Class SqlLib
                         RaiseEvent CancelRequestAccepted("ExportMemoryDataTableToServer", "Export has been cancelled after " & CurrentRowIndex.ToString & " Row/s")
                         Return CurrentRowIndex
                     End If
-                    RaiseEvent BulkCopyProgressChanged(_TableName, CurrentRowIndex, DT.Rows.Count)
+                    RaiseEvent BulkCopyProgressChanged(_TableName, CurrentRowIndex + 1, DT.Rows.Count)
                     Application.DoEvents()
                 Next
             ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Firebird Then
@@ -544,7 +544,7 @@ Partial Public Class SqlLib
                         RaiseEvent CancelRequestAccepted("ExportMemoryDataTableToServer", "Export has been cancelled after " & CurrentRowIndex.ToString & " Row/s")
                         Return CurrentRowIndex
                     End If
-                    RaiseEvent BulkCopyProgressChanged(_TableName, CurrentRowIndex, DT.Rows.Count)
+                    RaiseEvent BulkCopyProgressChanged(_TableName, CurrentRowIndex + 1, DT.Rows.Count)
                     Application.DoEvents()
                 Next
             Else

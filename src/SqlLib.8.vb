@@ -249,7 +249,7 @@ Partial Public Class SqlLib
             bChanged = False
         Else
             bChanged = True
-            Cache.DatabaseObjectsChecksumSet(WhichDatabase)
+            _DatabaseObjectsChecksumLast = lngChecksum
         End If
         Return bChanged
     End Function

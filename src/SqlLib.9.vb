@@ -242,9 +242,15 @@ Partial Public Class SqlLib
 
             dtResult = _ParentSqlLib.OpenDataTable(sbQuery, "ObjectsChecksum", -1, False, Nothing, False)
 
-            If _DatabaseObjectChecksumList.DT Is Nothing Then _DatabaseObjectChecksumList.DT = New DataTable
-            ' Rows for each database accumulate in one table. A lookup uses the first row that
-            ' matches.
+            ' Rows for each database share one table. A reload replaces the database's row, so a
+            ' lookup reads the newest checksum.
+            If _DatabaseObjectChecksumList.DT Is Nothing Then
+                _DatabaseObjectChecksumList.DT = New DataTable
+            Else
+                For Each r As DataRow In _DatabaseObjectChecksumList.DT.Select("Database='" & WhichDatabase & "'")
+                    _DatabaseObjectChecksumList.DT.Rows.Remove(r)
+                Next
+            End If
             _DatabaseObjectChecksumList.DT.Merge(dtResult)
         End Sub
 
@@ -680,7 +686,7 @@ Partial Public Class SqlLib
                                 .Server_Type = serverType
                             End If
 
-                            If key = "password" Then
+                            If key = "password" Or key = "pwd" Then
                                 .Authentication_Type = SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_SQL
                                 .Password = value
                             End If
@@ -709,7 +715,7 @@ Partial Public Class SqlLib
                             End If
 
                             If key = "failover partner" Then
-                                .Use_Mars = True
+                                .FailoverPartner = value
                             End If
                     End Select
 

@@ -67,15 +67,20 @@ Public Class CatalogTests
     End Sub
 
     <Theory>
-    <InlineData("PostgreSQL")>
-    <InlineData("MySQL")>
-    Public Sub RunsOnEveryDatabase(serverType As String)
+    <InlineData("PostgreSQL", "current_database()")>
+    <InlineData("MySQL", "DATABASE()")>
+    Public Sub RunsOnEveryDatabase(serverType As String, currentDatabase As String)
         Dim sql As SqlLib = WithItems(serverType)
         Dim perDb As DataTable = sql.OpenDataTableOnAllDatabases("SELECT COUNT(*) AS n FROM information_schema.tables")
         Assert.Equal(Column0(sql.GetDatabasesList(False)).Count, perDb.Rows.Count)
-        Dim results As Dictionary(Of String, Boolean) = sql.ExecuteCommandOnAllDatabases("SELECT 1")
-        Assert.True(results("galteza"))
-        Assert.Equal(Column0(sql.Cache.DatabasesList(False, True)), results.Keys.ToList())
+        Dim databases As List(Of String) = Column0(sql.Cache.DatabasesList(False, True))
+        Dim results As Dictionary(Of String, Boolean) = sql.ExecuteCommandOnAllDatabases("SELECT * FROM cat_items")
+        Assert.Equal(databases, results.Keys.ToList())
+        Assert.Equal({"galteza"}, results.Where(Function(r) r.Value).Select(Function(r) r.Key))
+        ' The subquery returns two rows, an error, unless {db_name} names the connected database.
+        results = sql.ExecuteCommandOnAllDatabases("SELECT (SELECT 1 UNION ALL SELECT 2 FROM (SELECT 1 AS x) d WHERE " & currentDatabase & " <> '{db_name}')")
+        Assert.Equal(databases, results.Keys.ToList())
+        Assert.All(results.Values, Sub(ok) Assert.True(ok))
     End Sub
 
     <Theory>
@@ -83,8 +88,21 @@ Public Class CatalogTests
     <InlineData("MySQL")>
     Public Sub DetectsObjectChangesSinceTheLastRead(serverType As String)
         Dim sql As SqlLib = WithItems(serverType)
+        sql.ExecuteCommand("DROP TABLE IF EXISTS cat_changed")
         Assert.True(sql.IsDatabaseObjectsChangeSinceLastRead("galteza"))
         Assert.False(sql.IsDatabaseObjectsChangeSinceLastRead("galteza"))
+        sql.ExecuteCommand("CREATE TABLE cat_changed (id INT)")
+        Assert.True(sql.IsDatabaseObjectsChangeSinceLastRead("galteza"))
+        Assert.False(sql.IsDatabaseObjectsChangeSinceLastRead("galteza"))
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MySQL")>
+    Public Sub ListsTheObjectsOfTheConnectedDatabase(serverType As String)
+        Dim rows As List(Of DataRow) = WithItems(serverType).GetObjects(False).Rows.Cast(Of DataRow).ToList()
+        Assert.Single(rows, Function(r) CStr(r("object_name")) = "cat_items")
+        Assert.All(rows, Sub(r) Assert.Equal("galteza", CStr(r("database_name"))))
     End Sub
 
     <Theory>

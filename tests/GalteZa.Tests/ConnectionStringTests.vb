@@ -56,6 +56,12 @@ Public Class ConnectionStringTests
     End Sub
 
     <Fact>
+    Public Sub PostgreSqlStringReadBackConnects()
+        Dim again As New SqlLib(Connect("PostgreSQL").ConnectionString)
+        Assert.Equal(SqlLib.Connection_Status_Enum.Connection_Status_Online, again.ValidateConnectionStatus())
+    End Sub
+
+    <Fact>
     Public Sub MySqlStringNamesTheRegisteredDriver()
         Dim sql As New SqlLib
         sql.Settings.SetAll(SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL, "my.example", SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_SQL, "u", "p", "master")

@@ -39,4 +39,22 @@ Public Class QueryTests
         Assert.ThrowsAny(Of Exception)(Function() sql.OpenDataTable("SELECT * FROM no_such_table", ThrowException:=True))
         Assert.False(sql.ExecuteCommand("DELETE FROM no_such_table"))
     End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL", "SELECT COUNT(*) FROM pg_stat_activity WHERE usename = 'galteza'")>
+    <InlineData("MySQL", "SELECT COUNT(*) FROM information_schema.processlist WHERE user = 'galteza'")>
+    Public Sub FailedCommandsCloseTheirConnections(serverType As String, sessionsQuery As String)
+        Dim sql As SqlLib = Connect(serverType)
+        Dim before As Long = CLng(sql.ExecuteCommand_GetSingleResult(sessionsQuery))
+        For i As Integer = 1 To 5
+            Assert.False(sql.ExecuteCommand("SELECT * FROM no_such_table"))
+            Assert.Null(sql.ExecuteCommand_GetSingleResult("SELECT * FROM no_such_table"))
+        Next
+        ' A server ends a closed session's process shortly after the client leaves.
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While CLng(sql.ExecuteCommand_GetSingleResult(sessionsQuery)) > before And watch.Elapsed.TotalSeconds < 20
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.InRange(CLng(sql.ExecuteCommand_GetSingleResult(sessionsQuery)), 1, before)
+    End Sub
 End Class

@@ -40,9 +40,10 @@ Public Class ScriptAndExportTests
         dt.Columns.Add("name", GetType(String))
         dt.Columns.Add("born", GetType(DateTime))
         dt.Columns.Add("price", GetType(Double))
-        dt.Rows.Add(1, "O'Brien", New DateTime(2020, 2, 3, 4, 5, 6), 1.1)
-        dt.Rows.Add(2, DBNull.Value, DBNull.Value, DBNull.Value)
-        dt.Rows.Add(3, "plain", New DateTime(1999, 12, 31), -2.25)
+        dt.Columns.Add("amount", GetType(Decimal))
+        dt.Rows.Add(1, "O'Brien", New DateTime(2020, 2, 3, 4, 5, 6), 1.1, 12345.6789D)
+        dt.Rows.Add(2, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
+        dt.Rows.Add(3, "C:\temp\new", New DateTime(1999, 12, 31), -2.25, 99999999.99D)
         Return dt
     End Function
 
@@ -54,13 +55,15 @@ Public Class ScriptAndExportTests
         Dim progress As New List(Of Long)
         AddHandler sql.BulkCopyProgressChanged, Sub(t, copied, total) progress.Add(copied)
         Assert.Equal(3L, sql.ExportMemoryDataTableToServer(Sample(), AutoCreateTable:=True, dropExisting:=True))
-        Assert.Equal({0L, 1L, 2L}, progress)
-        Dim back As DataTable = sql.OpenDataTable("SELECT id, name, born, price FROM x_export ORDER BY id")
+        Assert.Equal({1L, 2L, 3L}, progress)
+        Dim back As DataTable = sql.OpenDataTable("SELECT id, name, born, price, amount FROM x_export ORDER BY id")
         Assert.Equal("O'Brien", back.Rows(0)("name"))
         Assert.Equal(New DateTime(2020, 2, 3, 4, 5, 6), CDate(back.Rows(0)("born")))
         Assert.Equal(1.1, CDbl(back.Rows(0)("price")))
         Assert.True(IsDBNull(back.Rows(1)("name")) And IsDBNull(back.Rows(1)("born")) And IsDBNull(back.Rows(1)("price")))
         Assert.Equal(-2.25, CDbl(back.Rows(2)("price")))
+        Assert.Equal({12345.6789, 99999999.99}, {CDbl(back.Rows(0)("amount")), CDbl(back.Rows(2)("amount"))})
+        Assert.Equal("C:\temp\new", back.Rows(2)("name"))
 
         Assert.Equal(3L, sql.ExportMemoryDataTableToServer(Sample(), AutoCreateTable:=True))
         Assert.Equal(6L, Count(sql, "x_export"))

@@ -75,6 +75,10 @@ Public Class ScriptingTests
         typeAndSize = SqlServer.ConvertDataTableTypeToSQLTypeAndSize("Int32", 0)
         Assert.Equal("INT", typeAndSize.DataType)
         Assert.Equal(-1, typeAndSize.DataLength)
+        For Each unlimited In {SqlServer.ConvertDataTableTypeToSQLTypeAndSize("String", -1), Postgres.ConvertDataTableTypeToSQLTypeAndSize("Byte[]", -1)}
+            Assert.Equal(-1, unlimited.DataLength)
+        Next
+        Assert.Equal("VARBINARY", Postgres.ConvertDataTableTypeToSQLTypeAndSize("Byte[]", -1).DataType)
 
         Assert.Equal({"NVARCHAR (0)", "INT", "DATETIME"}, SqlServer.GetDataTableColumnTypes(People()))
     End Sub

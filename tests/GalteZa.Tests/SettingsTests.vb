@@ -33,6 +33,10 @@ Public Class SettingsTests
         Assert.Equal("sales", ss.Database)
         Assert.Equal(SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_Windows, ss.Authentication_Type)
         Assert.True(ss.Use_Mars)
+        ss = sql.ConnectionStringToSqlSettings("Data Source=db01;Failover Partner=db02;Uid=ann;Pwd=secret")
+        Assert.Equal("db02", ss.FailoverPartner)
+        Assert.False(ss.Use_Mars)
+        Assert.Equal("secret", ss.Password)
 
         Dim errors As New List(Of String)
         Dim logger As New DLLogger(DLLogger.LogDataType_Enum.LogNULL)
