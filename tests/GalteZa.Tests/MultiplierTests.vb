@@ -38,13 +38,15 @@ Public Class MultiplierTests
         End If
     End Sub
 
-    <Fact>
-    Public Sub OpensADataTableOnEveryDatabaseOfEveryServer()
-        Dim multi As SQLLibMultiplier = Both()
-        Dim dt As DataTable = multi.OpenDataTable("SELECT CAST(1 AS INT) AS one", RunOnAllDatabases:=True, IncludeServerNameInResults:=True)
-        Dim perServer = dt.Rows.Cast(Of DataRow).GroupBy(Function(r) CStr(r("ServerName"))).ToDictionary(Function(g) g.Key, Function(g) g.Count())
-        Assert.Equal(multi.SQLLibCollection(0).GetDatabasesList(False).Rows.Count, perServer("localhost"))
-        Assert.Equal(multi.SQLLibCollection(1).GetDatabasesList(False).Rows.Count, perServer("127.0.0.1"))
+    <Theory>
+    <InlineData("PostgreSQL", "SELECT CAST(current_database() AS VARCHAR(64)) AS db")>
+    <InlineData("MySQL", "SELECT DATABASE() AS db")>
+    Public Sub OpensADataTableOnEveryDatabase(serverType As String, currentDatabase As String)
+        Dim multi As New SQLLibMultiplier(New DLLogger(DLLogger.LogDataType_Enum.LogNULL))
+        multi.SQLLibCollection.Add(Connect(serverType))
+        Dim dt As DataTable = multi.OpenDataTable(currentDatabase, RunOnAllDatabases:=True)
+        Dim expected = multi.SQLLibCollection(0).GetDatabasesList(False).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).OrderBy(Function(n) n)
+        Assert.Equal(expected, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("db"))).OrderBy(Function(n) n))
     End Sub
 
     <Fact>
