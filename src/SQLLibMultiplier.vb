@@ -154,6 +154,7 @@ Public Class SQLLibMultiplier
 
     Private _SqlText As String
     Private _useUnion As Boolean
+    Private _excludeSystemDatabases As Boolean
 
     ''' <summary>
     ''' DTArray is indexed by server collection index and must be sized to the collection before
@@ -202,6 +203,7 @@ Public Class SQLLibMultiplier
             ' DTArray slot this thread owns.
             I = _DequeueRequest()
             DTArray(I) = New DataTable
+            RemoveHandler _SQLLibCollection(I).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
             AddHandler _SQLLibCollection(I).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
             ' Each server uses its own QueryTimeout from Settings.
             DTArray(I) = _SQLLibCollection(I).OpenDataTable(_SqlText, "", _SQLLibCollection(I).Settings.QueryTimeout, False, Nothing, False)
@@ -232,9 +234,10 @@ Public Class SQLLibMultiplier
         Dim I As Integer
         I = _DequeueRequest()
         DTArray(I) = New DataTable
+        RemoveHandler _SQLLibCollection(I).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
         AddHandler _SQLLibCollection(I).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
-        ' A timeout of -1 and the shared _useUnion flag are used for every server.
-        DTArray(I) = _SQLLibCollection(I).OpenDataTableOnAllDatabases(_SqlText, "", -1, False, True, _useUnion)
+        ' A timeout of -1 and the shared _excludeSystemDatabases and _useUnion flags are used for every server.
+        DTArray(I) = _SQLLibCollection(I).OpenDataTableOnAllDatabases(_SqlText, "", -1, False, _excludeSystemDatabases, _useUnion)
         _RecordQueryExecution(I)
         Console.WriteLine("ThreadInfo: DTArray(" & I.ToString & ") ready")
     End Sub
@@ -253,7 +256,7 @@ Public Class SQLLibMultiplier
         I = _DequeueRequest()
         _SQLLibCollection(I).Settings.AsyncConnection = False
         DTArray(I) = New DataTable
-        DTArray(I) = _SQLLibCollection(I).GetAllDatabasesProperties(True)
+        DTArray(I) = _SQLLibCollection(I).GetAllDatabasesProperties(_excludeSystemDatabases)
     End Sub
 
     Private Sub _openConnectionThreadQueue()
@@ -402,98 +405,39 @@ Public Class SQLLibMultiplier
 
     End Function
 
+    ''' <summary>
+    ''' Copies through two DataTables with the servers' own methods, so any pair of server types
+    ''' works: the source server's OpenDataTable, then the destination server's
+    ''' ExportMemoryDataTableToServer, which drops, truncates or creates the table as the policy
+    ''' asks. RowsCopied becomes the number of rows exported.
+    ''' </summary>
     Private Function _copyObjectTableTwoDataTables(CopyObjectParameters As StructCopyObjectParameters) As StructCopyStats
 
-        'get the one datareader ..
-        Dim sqlstring As String = ""
-        Dim copyWatch As Stopwatch = New Stopwatch()
-
         If CopyObjectParameters.ObjectType = SqlLib.EnumDatabaseObjectInternalType.USER_TABLE Then
-            CopyObjectParameters.DestinationObjectName = _wrapTableName(CopyObjectParameters.DestinationObjectName, CopyObjectParameters.DestinationServerCollectionIndex)
+            Dim destination As SqlLib = _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex)
 
             'check if destination table exists? DB Dependant?
-            Dim destinationTableExists As Boolean = SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).ObjectExists(CopyObjectParameters.DestinationObjectName)
-            Dim destSQLConnection = New SqlConnection()
-            Dim BulkCopyOptions = SqlBulkCopyOptions.Default
-            destSQLConnection = _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).OpenSqlConnection(True)
-            Dim cmd = New SqlCommand(_MakeSureValidSelect(CopyObjectParameters.SourceObjectNameOrQuery), destSQLConnection)
-            Dim reader = cmd.ExecuteReader()
-            Dim destConnString = _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).ConnectionString
-
-            Dim copier = New SqlBulkCopy(destConnString, BulkCopyOptions)
+            Dim destinationTableExists As Boolean = destination.ObjectExists(_wrapTableName(CopyObjectParameters.DestinationObjectName, CopyObjectParameters.DestinationServerCollectionIndex))
 
             'check CopyOverwritePolicy
             If destinationTableExists And
                 (CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.Skip Or CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.RaiseError) Then
                 WriteDebug("Desination already exists: " & CopyObjectParameters.DestinationObjectName, DLLogger.LogSeverity_Enum.LogSeverity_Warning)
-                copier = Nothing
-                destSQLConnection = Nothing
                 If CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.RaiseError Then
                     Throw New Exception("Table Already Exists")
                 End If
                 Return Nothing
             End If
 
-            If CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.DropReCreate And destinationTableExists Then
-                WriteDebug("Dropping table " & _wrapTableName(CopyObjectParameters.DestinationObjectName, CopyObjectParameters.DestinationServerCollectionIndex), DLLogger.LogSeverity_Enum.LogSeverity_Warning)
-                sqlstring = "DROP TABLE " & _wrapTableName(CopyObjectParameters.DestinationObjectName, CopyObjectParameters.DestinationServerCollectionIndex)
-                _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).ExecuteCommand(sqlstring, False)
-                destinationTableExists = False
-            End If
-
-            If CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.Truncate And destinationTableExists Then
-                WriteDebug("Truncating table " & _wrapTableName(CopyObjectParameters.DestinationObjectName, CopyObjectParameters.DestinationServerCollectionIndex), DLLogger.LogSeverity_Enum.LogSeverity_Warning)
-                sqlstring = "TRUNCATE TABLE " & _wrapTableName(CopyObjectParameters.DestinationObjectName, CopyObjectParameters.DestinationServerCollectionIndex)
-                _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).ExecuteCommand(sqlstring, False)
-            End If
-
-            If Not destinationTableExists Then
-                'create on destination
-                Dim sCreateTable = _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).ShowCreateTableFromDataReader(reader, CopyObjectParameters.DestinationObjectName)
-                WriteDebug("Creating table " & _wrapTableName(CopyObjectParameters.DestinationObjectName, CopyObjectParameters.DestinationServerCollectionIndex), DLLogger.LogSeverity_Enum.LogSeverity_Information)
-                _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).ExecuteCommand(sCreateTable, False)
-            End If
-
-            copier.DestinationTableName = CopyObjectParameters.DestinationObjectName
+            Dim dt As DataTable = _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).OpenDataTable(_MakeSureValidSelect(CopyObjectParameters.SourceObjectNameOrQuery), CopyObjectParameters.DestinationObjectName, -1, True, Nothing, False)
             _TableName = CopyObjectParameters.DestinationObjectName
-            ' Check if updates are being sent and add a handler to show updates
-            AddHandler copier.SqlRowsCopied, AddressOf OnSqlRowsCopied
-            _BulkCopyTotalRows = _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).GetRowCountOf(CopyObjectParameters.SourceObjectNameOrQuery)
-
-            'calculate batchsize
-
-            Dim maxBatchSize = 65536
-            Dim batchSize = 0
-
-            If _BulkCopyTotalRows > maxBatchSize Then
-                batchSize = maxBatchSize
-            Else
-                batchSize = _BulkCopyTotalRows
-            End If
-
-            If _BulkCopyTotalRows = 0 Then
-                copier.BatchSize = maxBatchSize
-            Else
-                copier.BatchSize = batchSize
-            End If
-
-            ' NotifyAfter is BatchSize / 10, rounded to an Integer. With 65536 this gives 6554,
-            ' with 20,000 rows it gives 2000, and with 5 rows or fewer it gives 0, which turns off
-            ' progress events.
-            copier.NotifyAfter = copier.BatchSize / 10
-            WriteDebug("Copying from " & _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).Settings.Server_Address & "." & _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).Settings.Database & "." & CopyObjectParameters.SourceObjectNameOrQuery &
-                   " to: " & _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).Settings.Server_Address & "." & _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).Settings.Database & "." & CopyObjectParameters.DestinationObjectName, DLLogger.LogSeverity_Enum.LogSeverity_Information)
-            copyWatch.Start()
             Try
-                copier.WriteToServer(reader)
+                _BulkCopyTotalRows = destination.ExportMemoryDataTableToServer(dt, CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.Truncate, True, CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.DropReCreate)
             Catch ex As Exception
                 WriteDebug(ex.Message, DLLogger.LogSeverity_Enum.LogSeverity_Error)
                 Return Nothing
-            Finally
-                copier.Close()
-                reader = Nothing
-                destSQLConnection = Nothing
             End Try
+            Return New StructCopyStats With {.CopyOk = True}
         End If
 
         Return Nothing
@@ -611,6 +555,7 @@ Public Class SQLLibMultiplier
                 reader = Nothing
                 destSQLConnection = Nothing
             End Try
+            Return New StructCopyStats With {.CopyOk = True}
         End If
 
         Return Nothing
@@ -623,6 +568,7 @@ Public Class SQLLibMultiplier
         copyWatch.Start()
 
         _RequestCancel = False
+        _BulkCopyTotalRows = 0
         Dim copyStats As New StructCopyStats
         copyStats.CopyOk = False
 
@@ -655,8 +601,8 @@ Public Class SQLLibMultiplier
             copyStats = _copyObjectTableTwoDataTables(CopyObjectParameters)
         End If
 
-        ' RowsCopied is the source row count taken before the copy, not a count of rows confirmed
-        ' written.
+        ' RowsCopied is what the copy method left: the bulk copy's source row count taken before the
+        ' copy, not a count of rows confirmed written, or the rows the two-table copy exported.
         copyStats.RowsCopied = _BulkCopyTotalRows
         copyWatch.Stop()
         copyStats.Duration = copyWatch.Elapsed
@@ -721,6 +667,7 @@ Public Class SQLLibMultiplier
             If Not _RequestCancel Then
 
                 _SQLLibCollection(i).Settings.AsyncConnection = False
+                RemoveHandler _SQLLibCollection(i).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
                 AddHandler _SQLLibCollection(i).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
                 DTArray(i) = _SQLLibCollection(i).ObjectSearch(ObjectSearchParameters, False, bUseUNION)
             Else
@@ -825,17 +772,20 @@ Public Class SQLLibMultiplier
         Dim resultsDataTable As DataTable = Nothing
 
         _useUnion = UseUnion
+        _excludeSystemDatabases = ExcludeSystemDatabases
 
         '01 - reset cancel request
         _RequestCancel = False
 
         With _SQLLibCollection
             _InitDTArray()
+            _InitNewQueue()
             WriteDebug("OpenDataTable: Collection of " & .Count.ToString & " Server/s", DLLogger.LogSeverity_Enum.LogSeverity_Verbose)
             If Not Async Then
                 For It = 0 To .Count - 1
                     If Not _RequestCancel Then
                         DTArray(It) = .Item(It).OpenDataTable(SQLText, ReturnTableName, QueryTimeOut, ThrowException, Nothing, False)
+                        _RecordQueryExecution(It)
                     Else
                         WriteDebug("RequestCancel: Skipping OpenDataTable(" & It.ToString & ")", DLLogger.LogSeverity_Enum.LogSeverity_Verbose)
                     End If
@@ -845,7 +795,6 @@ Public Class SQLLibMultiplier
                 ' thread starts.
                 _SqlText = SQLText
                 Dim MyThreads(.Count - 1) As Thread
-                _InitNewQueue()
                 For I = 0 To .Count - 1
                     If Not _RequestCancel Then
                         ' RunOnAllDatabases is only honoured on the threaded path. The synchronous
@@ -894,7 +843,7 @@ Public Class SQLLibMultiplier
                         ' server returned Nothing, this method returns Nothing rather than an
                         ' empty table.
                         If resultsDataTable Is Nothing Then
-                            resultsDataTable = New DataTable
+                            resultsDataTable = New DataTable(ReturnTableName)
                         End If
                         resultsDataTable.Merge(DTArray(I), True, MissingSchemaAction.AddWithKey)
                     Catch ex As Exception
@@ -1288,6 +1237,7 @@ Public Class SQLLibMultiplier
 
         'reset cancel request
         _RequestCancel = False
+        _excludeSystemDatabases = excludeSystemDatabases
 
         _InitNewQueue()
         _InitDTArray()

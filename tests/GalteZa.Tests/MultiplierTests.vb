@@ -28,14 +28,57 @@ Public Class MultiplierTests
                                                    total = n
                                                End Sub
         AddHandler multi.LastQueryExecutionFailed, Sub(servers, n) failed.AddRange(servers.Select(Function(s) s.Server_Address))
-        Dim dt As DataTable = multi.OpenDataTable("SELECT CAST(42 AS INT) AS answer", Async:=threaded, IncludeServerNameInResults:=True)
+        Dim dt As DataTable = multi.OpenDataTable("SELECT CAST(42 AS INT) AS answer", "answers", Async:=threaded, IncludeServerNameInResults:=True)
+        Assert.Equal("answers", dt.TableName)
         Assert.Equal({"127.0.0.1", "localhost"}, ServersOf(dt))
         Assert.All(dt.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(42, CInt(r("answer"))))
-        If threaded Then
-            Assert.Equal({"127.0.0.1", "localhost"}, ok.OrderBy(Function(s) s))
-            Assert.Equal({"127.0.0.1"}, failed)
-            Assert.Equal(3, total)
-        End If
+        Assert.Equal({"127.0.0.1", "localhost"}, ok.OrderBy(Function(s) s))
+        Assert.Equal({"127.0.0.1"}, failed)
+        Assert.Equal(3, total)
+    End Sub
+
+    <Fact>
+    Public Sub RaisesEachServerEventOncePerCall()
+        Dim multi As SQLLibMultiplier = Both(True)
+        Dim events As Integer = 0
+        AddHandler multi.ServerQueryExecutionResult, Sub(result, server, text, extra) Threading.Interlocked.Increment(events)
+        multi.OpenDataTable("SELECT CAST(1 AS INT) AS one")
+        Dim first As Integer = events
+        Assert.InRange(first, 3, 100)
+        events = 0
+        multi.OpenDataTable("SELECT CAST(1 AS INT) AS one")
+        Assert.Equal(first, events)
+    End Sub
+
+    <Fact>
+    Public Sub CopiesATableBetweenServersThroughTwoDataTables()
+        Dim multi As SQLLibMultiplier = Both()
+        Dim pg As SqlLib = multi.SQLLibCollection(0), maria As SqlLib = multi.SQLLibCollection(1)
+        pg.ExecuteCommand("DROP TABLE IF EXISTS copy_src")
+        pg.ExecuteCommand("DROP TABLE IF EXISTS copy_back")
+        maria.ExecuteCommand("DROP TABLE IF EXISTS copy_mid")
+        pg.ExecuteCommand("CREATE TABLE copy_src (id INT, name VARCHAR(20), born DATE)")
+        pg.ExecuteCommand("INSERT INTO copy_src VALUES (1, 'O''Brien', '2020-02-03'), (2, NULL, NULL), (3, 'plain', '1999-12-31')")
+        Dim copy = Function(source As Integer, destination As Integer, fromName As String, toName As String, policy As SQLLibMultiplier.EnumCopyOverwritePolicy) _
+            multi.CopyObjectBetweenServers(New SQLLibMultiplier.StructCopyObjectParameters With {
+                .ObjectType = SqlLib.EnumDatabaseObjectInternalType.USER_TABLE, .SourceServerCollectionIndex = source, .DestinationServerCollectionIndex = destination,
+                .SourceObjectNameOrQuery = fromName, .DestinationObjectName = toName, .CopyOverwritePolicy = policy})
+        For Each stats In {copy(0, 1, "copy_src", "copy_mid", SQLLibMultiplier.EnumCopyOverwritePolicy.Skip), copy(1, 0, "copy_mid", "copy_back", SQLLibMultiplier.EnumCopyOverwritePolicy.Skip)}
+            Assert.True(stats.CopyOk)
+            Assert.Equal(3L, stats.RowsCopied)
+        Next
+        Dim rows = Function(sql As SqlLib, table As String) sql.OpenDataTable("SELECT id, name, born FROM " & table & " ORDER BY id").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(IsDBNull(v), "NULL", v.ToString)))).ToList()
+        Assert.Equal(rows(pg, "copy_src"), rows(pg, "copy_back"))
+        Assert.Equal("1|O'Brien|" & New DateTime(2020, 2, 3).ToString, rows(pg, "copy_back")(0))
+        Assert.Equal("2|NULL|NULL", rows(pg, "copy_back")(1))
+
+        maria.ExecuteCommand("DELETE FROM copy_mid WHERE id = 3")
+        Dim skipped As SQLLibMultiplier.StructCopyStats = copy(0, 1, "copy_src", "copy_mid", SQLLibMultiplier.EnumCopyOverwritePolicy.Skip)
+        Assert.False(skipped.CopyOk)
+        Assert.Equal(0L, skipped.RowsCopied)
+        Assert.Equal(2, rows(maria, "copy_mid").Count)
+        Assert.True(copy(0, 1, "copy_src", "copy_mid", SQLLibMultiplier.EnumCopyOverwritePolicy.DropReCreate).CopyOk)
+        Assert.Equal(rows(pg, "copy_src"), rows(maria, "copy_mid"))
     End Sub
 
     <Theory>
