@@ -128,7 +128,7 @@ Friend NotInheritable Class SQLLibConfig
 
     <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Configuration.DefaultSettingValueAttribute("Provider=OraOLEDB.Oracle;Data Source={ServerName}/{DatabaseName};User Id={Username};Password={Password}")>  _
+     Global.System.Configuration.DefaultSettingValueAttribute("Provider=OraOLEDB.Oracle;Data Source={ServerName};User Id={Username};Password={Password}")>  _
     Public ReadOnly Property SQLConnString_Oracle_OLEDB() As String
         Get
             Return CType(Me("SQLConnString_Oracle_OLEDB"),String)
@@ -574,7 +574,7 @@ Friend NotInheritable Class SQLLibConfig
 
     <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Configuration.DefaultSettingValueAttribute("SELECT SUM(p.rows) FROM sys.partitions p WHERE p.object_id = OBJECT_ID('{object_name}') AND p.index_id IN (0, 1)")>  _
+     Global.System.Configuration.DefaultSettingValueAttribute("SELECT ISNULL(SUM(p.rows), 0) FROM sys.partitions p WHERE p.object_id = OBJECT_ID('{object_name}') AND p.index_id IN (0, 1)")>  _
     Public ReadOnly Property sql_rowcount_table_quick_SQLServer() As String
         Get
             Return CType(Me("sql_rowcount_table_quick_SQLServer"),String)
@@ -815,7 +815,7 @@ Friend NotInheritable Class SQLLibConfig
         " vfs.num_of_reads, vfs.num_of_bytes_read, vfs.io_stall_read_ms, vfs.num_of_writes, vfs.num_of_bytes_written, vfs.io_stall_write_ms," & vbCrLf & _
         " CASE WHEN vfs.num_of_reads = 0 THEN 0 ELSE vfs.io_stall_read_ms / vfs.num_of_reads END AS avg_read_latency_ms," & vbCrLf & _
         " CASE WHEN vfs.num_of_writes = 0 THEN 0 ELSE vfs.io_stall_write_ms / vfs.num_of_writes END AS avg_write_latency_ms" & vbCrLf & _
-        "FROM sys.dm_io_virtual_file_stats(NULL, NULL) vfs" & vbCrLf & _
+        "FROM (SELECT * FROM sys.dm_io_virtual_file_stats(NULL, NULL)) vfs" & vbCrLf & _
         "JOIN sys.master_files mf ON mf.database_id = vfs.database_id AND mf.file_id = vfs.file_id" & vbCrLf & _
         "ORDER BY vfs.io_stall_read_ms + vfs.io_stall_write_ms DESC")>  _
     Public ReadOnly Property sql_GetIOActivity() As String
@@ -830,7 +830,7 @@ Friend NotInheritable Class SQLLibConfig
         " SUM(vfs.num_of_reads) AS num_of_reads, SUM(vfs.num_of_bytes_read) / 1048576 AS mb_read," & vbCrLf & _
         " SUM(vfs.num_of_writes) AS num_of_writes, SUM(vfs.num_of_bytes_written) / 1048576 AS mb_written," & vbCrLf & _
         " SUM(vfs.io_stall) AS io_stall_ms" & vbCrLf & _
-        "FROM sys.dm_io_virtual_file_stats(NULL, NULL) vfs" & vbCrLf & _
+        "FROM (SELECT * FROM sys.dm_io_virtual_file_stats(NULL, NULL)) vfs" & vbCrLf & _
         "GROUP BY vfs.database_id" & vbCrLf & _
         "ORDER BY io_stall_ms DESC")>  _
     Public ReadOnly Property sql_GetIOActivityHighLevel() As String

@@ -67,7 +67,8 @@ Partial Public Class SqlLib
 
     ''' <summary>
     ''' Called on each progress notification from SqlBulkCopy. A pending cancel request is
-    ''' acknowledged and cleared here, so one request raises CancelRequestAccepted once.
+    ''' acknowledged and cleared here, so one request raises CancelRequestAccepted once, and the
+    ''' copy is aborted; ExportMemoryDataTableToServer then returns the rows copied so far.
     ''' </summary>
     Private Sub OnSqlRowsCopied(ByVal sender As Object, ByVal args As SqlRowsCopiedEventArgs)
         RaiseEvent BulkCopyProgressChanged(_TableName, args.RowsCopied, _BulkCopyTotalRows)
@@ -77,7 +78,8 @@ Partial Public Class SqlLib
             WriteDebug("Cancel Request Accepted - ExportMemoryDataTableToServer", DLLogger.LogSeverity_Enum.LogSeverity_Warning, "ExportMemoryDataTableToServer")
             CancelRequested = False
             RaiseEvent CancelRequestAccepted("BulkCopyProgressChanged", "Export has been cancelled after " & args.RowsCopied.ToString & " Row/s")
-            sender = Nothing
+            _BulkCopyRowsCopied = args.RowsCopied
+            args.Abort = True
         End If
     End Sub
 
@@ -323,6 +325,7 @@ Partial Public Class SqlLib
             'Set the private async cache connection vars to Nothing;
             _async_cache_sqlconn = Nothing
             _async_cache_odbcConn = Nothing
+            _async_cache_oledbConn = Nothing
 
             'Create (but don't start) a new thread (this can only be of the type "ThreadStart", so it cannot directly accept our OpenConnection function taking parameters)
             Dim t As Threading.Thread = New Threading.Thread(Sub() OpenConnection(True))
@@ -343,10 +346,12 @@ Partial Public Class SqlLib
             t = Nothing 'clear the thread vars
 
             If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
-                ' Both fields were set to Nothing before the thread started, so Nothing here means
+                ' The fields were set to Nothing before the thread started, so Nothing here means
                 ' the open failed, timed out or had not finished, and a connection from an earlier
                 ' completed call is not picked up.
                 retVal = _async_cache_sqlconn
+            ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Oracle Then
+                retVal = _async_cache_oledbConn
             Else
                 retVal = _async_cache_odbcConn
             End If
@@ -562,8 +567,9 @@ Partial Public Class SqlLib
                     _SQLServerVersionString = convstr
 
 
-                ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL Then
-                    'postgresql version info
+                ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Firebird Then
+                    ' postgresql version info; OpenDataTable has no Firebird branch, so Firebird
+                    ' gets no table and ends as Version_Firebird_Unknown below.
                     Dim getVersionName As String = Config.sql_GetVersion_PostgreSQL
                     Dim dt As DataTable = OpenDataTable(getVersionName, "", -1, False, Nothing, False)
                     Dim convstr As String = ""

@@ -398,7 +398,12 @@ Partial Public Class SqlLib
                 AddHandler oDestination.SqlRowsCopied, AddressOf OnSqlRowsCopied
                 oDestination.BatchSize = 100
                 oDestination.NotifyAfter = NotifyAfter
-                oDestination.WriteToServer(DT)
+                Try
+                    oDestination.WriteToServer(DT)
+                Catch ex As OperationAbortedException
+                    ' OnSqlRowsCopied aborts the copy when a cancel is requested.
+                    Return _BulkCopyRowsCopied
+                End Try
                 oDestination = Nothing
 
             ElseIf (Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL _

@@ -50,6 +50,7 @@ Partial Public Class SqlLib
 
 
     Private _BulkCopyTotalRows As Long
+    Private _BulkCopyRowsCopied As Long
     Private _ConnectionOpenTime As TimeSpan
     Private _DatabaseObjectsChecksumLast As Long
     Private dtLastFileStats As DataTable
