@@ -308,9 +308,9 @@ Public Class DLLogger
             End If
             If (Me.LogType And LogDataType_Enum.LogToGalteZaPipe) > 0 Then
                 Try
-                    ' On first use the client connects, then waits 150 ms before Connected is
-                    ' checked. If it is still not connected, Connect is tried once more. A message
-                    ' is dropped when both attempts fail.
+                    ' On first use the client starts connecting, then waits 150 ms before
+                    ' Connected is checked. While it is not connected, each message starts a new
+                    ' attempt unless one is under way, and the message is dropped.
                     If DLPipeClient Is Nothing Then
                         DLPipeClient = New DLPipeClientServer.PipeClient
                         DLPipeClient.Connect(PipeName)

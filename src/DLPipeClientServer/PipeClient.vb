@@ -9,6 +9,7 @@ Namespace DLPipeClientServer
     Public Class PipeClient
         Private Const ConnectTimeoutMs As Integer = 100
         Private _pipe As NamedPipeClientStream
+        Private _connecting As Integer = 0
 
         Public ReadOnly Property Connected As Boolean
             Get
@@ -18,11 +19,14 @@ Namespace DLPipeClientServer
 
         ''' <summary>
         ''' PipeName is a Windows pipe path such as "\\.\pipe\dllogger" (server ".", pipe
-        ''' "dllogger"); a name without the leading "\\" is a pipe on this machine. When no server
+        ''' "dllogger"); a name without the leading "\\" is a pipe on this machine. This starts the
+        ''' attempt on a background thread and returns at once; Connected turns True once it
+        ''' succeeds. While an attempt is under way, a further call starts none. When no server
         ''' listens, the attempt gives up after a short wait, throws nothing and leaves Connected
         ''' False.
         ''' </summary>
         Public Sub Connect(ByVal PipeName As String)
+            If Threading.Interlocked.CompareExchange(_connecting, 1, 0) <> 0 Then Return
             Dim serverName As String = "."
             Dim name As String = PipeName
             If PipeName.StartsWith("\\") Then
@@ -30,14 +34,21 @@ Namespace DLPipeClientServer
                 serverName = parts(0)
                 name = String.Join("\", parts, 2, parts.Length - 2)
             End If
-            If _pipe IsNot Nothing Then _pipe.Dispose()
-            _pipe = New NamedPipeClientStream(serverName, name, PipeDirection.Out)
-            Try
-                _pipe.Connect(ConnectTimeoutMs)
-            Catch ex As Exception
-                _pipe.Dispose()
-                _pipe = Nothing
-            End Try
+            Dim attempt As New Threading.Thread(
+                Sub()
+                    Dim pipe As New NamedPipeClientStream(serverName, name, PipeDirection.Out)
+                    Try
+                        pipe.Connect(ConnectTimeoutMs)
+                        If _pipe IsNot Nothing Then _pipe.Dispose()
+                        _pipe = pipe
+                    Catch ex As Exception
+                        pipe.Dispose()
+                    Finally
+                        Threading.Interlocked.Exchange(_connecting, 0)
+                    End Try
+                End Sub)
+            attempt.IsBackground = True
+            attempt.Start()
         End Sub
 
         Public Sub SendMessage(ByVal Message As Byte())

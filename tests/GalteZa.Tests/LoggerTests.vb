@@ -70,40 +70,48 @@ Public Class LoggerTests
     End Sub
 
     <Fact>
-    Public Sub PipeOutputSendsEachMessageSeverityFirst()
+    Public Sub PipeOutputSendsEachLoggersMessagesSeverityFirst()
         Dim pipeName As String = "galteza-test-" & Guid.NewGuid().ToString("N")
-        Dim received As New List(Of Byte())
-        Dim server As New Threading.Thread(
-            Sub()
-                Using pipe As New NamedPipeServerStream(pipeName, PipeDirection.In)
-                    pipe.WaitForConnection()
-                    For i As Integer = 1 To 2
+        Dim received As New Concurrent.ConcurrentQueue(Of String)
+        ' One server instance for each logger, as LoggerConsole serves every connection.
+        For instance As Integer = 1 To 2
+            Dim server As New Threading.Thread(
+                Sub()
+                    Using pipe As New NamedPipeServerStream(pipeName, PipeDirection.In, NamedPipeServerStream.MaxAllowedServerInstances)
+                        pipe.WaitForConnection()
                         Dim header(3) As Byte
-                        pipe.Read(header, 0, 4)
-                        Dim body(BitConverter.ToInt32(header, 0) - 1) As Byte
-                        Dim done As Integer = 0
-                        Do While done < body.Length
-                            done += pipe.Read(body, done, body.Length - done)
+                        Do While pipe.Read(header, 0, 4) = 4
+                            Dim body(BitConverter.ToInt32(header, 0) - 1) As Byte
+                            Dim done As Integer = 0
+                            Do While done < body.Length
+                                done += pipe.Read(body, done, body.Length - done)
+                            Loop
+                            received.Enqueue(Text.Encoding.ASCII.GetString(body))
                         Loop
-                        received.Add(body)
-                    Next
-                End Using
-            End Sub)
-        server.Start()
-        Dim logger As New DLLogger(DLLogger.LogDataType_Enum.LogToGalteZaPipe)
-        logger.PipeName = "\\.\pipe\" & pipeName
-        logger.WriteToLog("Disk low", DLLogger.LogSeverity_Enum.LogSeverity_Warning)
-        logger.WriteToLog("done", DLLogger.LogSeverity_Enum.LogSeverity_Information)
-        Assert.True(server.Join(5000))
-        Assert.Equal(Chr(8) & "Disk low", Text.Encoding.ASCII.GetString(received(0)))
-        Assert.Equal(Chr(4) & "done", Text.Encoding.ASCII.GetString(received(1)))
+                    End Using
+                End Sub)
+            server.IsBackground = True
+            server.Start()
+        Next
+        Dim first As New DLLogger(DLLogger.LogDataType_Enum.LogToGalteZaPipe) With {.PipeName = "\\.\pipe\" & pipeName}
+        Dim second As New DLLogger(DLLogger.LogDataType_Enum.LogToGalteZaPipe) With {.PipeName = "\\.\pipe\" & pipeName}
+        first.WriteToLog("Disk low", DLLogger.LogSeverity_Enum.LogSeverity_Warning)
+        second.WriteToLog("other", DLLogger.LogSeverity_Enum.LogSeverity_Error)
+        first.WriteToLog("done", DLLogger.LogSeverity_Enum.LogSeverity_Information)
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do While received.Count < 3 And watch.Elapsed.TotalSeconds < 10
+            Threading.Thread.Sleep(20)
+        Loop
+        Assert.Equal({Chr(4) & "done", Chr(8) & "Disk low", Chr(16) & "other"}, received.OrderBy(Function(m) m, StringComparer.Ordinal))
     End Sub
 
     <Fact>
-    Public Sub PipeOutputDropsMessagesWhenNoServerListens()
+    Public Sub PipeOutputDropsMessagesQuicklyWhenNoServerListens()
         Dim logger As New DLLogger(DLLogger.LogDataType_Enum.LogToGalteZaPipe Or DLLogger.LogDataType_Enum.LogToConsole)
         logger.PipeName = "\\.\pipe\galteza-nobody-" & Guid.NewGuid().ToString("N")
-        Assert.Equal("lost" & Environment.NewLine, ConsoleOf(Sub() logger.WriteToLog("lost")))
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Assert.Equal(String.Concat(Enumerable.Repeat("lost" & Environment.NewLine, 20)), ConsoleOf(Sub() Enumerable.Range(1, 20).ToList().ForEach(Sub(i) logger.WriteToLog("lost"))))
+        Assert.InRange(watch.ElapsedMilliseconds, 0, 1000)
     End Sub
 
     <Fact>
