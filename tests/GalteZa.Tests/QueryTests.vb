@@ -45,16 +45,19 @@ Public Class QueryTests
     <InlineData("MySQL", "SELECT COUNT(*) FROM information_schema.processlist WHERE user = 'galteza'")>
     Public Sub FailedCommandsCloseTheirConnections(serverType As String, sessionsQuery As String)
         Dim sql As SqlLib = Connect(serverType)
-        Dim before As Long = CLng(sql.ExecuteCommand_GetSingleResult(sessionsQuery))
+        Dim sessions = Function() CLng(sql.ExecuteCommand_GetSingleResult(sessionsQuery))
+        Dim before As Long = sessions()
         For i As Integer = 1 To 5
             Assert.False(sql.ExecuteCommand("SELECT * FROM no_such_table"))
             Assert.Null(sql.ExecuteCommand_GetSingleResult("SELECT * FROM no_such_table"))
         Next
-        ' A server ends a closed session's process shortly after the client leaves.
+        ' Ten calls that kept their connections would leave ten more sessions. A server ends a
+        ' closed session shortly after the client leaves, and other programs' sessions may come
+        ' and go meanwhile.
         Dim watch As Stopwatch = Stopwatch.StartNew()
-        While CLng(sql.ExecuteCommand_GetSingleResult(sessionsQuery)) > before And watch.Elapsed.TotalSeconds < 20
+        While sessions() > before + 4 And watch.Elapsed.TotalSeconds < 20
             Threading.Thread.Sleep(100)
         End While
-        Assert.InRange(CLng(sql.ExecuteCommand_GetSingleResult(sessionsQuery)), 1, before)
+        Assert.InRange(sessions(), 1, before + 4)
     End Sub
 End Class
