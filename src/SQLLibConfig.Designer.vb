@@ -946,7 +946,8 @@ Friend NotInheritable Class SQLLibConfig
     End Property
 
     ' MySQL and MariaDB run the text in /*! */, which keeps the connected database's objects;
-    ' other engines read it as a comment. Their catalog column is 'def', so the schema names the database.
+    ' other engines read it as a comment. Their catalog column is 'def', so the schema names the
+    ' database.
     <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
      Global.System.Configuration.DefaultSettingValueAttribute("SELECT COALESCE(NULLIF(table_catalog, 'def'), table_schema) AS database_name, table_schema AS object_schema, table_name AS object_name, table_type AS object_type" & vbCrLf & _

@@ -236,7 +236,8 @@ Public Class SQLLibMultiplier
         DTArray(I) = New DataTable
         RemoveHandler _SQLLibCollection(I).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
         AddHandler _SQLLibCollection(I).ServerQueryExecutionResult, AddressOf ServerQueryExecutionResultRaised
-        ' A timeout of -1 and the shared _excludeSystemDatabases and _useUnion flags are used for every server.
+        ' A timeout of -1 and the shared _excludeSystemDatabases and _useUnion flags are used for
+        ' every server.
         DTArray(I) = _SQLLibCollection(I).OpenDataTableOnAllDatabases(_SqlText, "", -1, False, _excludeSystemDatabases, _useUnion)
         _RecordQueryExecution(I)
         Console.WriteLine("ThreadInfo: DTArray(" & I.ToString & ") ready")
