@@ -137,7 +137,7 @@ Friend NotInheritable Class SQLLibConfig
 
     <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Configuration.DefaultSettingValueAttribute("Driver={MySQL ODBC 5.1 Driver};Server={ServerName};Database={DatabaseName};User={Username};Password={Password};Option=3")>  _
+     Global.System.Configuration.DefaultSettingValueAttribute("Driver={MySQL ODBC 5.1 Driver};Server={ServerName};Database={DatabaseName};Uid={Username};Password={Password};Option=3")>  _
     Public ReadOnly Property SQLConnString_MySQL_Provider() As String
         Get
             Return CType(Me("SQLConnString_MySQL_Provider"),String)

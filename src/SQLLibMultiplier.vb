@@ -432,11 +432,16 @@ Public Class SQLLibMultiplier
 
             Dim dt As DataTable = _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).OpenDataTable(_MakeSureValidSelect(CopyObjectParameters.SourceObjectNameOrQuery), CopyObjectParameters.DestinationObjectName, -1, True, Nothing, False)
             _TableName = CopyObjectParameters.DestinationObjectName
+            ' The destination's export progress is handed on as this multiplier's own event.
+            Dim progress As SqlLib.BulkCopyProgressChangedEventHandler = Sub(name, copied, total) RaiseEvent BulkCopyProgressChanged(name, copied, total)
+            AddHandler destination.BulkCopyProgressChanged, progress
             Try
                 _BulkCopyTotalRows = destination.ExportMemoryDataTableToServer(dt, CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.Truncate, True, CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.DropReCreate)
             Catch ex As Exception
                 WriteDebug(ex.Message, DLLogger.LogSeverity_Enum.LogSeverity_Error)
                 Return Nothing
+            Finally
+                RemoveHandler destination.BulkCopyProgressChanged, progress
             End Try
             Return New StructCopyStats With {.CopyOk = True}
         End If
@@ -743,7 +748,7 @@ Public Class SQLLibMultiplier
                     End If
                 Next
 
-                Task.WaitAll(tasks)
+                Task.WaitAll(tasks.Where(Function(startedTask) startedTask IsNot Nothing).ToArray())
                 WriteDebug("All Tasks(/Threads) are done", DLLogger.LogSeverity_Enum.LogSeverity_Verbose)
             End If
 

@@ -391,7 +391,7 @@ Partial Public Class SqlLib
             char1 = """"
             char2 = """"
             ' MySQL reads a backslash in a quoted literal as an escape, so it is doubled.
-            st = Replace(st, "\", "\\")
+            st = st.Replace("\", "\\")
         Else
             If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL Then
                 char1 = "'"

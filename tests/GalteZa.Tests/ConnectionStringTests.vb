@@ -65,7 +65,8 @@ Public Class ConnectionStringTests
     Public Sub MySqlStringNamesTheRegisteredDriver()
         Dim sql As New SqlLib
         sql.Settings.SetAll(SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL, "my.example", SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_SQL, "u", "p", "master")
-        Assert.Equal("Driver={MySQL ODBC 5.1 Driver};Server=my.example;Database=mysql;User=u;Password=p;Option=3", sql.BuildConnectionString())
+        Assert.Equal("Driver={MySQL ODBC 5.1 Driver};Server=my.example;Database=mysql;Uid=u;Password=p;Option=3", sql.BuildConnectionString())
+        Assert.Equal("u", sql.ConnectionStringToSqlSettings(sql.BuildConnectionString(), SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL).Username)
     End Sub
 
     <Fact>

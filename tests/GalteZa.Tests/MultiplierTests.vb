@@ -58,15 +58,18 @@ Public Class MultiplierTests
         pg.ExecuteCommand("DROP TABLE IF EXISTS copy_back")
         maria.ExecuteCommand("DROP TABLE IF EXISTS copy_mid")
         pg.ExecuteCommand("CREATE TABLE copy_src (id INT, name VARCHAR(20), born DATE)")
-        pg.ExecuteCommand("INSERT INTO copy_src VALUES (1, 'O''Brien', '2020-02-03'), (2, NULL, NULL), (3, 'plain', '1999-12-31')")
+        pg.ExecuteCommand("INSERT INTO copy_src VALUES (1, 'O''Brien', '2020-02-03'), (2, NULL, NULL), (3, '', '1999-12-31')")
         Dim copy = Function(source As Integer, destination As Integer, fromName As String, toName As String, policy As SQLLibMultiplier.EnumCopyOverwritePolicy) _
             multi.CopyObjectBetweenServers(New SQLLibMultiplier.StructCopyObjectParameters With {
                 .ObjectType = SqlLib.EnumDatabaseObjectInternalType.USER_TABLE, .SourceServerCollectionIndex = source, .DestinationServerCollectionIndex = destination,
                 .SourceObjectNameOrQuery = fromName, .DestinationObjectName = toName, .CopyOverwritePolicy = policy})
+        Dim progress As New List(Of String)
+        AddHandler multi.BulkCopyProgressChanged, Sub(table, copied, total) progress.Add(table & " " & copied & "/" & total)
         For Each stats In {copy(0, 1, "copy_src", "copy_mid", SQLLibMultiplier.EnumCopyOverwritePolicy.Skip), copy(1, 0, "copy_mid", "copy_back", SQLLibMultiplier.EnumCopyOverwritePolicy.Skip)}
             Assert.True(stats.CopyOk)
             Assert.Equal(3L, stats.RowsCopied)
         Next
+        Assert.Equal({"copy_mid 1/3", "copy_mid 2/3", "copy_mid 3/3", "copy_back 1/3", "copy_back 2/3", "copy_back 3/3"}, progress)
         Dim rows = Function(sql As SqlLib, table As String) sql.OpenDataTable("SELECT id, name, born FROM " & table & " ORDER BY id").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(IsDBNull(v), "NULL", v.ToString)))).ToList()
         Assert.Equal(rows(pg, "copy_src"), rows(pg, "copy_back"))
         Assert.Equal("1|O'Brien|" & New DateTime(2020, 2, 3).ToString, rows(pg, "copy_back")(0))
@@ -153,9 +156,16 @@ Public Class MultiplierTests
     <Fact>
     Public Sub RequestCancelSkipsTheServersNotYetStarted()
         Dim multi As SQLLibMultiplier = Both()
+        multi.MaximumThreads = 1
         AddHandler multi.ServerQueryExecutionResult, Sub(result, server, text, extra) multi.RequestCancel = True
         Dim p As New SqlLib.StructObjectSearchParameters With {.SearchString = "%", .SearchWildCardSwitch = SqlLib.EnumSearchWildCardSwitch.ExactMatch}
         Assert.Equal({"localhost"}, ServersOf(multi.ObjectSearch(p, False)).Distinct())
+        ' With tasks, a server not yet launched is skipped, and the servers that ran keep their rows.
+        For run = 1 To 6
+            Dim servers As List(Of String) = ServersOf(multi.ObjectSearch(p, True))
+            Assert.NotEmpty(servers)
+            Assert.All(servers, Sub(s) Assert.Contains(s, {"127.0.0.1", "localhost"}))
+        Next
     End Sub
 
     <Theory>
