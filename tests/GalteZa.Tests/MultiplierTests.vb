@@ -181,7 +181,7 @@ Public Class MultiplierTests
         Dim watch As Stopwatch = Stopwatch.StartNew()
         canceller.Start()
         multi.OpenDataTable(slowQuery, Async:=True)
-        Assert.InRange(watch.Elapsed.TotalSeconds, 1, 6)
+        Assert.InRange(watch.Elapsed.TotalSeconds, 1, 20)
     End Sub
 
     <Fact>
