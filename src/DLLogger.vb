@@ -272,10 +272,12 @@ Public Class DLLogger
 
                 Try
                     ' The size is checked only on this instance's first file write. A file that
-                    ' grows past the limit during the run is not recycled.
+                    ' grows past the limit during the run is not recycled. The flag is cleared
+                    ' first, so the messages RecycleLog writes, its error included, do not recycle
+                    ' again.
                     If bFirstFileInit = True Then
-                        If logFileSizeK() > logfileMaxSizeK Then RecycleLog()
                         bFirstFileInit = False
+                        If logFileSizeK() > logfileMaxSizeK Then RecycleLog()
                     End If
                     Using sw As System.IO.StreamWriter = System.IO.File.AppendText(fullLogname)
                         sw.WriteLine(Now().ToString & " [" & Severity & "] " & sText)

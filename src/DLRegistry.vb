@@ -63,7 +63,7 @@ Public Class DLRegistry
         If (Not MyLogger Is Nothing) Then
             MyLogger.WriteToLog(Now() & " - " & ex.Message & " [source:DLRegistry] " & MoreInfo, Severity, "")
         Else
-            Console.WriteLine(Now() & " - " & ex.Message & " [source:DLRegistry] " & MoreInfo, Severity.ToString)
+            Console.WriteLine(Now() & " - " & ex.Message & " [source:DLRegistry] " & MoreInfo & " " & Severity.ToString)
         End If
 
         _LastException = ex
@@ -135,8 +135,8 @@ Public Class DLRegistry
         Dim RetVal As New List(Of String)
         Dim SubKey As RegistryKey
 
-        ' Root is matched by reference against the shared hive objects; any other key is read from
-        ' LocalMachine.
+        ' Root is matched by reference against the shared hive objects; any other key, such as
+        ' Users, is read from Root itself.
         If Root Is Registry.CurrentUser Then
             SubKey = Registry.CurrentUser.OpenSubKey(GetKeyName(False))
         ElseIf Root Is Registry.LocalMachine Then
@@ -146,10 +146,13 @@ Public Class DLRegistry
         ElseIf Root Is Registry.CurrentConfig Then
             SubKey = Registry.CurrentConfig.OpenSubKey(GetKeyName(False))
         Else
-            SubKey = Registry.LocalMachine.OpenSubKey(GetKeyName(False))
+            SubKey = Root.OpenSubKey(GetKeyName(False))
         End If
+        ' A key that does not exist yet has no children.
+        If SubKey Is Nothing Then Return RetVal
 
         Dim subKeyNames As String() = SubKey.GetSubKeyNames()
+        SubKey.Close()
 
         For i As Integer = 0 To UBound(subKeyNames)
 

@@ -163,8 +163,10 @@ Public Class DLThreading
                 Return CurrentIndex
             End If
             'if thread is not alive and is stopped then this it a good candidate
+            ' Stopped is tested as a flag, since a finished background thread also carries
+            ' Background.
             If Not Threads(CurrentIndex).IsAlive And
-               Threads(CurrentIndex).ThreadState = ThreadState.Stopped Then
+               (Threads(CurrentIndex).ThreadState And ThreadState.Stopped) <> 0 Then
                 If Not preferNewOverReuse Then
                     bThreadFound = True
                     Return CurrentIndex

@@ -155,7 +155,9 @@ Optional ByVal FunctionName As String = "")
         'find the filename of the update
         Dim dLoc As Integer
         dLoc = InStrRev(downloadlink, "/")
-        LocalFile = LocalFile & Right(downloadlink, Len(downloadlink) - dLoc)
+        ' Only the file name is kept, so backslashes or parent-folder parts in the link's last
+        ' segment cannot move the download out of LocalDownloadPath.
+        LocalFile = LocalFile & System.IO.Path.GetFileName(Replace(Right(downloadlink, Len(downloadlink) - dLoc), "\", "/"))
 
         'download the file
         WriteDebug("Downloading: " & LocalFile)
@@ -191,7 +193,7 @@ Optional ByVal FunctionName As String = "")
     ' The DownloadFileCompleted event handler.
     Private Sub DownloadCompletedCallback(ender As Object, e As AsyncCompletedEventArgs)
         If LastPR < 100 Then
-            For i = LastPR To 100
+            For i = LastPR + 1 To 100
                 RaiseEvent DownloadProgress(i)
             Next
             LastPR = 0

@@ -54,6 +54,7 @@ Public Class DLWMIQuery
                 Next
                 table.Rows.Add(r)
             Next
+            objSearch.Dispose()
         Catch ex As Exception
             Throw
         End Try
@@ -65,7 +66,8 @@ Public Class DLWMIQuery
         Dim retVal = True
 
         Try
-            Dim path As String = "\\" & ServerAddress & "\root\cimv2"
+            ' An empty address names the local machine, ".", as RunWmiQuery's default scope does.
+            Dim path As String = "\\" & If(String.IsNullOrEmpty(CStr(ServerAddress)), ".", ServerAddress) & "\root\cimv2"
 
             Dim options As New ObjectGetOptions()
             Dim nopath As New ManagementObject(path, options)

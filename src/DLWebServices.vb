@@ -49,6 +49,7 @@ Public Class DLWebServices
                 sw.Stop()
 
                 ProjectWrapper.myLogger.WriteToLog("TOA: Render complete after " & sw.ElapsedMilliseconds & "ms", DLLogger.LogSeverity_Enum.LogSeverity_Verbose, "LoadOnlineResources")
+                WebClient.Dispose()
                 WebClient = Nothing
             Else
                 ' From another thread the call is re-posted to the UI thread and returns at once.

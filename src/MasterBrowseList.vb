@@ -270,9 +270,10 @@ Public Class MasterBrowseList
         Dim rAddress As System.Net.IPAddress
         Dim portClient As New TcpClient
         Try
-            Dim rI As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(ServerAddr)
-            ' When DNS gives no address, the text is parsed as an IP literal, and a parse failure
-            ' goes to the Catch.
+            ' GetHostAddresses returns an IP literal as it is, with no reverse lookup that could
+            ' fail. When DNS gives no address, the text is parsed as an IP literal, and a parse
+            ' failure goes to the Catch.
+            Dim rI As New System.Net.IPHostEntry With {.AddressList = System.Net.Dns.GetHostAddresses(ServerAddr)}
             If rI.AddressList.Length = 0 Then
                 rAddress = System.Net.IPAddress.Parse(ServerAddr)
             Else
@@ -306,6 +307,7 @@ Public Class MasterBrowseList
             ReportError(ex, "MBL.CheckServerPort", DLLogger.LogSeverity_Enum.LogSeverity_Warning)
             RValue = False
         Finally
+            If portClient IsNot Nothing Then portClient.Close()
             portClient = Nothing
         End Try
         Return RValue

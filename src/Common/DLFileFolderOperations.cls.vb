@@ -206,7 +206,7 @@ Namespace Common
             Catch ex As Exception
                 ' An unreadable folder, such as one with access denied, is counted once and its
                 ' whole subtree is skipped.
-                _numErrors += 1
+                System.Threading.Interlocked.Increment(_numErrors)
                 loggerObject.ReportError(ex, "", False)
             End Try
 

@@ -37,15 +37,21 @@ Public Class HelperTests
             c.SetValue("x", "1")
         Next
         Assert.Equal({"one", "two"}, parent.GetListOfChildren().OrderBy(Function(n) n))
+        Assert.Empty(TestRegistry().GetListOfChildren())
     End Sub
 
     <Fact>
-    Public Sub RegistryReachesTheLocalMachineHive()
+    Public Sub RegistryReachesTheLocalMachineAndUsersHives()
         Dim reg As DLRegistry = TestRegistry(RegistryHive.LocalMachine)
         Assert.StartsWith("HKEY_LOCAL_MACHINE\", reg.GetKeyName())
         Assert.True(reg.SetValue("Path", "/opt/tool"))
         Dim again As New DLRegistry(RegistryHive.LocalMachine) With {.keyPrefix = reg.keyPrefix, .AppName = reg.AppName}
         Assert.Equal("/opt/tool", again.GetValue("Path"))
+
+        Dim users As DLRegistry = TestRegistry(RegistryHive.Users)
+        Dim child As New DLRegistry(RegistryHive.Users) With {.keyPrefix = users.GetKeyName(False), .AppName = "kid"}
+        Assert.True(child.SetValue("x", "1"))
+        Assert.Equal({"kid"}, users.GetListOfChildren())
     End Sub
 
     <Fact>
@@ -101,7 +107,9 @@ Public Class HelperTests
         Dim source As String = Path.Combine(folder, "tool.zip")
         File.WriteAllBytes(source, New Byte(100000) {})
         Directory.CreateDirectory(Path.Combine(folder, "dl"))
-        For Each link As String In {New Uri(source).AbsoluteUri, New Uri(Path.Combine(folder, "absent.zip")).AbsoluteUri}
+        ' The last link's final segment holds a backslash: only its file name is kept.
+        For Each link As String In {New Uri(source).AbsoluteUri, New Uri(Path.Combine(folder, "absent.zip")).AbsoluteUri, New Uri(folder).AbsoluteUri & "\tool.zip"}
+            File.Delete(Path.Combine(folder, "dl", "tool.zip"))
             Dim updater As DLUpdater = UpdaterFor("1.0", link)
             updater.LoadUpgradeXML()
             Dim started As String = Nothing, lastProgress As Integer = -1, result As Boolean? = Nothing

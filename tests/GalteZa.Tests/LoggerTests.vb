@@ -41,6 +41,18 @@ Public Class LoggerTests
         Assert.EndsWith(" [16] second", lines(3))
         Dim recycled As String = Directory.GetFiles(folder, "app_*").Single()
         Assert.Equal(3000, New FileInfo(recycled).Length)
+
+        ' The ".log" in the folder name is dropped from the new name too, so the move fails: the
+        ' error is logged once and the file is kept.
+        Directory.CreateDirectory(folder & "\old.logs")
+        logFile = folder & "\old.logs\app.log"
+        File.WriteAllText(logFile, New String("x"c, 3000) & vbCrLf)
+        logger = New DLLogger(DLLogger.LogDataType_Enum.LogToFile) With {.logFilename = logFile, .logfileMaxSizeK = 2}
+        logger.WriteToLog("first", DLLogger.LogSeverity_Enum.LogSeverity_Warning)
+        lines = File.ReadAllLines(logFile)
+        Assert.Equal(3, lines.Length)
+        Assert.Contains(" [16] ", lines(1))
+        Assert.EndsWith(" [8] first", lines(2))
     End Sub
 
     <Fact>
