@@ -195,6 +195,7 @@ Partial Public Class SqlLib
         ElseIf message.Contains("invalid username/password") Then
             Me._setConnectionStatus(Connection_Status_Enum.Connection_Status_AuthenticationFailed_InvalidUsernamePassword)
         ElseIf message.Contains("TNS:no listener") Then
+            Me._setConnectionStatus(Connection_Status_Enum.Connection_Status_NetworkError)
         Else
             Me._setConnectionStatus(Connection_Status_Enum.Connection_Status_Unknown)
 
@@ -362,10 +363,10 @@ Partial Public Class SqlLib
                                 connectionString = Replace(connectionString, ";Failover Partner={FailoverPartner}", "")
                             End If
 
-                            ' TrustServerCertificate=True accepts the server's certificate
-                            ' without validating its chain.
+                            ' TrustServerCertificate=False has the server's certificate
+                            ' validated, as the .NET builder's encrypted strings do.
                             If .Encrypt = True Then
-                                connectionString = connectionString.Replace("{Encrypt}", "Encrypt=True;TrustServerCertificate=True;")
+                                connectionString = connectionString.Replace("{Encrypt}", "Encrypt=True;TrustServerCertificate=False;")
                             Else
                                 connectionString = connectionString.Replace("{Encrypt}", "")
                             End If
@@ -581,10 +582,10 @@ Partial Public Class SqlLib
             End If
 
             Dim cmd As Object
-            ' Only Server_Type_SQLServer gets a SqlCommand; every other type, LocalDb
-            ' included, gets an OdbcCommand. Because cmd is declared As Object, CommandTimeout
-            ' and ExecuteReader bind at run time.
-            If Me._Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Then
+            ' SQL Server and LocalDb, whose connections are SqlClient ones, get a SqlCommand;
+            ' every other type gets an OdbcCommand. Because cmd is declared As Object,
+            ' CommandTimeout and ExecuteReader bind at run time.
+            If Me._Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Or Me._Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
                 cmd = New SqlCommand(SQLText, cnn)
             Else
                 cmd = New System.Data.Odbc.OdbcCommand(SQLText, cnn)

@@ -436,9 +436,10 @@ Partial Public Class SqlLib
                 ReDim currConnection(UBound(SQLText))
                 ReDim currCmd(UBound(SQLText))
 
-                ' And binds tighter than Or, so the string is rebuilt when none exists, when
-                ' Settings is dirty, or when a non-empty forceDatabaseName differs from
-                ' Settings.Database.
+                ' A non-empty forceDatabaseName becomes Settings.Database, as in OpenDataTable,
+                ' which marks Settings dirty when it changes. And binds tighter than Or, so the
+                ' string is rebuilt when none exists or when Settings is dirty.
+                If forceDatabaseName <> "" Then Settings.Database = forceDatabaseName
                 If _ConnectionString Is Nothing Or forceDatabaseName <> "" And forceDatabaseName <> Settings.Database Or Settings.IsDirty Then
                     _ConnectionString = BuildConnectionString(True, EnumSQLServerConnectionStringProvider.ProviderDotNet)
                 End If
@@ -469,8 +470,7 @@ Partial Public Class SqlLib
                             asyncResults(i) = currCmd(i).BeginExecuteReader
                         End If
                         ' In async mode the entry is marked OK as soon as the command is
-                        ' submitted; a later failure in EndExecuteReader does not change
-                        ' queryResult.
+                        ' submitted; a later failure in EndExecuteReader marks it Failed.
                         arrayResult(i).queryResult = QueryExecutionResultEnum.QueryResultOK
                     Catch ex As Exception
                         ReportError(ex, "OpenDataTableArrayAsync", LogSeverity_Enum.LogSeverity_Warning, False, Nothing)
@@ -486,14 +486,21 @@ Partial Public Class SqlLib
                     While Not sysCompleted
                         sysCompleted = True
                         For i = 0 To UBound(asyncResults)
-                            If Not asyncResults(i).IsCompleted And asyncResults(i).AsyncState IsNot Nothing Then
+                            ' A statement whose begin call failed, or whose table is already
+                            ' loaded, is skipped.
+                            If asyncResults(i) Is Nothing OrElse arrayResult(i).dt IsNot Nothing Then
+                            ElseIf Not asyncResults(i).IsCompleted Then
                                 sysCompleted = False
                             Else
                                 WriteToLog("Done: " & SQLText(i), LogSeverity_Enum.LogSeverity_Verbose, "")
-                                myreader = currCmd(i).EndExecuteReader(asyncResults(i))
-
                                 arrayResult(i).dt = New DataTable
-                                arrayResult(i).dt.Load(myreader)
+                                Try
+                                    myreader = currCmd(i).EndExecuteReader(asyncResults(i))
+                                    arrayResult(i).dt.Load(myreader)
+                                Catch ex As Exception
+                                    ReportError(ex, "OpenDataTableArrayAsync", LogSeverity_Enum.LogSeverity_Warning, False, Nothing)
+                                    arrayResult(i).queryResult = QueryExecutionResultEnum.QueryResultFailed
+                                End Try
                                 myreader = Nothing
                             End If
 

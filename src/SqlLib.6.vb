@@ -133,6 +133,8 @@ Partial Public Class SqlLib
                 Me.WriteToLog(myException.Message.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
                 Return False
             Finally
+                ' Also reached when the command's error is rethrown.
+                If conn IsNot Nothing Then conn.Close()
                 oCmd = Nothing
                 conn = Nothing
             End Try
@@ -264,7 +266,7 @@ Partial Public Class SqlLib
         Select Case stDTType
             Case "Int64", "UInt64"
                 stRet = "BIGINT"
-                If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Oracle Then stRet = "NUMBER(10)"
+                If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Oracle Then stRet = "NUMBER(19)"
             Case "Int32", "UInt32"
                 stRet = "INT"
                 If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Oracle Then stRet = "NUMBER(10)"

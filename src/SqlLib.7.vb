@@ -113,6 +113,9 @@ Partial Public Class SqlLib
                             If strDataType = "nvarchar" Or strDataType = "varchar" Or strDataType = "char" Or strDataType = "nchar" Or strDataType = "varbinary" Then
                                 strSQL = strSQL & " (" & Replace(.Item("ColumnSize").ToString, "2147483647", "MAX") & ")"
                             End If
+                            If strDataType = "decimal" Or strDataType = "numeric" Then
+                                strSQL = strSQL & " (" & .Item("NumericPrecision").ToString & "," & .Item("NumericScale").ToString & ")"
+                            End If
                             If IncludePrimaryKeyStatement Then
                                 If .Item("IsKey") = True Then
                                     If strKeyFields <> "" Then
@@ -295,16 +298,18 @@ Partial Public Class SqlLib
 
         For iCount As Integer = 0 To dr.ItemArray.Length - 1
             'Datatype is string then wrap the value
+            ' Values are string literals, so they take WrapStringsWithChar or a single quote where
+            ' wrapString has no quote of its own for the server type.
             If dr(iCount).GetType Is System.Type.GetType("System.String") Or dr(iCount).GetType Is System.Type.GetType("System.Char") Then
                 strSQL &= wrapString(dr(iCount).ToString() _
-                        , "[", "]")
+                        , If(WrapStringsWithChar, "'"), If(WrapStringsWithChar, "'"))
             ElseIf dr(iCount).GetType Is System.Type.GetType("System.DateTime") Then
                 Dim d As Date = CDate(dr(iCount))
                 strSQL &= wrapString(Format(d, "yyyy/M/d HH:mm:ss") _
-                        , "[", "]")
+                        , If(WrapStringsWithChar, "'"), If(WrapStringsWithChar, "'"))
             ElseIf dr(iCount).GetType Is System.Type.GetType("System.Guid") Then
                 strSQL &= wrapString(dr(iCount).ToString() _
-                        , "[", "]")
+                        , If(WrapStringsWithChar, "'"), If(WrapStringsWithChar, "'"))
             Else
                 ' Other datatype
 
@@ -408,7 +413,8 @@ Partial Public Class SqlLib
 
             ElseIf (Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL _
                    Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL _
-                   Or (Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer And onlyGenerateInsertStatement = True)) Then
+                   Or (Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer And onlyGenerateInsertStatement = True) _
+                   Or (Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb And onlyGenerateInsertStatement = True)) Then
 
                 Dim strFields As String = "(" + getDatatableFields(DT) + ")"
                 Dim strSqlRowValues As String = ""

@@ -203,6 +203,7 @@ Partial Public Class SqlLib
     Private Function OpenDataTableOnAllDatabasesUnion(InSql As String, Optional bUseUNION As Boolean = True, Optional ThrowException As Boolean = False) As DataTable
         Dim sSql As String = ""
         Dim dtResult As DataTable = Nothing
+        Dim currentDatabase As String = Settings.Database
         Try
             If bUseUNION Then
                 For intIndex As Integer = 0 To Cache.DatabasesList(False, True).Rows.Count - 1
@@ -233,6 +234,12 @@ Partial Public Class SqlLib
             ReportError(ex, "", DLLogger.LogSeverity_Enum.LogSeverity_Error, False, Nothing)
             If ThrowException Then
                 Throw
+            End If
+        Finally
+            ' The per-database runs switch Settings.Database, so the connected database is put back.
+            If Settings.Database <> currentDatabase Then
+                Settings.Database = currentDatabase
+                _ConnectionString = BuildConnectionString(True, EnumSQLServerConnectionStringProvider.ProviderDotNet)
             End If
         End Try
         Return dtResult

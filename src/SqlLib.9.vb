@@ -604,11 +604,12 @@ Partial Public Class SqlLib
             End If
 
             If Not (specificDrive Is Nothing) Then
-                ' Both queries must expose a "drive" column. If no row matches, selected(0) throws
-                ' after the rows were cleared, so the caller gets an empty table.
+                ' Both queries must expose a "drive" column. The matching row is copied into an
+                ' empty clone; if no row matches, selected(0) throws and the caller gets the empty
+                ' clone.
                 Dim selected() As DataRow = result.Select("drive='" & specificDrive & "'")
-                result.Rows.Clear()
-                result.Rows.Add(selected(0))
+                result = result.Clone()
+                result.ImportRow(selected(0))
             End If
 
         Catch ex As Exception
@@ -705,9 +706,8 @@ Partial Public Class SqlLib
                                 .Server_Protocol = SQLLibConnectionSettings.Server_Protocol_Enum.adProtocolTCPIP
                             End If
 
-                            ' Any value, including "false", turns MARS on.
                             If key = "multipleactiveresultsets" Then
-                                .Use_Mars = True
+                                .Use_Mars = (value.ToLower = "true")
                             End If
 
                             If ((key = "asynchronous processing") And (value.ToLower = "true")) Then

@@ -413,11 +413,12 @@ Partial Public Class SqlLib
     Private Function GetAllOdbcOledbDrivers_RegistryMethod(Optional defaultRegistryView As Microsoft.Win32.RegistryView = RegistryView.Registry32) As List(Of String)
         Dim result As New List(Of String)
 
-        ' OpenSubKey returns Nothing when ODBCINST.INI is absent in the chosen view.
-        ' GetSubKeyNames then throws instead of returning an empty list.
-        Dim k As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, defaultRegistryView).OpenSubKey("SOFTWARE\ODBC\ODBCINST.INI", False)
-        Dim key As RegistryKey = k
-        result = key.GetSubKeyNames.ToList
+        ' OpenSubKey returns Nothing when ODBCINST.INI is absent in the chosen view, which gives
+        ' an empty list. Both keys are closed when the list has been read.
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, defaultRegistryView), k As RegistryKey = baseKey.OpenSubKey("SOFTWARE\ODBC\ODBCINST.INI", False)
+            Dim key As RegistryKey = k
+            If key IsNot Nothing Then result = key.GetSubKeyNames.ToList
+        End Using
 
         Return result
 

@@ -71,6 +71,9 @@ Public Class CatalogTests
     <InlineData("MySQL", "DATABASE()")>
     Public Sub RunsOnEveryDatabase(serverType As String, currentDatabase As String)
         Dim sql As SqlLib = WithItems(serverType)
+        ' A per-database run without UNION puts the connected database back.
+        sql.getFileStats(Nothing, True)
+        Assert.Equal("galteza", sql.Settings.Database)
         Dim perDb As DataTable = sql.OpenDataTableOnAllDatabases("SELECT COUNT(*) AS n FROM information_schema.tables")
         Assert.Equal(Column0(sql.GetDatabasesList(False)).Count, perDb.Rows.Count)
         Dim databases As List(Of String) = Column0(sql.Cache.DatabasesList(False, True))

@@ -32,7 +32,7 @@ Public Class ConnectionStringTests
     Public Sub SqlServerTemplatesFillOrDropEveryPlaceholder()
         Dim sql As SqlLib = SqlServer("db01", SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_SQL)
         sql.Settings.Encrypt = True
-        Assert.Equal("Provider=SQLNCLI10;Data Source=db01;Initial Catalog=sales;User Id=sa;Password=pw;1;Encrypt=True;TrustServerCertificate=True;Persist Security Info=False;Connection Timeout=10",
+        Assert.Equal("Provider=SQLNCLI10;Data Source=db01;Initial Catalog=sales;User Id=sa;Password=pw;1;Encrypt=True;TrustServerCertificate=False;Persist Security Info=False;Connection Timeout=10",
                      sql.BuildConnectionString(False, SqlLib.EnumSQLServerConnectionStringProvider.ProviderNativeClient10))
         Dim windows As SqlLib = SqlServer("db01", SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_Windows)
         windows.Settings.Use_Mars = True

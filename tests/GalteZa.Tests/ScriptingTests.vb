@@ -29,13 +29,14 @@ Public Class ScriptingTests
     <Fact>
     Public Sub ScriptsCreateTableFromASchemaTableWithItsKey()
         Dim schema As New DataTable()
-        For Each c As String In {"ColumnName", "DataTypeName", "ColumnSize", "IsKey", "IsHidden"}
-            schema.Columns.Add(c, If(c.StartsWith("Is"), GetType(Boolean), If(c = "ColumnSize", GetType(Integer), GetType(String))))
+        For Each c As String In {"ColumnName", "DataTypeName", "ColumnSize", "NumericPrecision", "NumericScale", "IsKey", "IsHidden"}
+            schema.Columns.Add(c, If(c.StartsWith("Is"), GetType(Boolean), If(c = "ColumnName" Or c = "DataTypeName", GetType(String), GetType(Integer))))
         Next
-        schema.Rows.Add("id", "int", 4, True, False)
-        schema.Rows.Add("label", "nvarchar", 2147483647, False, False)
-        schema.Rows.Add("rowguid", "uniqueidentifier", 16, False, True)
-        Assert.Equal("CREATE TABLE [copy] ( [id] int, " & vbCrLf & "[label] nvarchar (MAX), " & vbCrLf & " PRIMARY KEY (id) )",
+        schema.Rows.Add("id", "int", 4, 10, 0, True, False)
+        schema.Rows.Add("label", "nvarchar", 2147483647, 255, 255, False, False)
+        schema.Rows.Add("price", "decimal", 17, 10, 2, False, False)
+        schema.Rows.Add("rowguid", "uniqueidentifier", 16, 255, 255, False, True)
+        Assert.Equal("CREATE TABLE [copy] ( [id] int, " & vbCrLf & "[label] nvarchar (MAX), " & vbCrLf & "[price] decimal (10,2), " & vbCrLf & " PRIMARY KEY (id) )",
                      SqlServer.ShowCreateTableSQLSyntaxFromDataTable(schema, True, "copy", IncludePrimaryKeyStatement:=True))
     End Sub
 
@@ -64,6 +65,7 @@ Public Class ScriptingTests
         Assert.Equal("TEXT", Postgres.ConvertDataTableTypeToSQL("String", 10))
         Assert.Equal("NVARCHAR2 (10)", Oracle.ConvertDataTableTypeToSQL("String", 10))
         Assert.Equal("DOUBLE", MySql.ConvertDataTableTypeToSQL("Double", 0))
+        Assert.Equal("NUMBER(19)", Oracle.ConvertDataTableTypeToSQL("Int64", 0))
         Assert.Equal("BOOLEAN", Postgres.ConvertDataTableTypeToSQL("Boolean", 0))
         Assert.Equal("TIMESTAMP", Postgres.ConvertDataTableTypeToSQL("DateTime", 0))
         Assert.Equal("DATETIME", MySql.ConvertDataTableTypeToSQL("DateTime", 0))
@@ -107,6 +109,7 @@ Public Class ScriptingTests
         dt.Rows.Add(DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
         Assert.Equal("'it''s','2021/3/4 13:05:06',2.5,'00000000-0000-0000-0000-000000000000'", Postgres.getDataRowValues(dt.Rows(0)))
         Assert.Equal("""it's"",""2021/3/4 13:05:06"",2.5,""00000000-0000-0000-0000-000000000000""", MySql.getDataRowValues(dt.Rows(0)))
+        Assert.Equal("'it''s','2021/3/4 13:05:06',2.5,'00000000-0000-0000-0000-000000000000'", OfType(SQLLibConnectionSettings.Server_Type_Enum.Server_Type_NuoDB).getDataRowValues(dt.Rows(0)))
         Assert.Equal("null,null,null,null", Postgres.getDataRowValues(dt.Rows(1)))
         Assert.Equal(",,,", Postgres.getDataRowValues(dt.Rows(1), False))
     End Sub
