@@ -477,6 +477,8 @@ Public Class SQLLibMultiplier
                 (CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.Skip Or CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.RaiseError) Then
                 WriteDebug("Desination already exists: " & CopyObjectParameters.DestinationObjectName, DLLogger.LogSeverity_Enum.LogSeverity_Warning)
                 copier = Nothing
+                reader.Close()
+                destSQLConnection.Close()
                 destSQLConnection = Nothing
                 If CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.RaiseError Then
                     ' This exception is not caught here or in CopyObjectBetweenServers, so it
@@ -558,7 +560,9 @@ Public Class SQLLibMultiplier
                 Return Nothing
             Finally
                 copier.Close()
+                reader.Close()
                 reader = Nothing
+                destSQLConnection.Close()
                 destSQLConnection = Nothing
             End Try
             Return New StructCopyStats With {.CopyOk = True}
@@ -921,7 +925,8 @@ Public Class SQLLibMultiplier
 
     Private Function getSQLServerVersionSync(Optional specificCollectionId As Integer = -1) As DataTable
         Dim ServerVersionDataTable = New DataTable
-        _RequestCancel = False     ' reset cancel request
+        ' The worker threads of the async query pass their index and leave a cancel request set.
+        If specificCollectionId = -1 Then _RequestCancel = False ' reset cancel request
         Dim ColumnVersionEnum = New DataColumn
         ColumnVersionEnum.ColumnName = "VersionEnum"
         ColumnVersionEnum.DataType = Type.GetType("System.String")
