@@ -126,10 +126,9 @@ Public Class SQLLibBatchCommands
                             Else
                                 ' The parent comes later in the dictionary. Recurse to add just
                                 ' that parent, and its own missing ancestors, then hang this key
-                                ' under it.
-                                level = level + 1
+                                ' under it. The level counts this key's depth only.
                                 addSpecificKey = BC.dependsOnDictionaryKey
-                                convertBatchStatementsToHierarchyTree(TheTN, batchStatements, level, addSpecificKey)
+                                convertBatchStatementsToHierarchyTree(TheTN, batchStatements, level + 1, addSpecificKey)
                                 addSpecificKey = ""
                                 FoundNodes = TheTN.Nodes.Find(ParentKey, True)
                                 If FoundNodes.Count > 0 Then
@@ -171,6 +170,7 @@ Public Class SQLLibBatchCommands
                                 FoundNodes = TheTN.Nodes.Find(ParentKey, True)
                                 If FoundNodes.Count > 0 Then
                                     FoundNodes(0).Nodes.Add(BP.Key, BP.Key)
+                                    Exit For
                                 Else
                                     Throw New Exception("Could not find Parent key: " & ParentKey)
                                 End If
