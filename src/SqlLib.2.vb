@@ -108,6 +108,7 @@ Partial Public Class SqlLib
         Catch ex As Exception
             WriteToLog(ex.Message.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
         Finally
+            If OLEDBCon IsNot Nothing Then OLEDBCon.Close()
             OLEDBCon = Nothing
         End Try
         Return retVal
@@ -167,6 +168,7 @@ Partial Public Class SqlLib
             Throw
 
         Finally
+            If OLEDBCon IsNot Nothing Then OLEDBCon.Close()
             OLEDBCon = Nothing
         End Try
 
@@ -290,11 +292,12 @@ Partial Public Class SqlLib
             Loop
 
             sw.Stop()
-            ' A connection that opened but took at least the limit is reported as Nothing. For
-            ' example, with ConnectionTimeout 15 an open taking 15.2 s is discarded, though the
-            ' cache field still references it.
+            ' A connection that opened but took at least the limit is closed and reported as
+            ' Nothing. For example, with ConnectionTimeout 15 an open taking 15.2 s is discarded,
+            ' though the cache field still references it.
             If sw.ElapsedMilliseconds >= connectionTimeout * 1000 Then
                 WriteToLog("OpenConnection aborted due to hard timeout limitation (overriding ado.net)", DLLogger.LogSeverity_Enum.LogSeverity_Warning, "")
+                If retVal IsNot Nothing Then retVal.Close()
                 retVal = Nothing
             End If
         Catch ex As Exception

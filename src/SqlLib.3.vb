@@ -125,7 +125,7 @@ Partial Public Class SqlLib
             Case 5.2
                 vOut = "Windows Server 2003/R2 (" & v.ToString & ")"
             Case 6.0
-                vOut = "Windows Server 2003/R2 (" & v.ToString & ")"
+                vOut = "Windows Vista/Server 2008 (" & v.ToString & ")"
             Case 6.1
                 vOut = "Windows 7/Server 2008 R2 (" & v.ToString & ")"
             Case 6.2
@@ -232,7 +232,8 @@ Partial Public Class SqlLib
             If objectTypesBitwise = 1073741824 Then
                 sOut = Replace(sOut, "so.name like '{search_string}'", "0=1")
             End If
-            If objectTypesBitwise And -1 Then
+            ' Definitions are searched when the mask asks for code.
+            If objectTypesBitwise And EnumDatabaseObjectInternalType.CODE_SCRIPT Then
                 sOut = Replace(sOut, "1=0", "sm.definition LIKE '{search_string}'")
             End If
         End If

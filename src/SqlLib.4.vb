@@ -67,16 +67,16 @@ Partial Public Class SqlLib
                                 cnODBCTemp.Open()
                             Catch ex As System.Data.Odbc.OdbcException
                                 ' Only PostgreSQL gets a second attempt. If that open also
-                                ' fails, the exception leaves this handler and is classified
-                                ' by its message in the outer handlers; for example, a
-                                ' pg_hba.conf rejection becomes MachineNotTrusted.
+                                ' fails, or another engine's open fails, the exception leaves
+                                ' this handler and is classified by its message in the outer
+                                ' handlers; for example, a pg_hba.conf rejection becomes
+                                ' MachineNotTrusted.
                                 If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL Then
                                     Me.ConnectionString = Me.buildConnectionStringForPostgreSQL(True, False)
                                     cnODBCTemp = New System.Data.Odbc.OdbcConnection(ConnectionString)
                                     cnODBCTemp.Open()
                                 Else
-                                    ReportError(ex, "", DLLogger.LogSeverity_Enum.LogSeverity_Error, False, Nothing)
-                                    _CurrentConnectionStatus = Connection_Status_Enum.Connection_Status_Unknown
+                                    Throw
                                 End If
                             End Try
 
@@ -242,7 +242,8 @@ Partial Public Class SqlLib
             ' treated as a timeout.
             tmp.Join(1000)
             Application.DoEvents()
-            If tmp.ThreadState = Threading.ThreadState.Running Then
+            ' A worker still alive, running or blocked in a wait, has timed out.
+            If tmp.IsAlive Then
                 ' A background thread does not keep the process alive at exit, so a connection
                 ' attempt that never returns cannot block shutdown.
                 tmp.IsBackground = True

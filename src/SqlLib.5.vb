@@ -573,6 +573,7 @@ Partial Public Class SqlLib
             Catch ex As Exception
                 ReportError(ex, SQLText, LogSeverity_Enum.LogSeverity_Error, False, Nothing)
             Finally
+                If mycon IsNot Nothing Then mycon.Close()
                 mycon = Nothing
             End Try
 
@@ -615,6 +616,7 @@ Partial Public Class SqlLib
                 ' looks the same as an empty result.
                 WriteToLog(ex.Message.ToString, LogSeverity_Enum.LogSeverity_Error, "")
             Finally
+                If mycon IsNot Nothing Then mycon.Close()
                 mycon = Nothing
             End Try
         End If
@@ -652,6 +654,7 @@ Partial Public Class SqlLib
                 WriteToLog(ex.Message.ToString, LogSeverity_Enum.LogSeverity_Error, "")
                 ExecuteCommandWithParametersReturnScalar = False
             Finally
+                If mycon IsNot Nothing Then mycon.Close()
                 mycon = Nothing
             End Try
         End If

@@ -149,6 +149,8 @@ Partial Public Class SqlLib
             DT = Nothing
         Catch ex As Exception
             ReportError(ex, "", DLLogger.LogSeverity_Enum.LogSeverity_Error, False, Nothing)
+            ' A statement left half built is not returned.
+            strSQL = ""
         End Try
 
         Return strSQL
@@ -408,6 +410,9 @@ Partial Public Class SqlLib
                 Catch ex As OperationAbortedException
                     ' OnSqlRowsCopied aborts the copy when a cancel is requested.
                     Return _BulkCopyRowsCopied
+                Finally
+                    ' Also closes the connection the bulk copy opened from the connection string.
+                    oDestination.Close()
                 End Try
                 oDestination = Nothing
 

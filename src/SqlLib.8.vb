@@ -145,7 +145,8 @@ Partial Public Class SqlLib
                             bUseUNION = False
                             Continue Do
                         End If 'check the error returned is same as the one required to trigger a new call
-                        Exit Do
+                        ' Any other error is reported below, without the OK event.
+                        Throw
                     End Try 'try opendatatable
                 End If ' run with UNION
             Loop
