@@ -298,20 +298,21 @@ Partial Public Class SqlLib
     Public Function getDataRowValues(ByVal dr As DataRow, Optional emptyNumberAsNull As Boolean = True, Optional WrapStringsWithChar As String = Nothing) As String
         Dim strSQL As String = ""
 
+        ' Values are string literals, so they take WrapStringsWithChar or a single quote where
+        ' wrapString has no quote of its own for the server type.
+        Dim quote As String = If(WrapStringsWithChar, "'")
         For iCount As Integer = 0 To dr.ItemArray.Length - 1
             'Datatype is string then wrap the value
-            ' Values are string literals, so they take WrapStringsWithChar or a single quote where
-            ' wrapString has no quote of its own for the server type.
             If dr(iCount).GetType Is System.Type.GetType("System.String") Or dr(iCount).GetType Is System.Type.GetType("System.Char") Then
                 strSQL &= wrapString(dr(iCount).ToString() _
-                        , If(WrapStringsWithChar, "'"), If(WrapStringsWithChar, "'"))
+                        , quote, quote)
             ElseIf dr(iCount).GetType Is System.Type.GetType("System.DateTime") Then
                 Dim d As Date = CDate(dr(iCount))
                 strSQL &= wrapString(Format(d, "yyyy/M/d HH:mm:ss") _
-                        , If(WrapStringsWithChar, "'"), If(WrapStringsWithChar, "'"))
+                        , quote, quote)
             ElseIf dr(iCount).GetType Is System.Type.GetType("System.Guid") Then
                 strSQL &= wrapString(dr(iCount).ToString() _
-                        , If(WrapStringsWithChar, "'"), If(WrapStringsWithChar, "'"))
+                        , quote, quote)
             Else
                 ' Other datatype
 
