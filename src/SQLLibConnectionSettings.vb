@@ -1,11 +1,9 @@
 #Region "Imports"
 
 Imports System.Runtime.CompilerServices
-Imports DLPipeClientServer
 
 Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
-Imports DLPipeClientServer.DLPipeBase
 
 #End Region
 
@@ -26,16 +24,16 @@ Public Class SQLLibConnectionSettings
     ''' change the server type of settings already saved.
     ''' </summary>
     Public Enum Server_Type_Enum
-        Server_Type_SQLServer = CInt(1)
-        Server_Type_MySQL = CInt(2)
-        Server_Type_PostgreSQL = CInt(3)
-        Server_Type_MSAccess = CInt(9)
-        Server_Type_SQLServer_OLAP = CInt(11)
-        Server_Type_Oracle = CInt(4)
-        Server_Type_SQLServerLocalDb = CInt(6)
-        Server_Type_MongoDB = CInt(22)
-        Server_Type_NuoDB = CInt(33)
-        Server_Type_Firebird = CInt(5)
+        Server_Type_SQLServer = 1
+        Server_Type_MySQL = 2
+        Server_Type_PostgreSQL = 3
+        Server_Type_MSAccess = 9
+        Server_Type_SQLServer_OLAP = 11
+        Server_Type_Oracle = 4
+        Server_Type_SQLServerLocalDb = 6
+        Server_Type_MongoDB = 22
+        Server_Type_NuoDB = 33
+        Server_Type_Firebird = 5
     End Enum
 
     ''' <summary>
@@ -57,10 +55,10 @@ Public Class SQLLibConnectionSettings
     ''' undefined value.
     ''' </summary>
     Public Enum Authentication_Type_Enum
-        Authentication_Type_Windows = CInt(1)
-        Authentication_Type_SQL = CInt(2)
-        Authentication_Type_ActiveDirectoryIntegrated = CInt(3)
-        Authentication_Type_ActiveDirectoryWithPassword = CInt(4)
+        Authentication_Type_Windows = 1
+        Authentication_Type_SQL = 2
+        Authentication_Type_ActiveDirectoryIntegrated = 3
+        Authentication_Type_ActiveDirectoryWithPassword = 4
     End Enum
 #End Region
     Private _IsDirty As Boolean
@@ -90,9 +88,7 @@ Public Class SQLLibConnectionSettings
 
     Public Property Server_Address As String
         Get
-            Dim returnValue As String
-            returnValue = _Server_Address
-            Return returnValue
+            Return _Server_Address
         End Get
         Set(value As String)
             _Server_Address = value
@@ -106,9 +102,7 @@ Public Class SQLLibConnectionSettings
             IsDirty = True
         End Set
         Get
-            Dim returnValue As Server_Type_Enum
-            returnValue = _Server_Type
-            Return returnValue
+            Return _Server_Type
         End Get
     End Property
 
@@ -130,9 +124,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As Authentication_Type_Enum
-            returnValue = _Authentication_Type
-            Return returnValue
+            Return _Authentication_Type
         End Get
     End Property
 
@@ -147,9 +139,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As String
-            returnValue = _Username
-            Return returnValue
+            Return _Username
         End Get
     End Property
 
@@ -161,9 +151,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As String
-            returnValue = _Password
-            Return returnValue
+            Return _Password
         End Get
     End Property
 
@@ -175,9 +163,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As String
-            returnValue = _FailoverPartner
-            Return returnValue
+            Return _FailoverPartner
         End Get
     End Property
 
@@ -189,9 +175,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As Server_Protocol_Enum
-            returnValue = _Server_Protocol
-            Return returnValue
+            Return _Server_Protocol
         End Get
     End Property
 
@@ -203,9 +187,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As Boolean
-            returnValue = _Use_Mars
-            Return returnValue
+            Return _Use_Mars
         End Get
     End Property
 
@@ -221,9 +203,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As Integer
-            returnValue = _ConnectionTimeout
-            Return returnValue
+            Return _ConnectionTimeout
         End Get
     End Property
 
@@ -236,9 +216,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As Integer
-            returnValue = _QueryTimeout
-            Return returnValue
+            Return _QueryTimeout
         End Get
     End Property
 
@@ -275,9 +253,7 @@ Public Class SQLLibConnectionSettings
             End If
         End Set
         Get
-            Dim returnValue As String
-            returnValue = _Database
-            Return returnValue
+            Return _Database
         End Get
     End Property
 
@@ -292,9 +268,7 @@ Public Class SQLLibConnectionSettings
             _Use_Mars = value
         End Set
         Get
-            Dim returnValue As Boolean
-            returnValue = _AsyncConnection
-            Return returnValue
+            Return _AsyncConnection
         End Get
     End Property
 
