@@ -7,9 +7,6 @@ Imports Newtonsoft.Json
 Imports System.Threading
 
 Partial Public Class SqlLib
-    Implements ICloneable
-#Region "Private Fields"
-#End Region
 
 #Region "PrivateMethods"
     ''' <summary>
@@ -44,11 +41,9 @@ Partial Public Class SqlLib
     ''' MySQL reads Config("sql_GetVersion_MySQL"). LocalDb shares the SQL Server key, and unlisted
     ''' types use the prefix alone.
     ''' </summary>
-    Private Function GetSQLStatementByType(ByRef stPrefix As String) As String
+    Private Function GetSQLStatementByType(stPrefix As String) As String
         Dim sql As String = ""
         If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
-            sql = stPrefix & "_SQLServer"
-        ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
             sql = stPrefix & "_SQLServer"
         ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then
             sql = stPrefix & "_MySQL"
@@ -106,7 +101,7 @@ Partial Public Class SqlLib
             OLEDBCon.Close()
 
         Catch ex As Exception
-            WriteToLog(ex.Message.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
+            WriteToLog(ex.Message, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
         Finally
             If OLEDBCon IsNot Nothing Then OLEDBCon.Close()
             OLEDBCon = Nothing
@@ -119,13 +114,13 @@ Partial Public Class SqlLib
     ''' </summary>
     Private Function ExecuteCommand_GetSingleResult_odbc(SQLText As String) As Object
         Dim retVal As Object = Nothing
-        Dim sqlCon As OdbcConnection = Nothing
+        Dim odbcCon As OdbcConnection = Nothing
         Try
-            sqlCon = New OdbcConnection(ConnectionString)
-            sqlCon.Open()
+            odbcCon = New OdbcConnection(ConnectionString)
+            odbcCon.Open()
 
             Dim SQLCmd As OdbcCommand
-            SQLCmd = New OdbcCommand(SQLText, sqlCon)
+            SQLCmd = New OdbcCommand(SQLText, odbcCon)
             SQLCmd.CommandTimeout = Settings.QueryTimeout
             Dim DR As OdbcDataReader = SQLCmd.ExecuteReader()
             Do While DR.Read()
@@ -133,13 +128,13 @@ Partial Public Class SqlLib
             Loop
             If (retVal Is Nothing) Then retVal = DR.RecordsAffected  'let's return number of records affected instead of null                
             DR.Close()
-            sqlCon.Close()
+            odbcCon.Close()
 
         Catch ex As Exception
-            WriteToLog(ex.Message.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
+            WriteToLog(ex.Message, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
         Finally
-            If sqlCon IsNot Nothing Then sqlCon.Close()
-            sqlCon = Nothing
+            If odbcCon IsNot Nothing Then odbcCon.Close()
+            odbcCon = Nothing
         End Try
         Return retVal
     End Function
@@ -163,7 +158,7 @@ Partial Public Class SqlLib
             OLEDBCon.Close()
             RetVal = True
         Catch ex As Exception
-            WriteToLog(ex.Message.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
+            WriteToLog(ex.Message, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
             RetVal = False
             Throw
 
@@ -179,25 +174,25 @@ Partial Public Class SqlLib
     ''' </summary>
     Private Function ExecuteCommand_odbc(SQLText As String) As Boolean
         Dim RetVal As Boolean = False
-        Dim sqlCon As OdbcConnection = Nothing
+        Dim odbcCon As OdbcConnection = Nothing
         Try
-            sqlCon = New OdbcConnection(ConnectionString)
-            sqlCon.Open()
+            odbcCon = New OdbcConnection(ConnectionString)
+            odbcCon.Open()
 
             Dim SQLCmd As OdbcCommand
-            SQLCmd = New OdbcCommand(SQLText, sqlCon)
+            SQLCmd = New OdbcCommand(SQLText, odbcCon)
             SQLCmd.CommandTimeout = Settings.QueryTimeout
             SQLCmd.ExecuteReader()
 
-            sqlCon.Close()
+            odbcCon.Close()
             RetVal = True
         Catch ex As Exception
-            WriteToLog(ex.Message.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
+            WriteToLog(ex.Message, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
             RetVal = False
 
         Finally
-            If sqlCon IsNot Nothing Then sqlCon.Close()
-            sqlCon = Nothing
+            If odbcCon IsNot Nothing Then odbcCon.Close()
+            odbcCon = Nothing
         End Try
 
         Return RetVal
@@ -395,15 +390,15 @@ Partial Public Class SqlLib
             If _SQLServerVersion = SQLServerVersion_Enum.Version_SQL_Server_NotChecked Then
                 If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
                     'get version info
-                    Dim getVersionName As String
+                    Dim versionSql As String
                     Try
                         ' If reading the statement from config throws, the config is reloaded and
                         ' read once more. A second failure goes to the outer Catch.
-                        getVersionName = Config.sql_GetVersion_SQLServer.ToString
+                        versionSql = Config.sql_GetVersion_SQLServer
                     Catch ex As Exception
                         ReportError(ex, "GetSQLServerVersion", DLLogger.LogSeverity_Enum.LogSeverity_Warning, False, Nothing)
                         Config.Reload()
-                        getVersionName = Config.sql_GetVersion_SQLServer.ToString
+                        versionSql = Config.sql_GetVersion_SQLServer
                     End Try
 
                     Dim newQueryTimeout As Integer = Settings.QueryTimeout
@@ -415,9 +410,9 @@ Partial Public Class SqlLib
 
                     End If
 
-                    Dim dt As DataTable = OpenDataTableAsync(getVersionName, "", newQueryTimeout, False)
-                    Dim convstr As String = ""
-                    Dim tmppos As Integer = 0
+                    Dim dt As DataTable = OpenDataTableAsync(versionSql, "", newQueryTimeout, False)
+                    Dim versionText As String = ""
+                    Dim dotPosition As Integer = 0
 
                     If dt Is Nothing Then
                         WriteToLog("Could not get version back from server " & Settings.Server_Address, DLLogger.LogSeverity_Enum.LogSeverity_Warning, "")
@@ -432,16 +427,16 @@ Partial Public Class SqlLib
                     _SQLServerVersionString = ""
                     _SQLServerRawVersion = rowVersionInfo.Item("SQLVersion")
 
-                    convstr = rowVersionInfo.Item("SQLVersion")
+                    versionText = rowVersionInfo.Item("SQLVersion")
                     ' The major version is the text before the first dot. For example,
                     ' "10.50.1600.1" gives "10". A raw value with no dot makes Left receive a
                     ' length of -1, which throws and lands in the outer Catch.
-                    tmppos = InStr(convstr, ".")
-                    convstr = Left(convstr, tmppos - 1)
+                    dotPosition = InStr(versionText, ".")
+                    versionText = Left(versionText, dotPosition - 1)
                     ' SQL Server 2008 R2 reports major 10 like 2008, so the raw text is tested for
                     ' a "10.5" prefix to tell them apart. "10.0.1600.22" stays "10".
-                    If convstr = "10" AndAlso _SQLServerRawVersion.StartsWith("10.5", StringComparison.Ordinal) Then convstr = "10.5"
-                    Select Case convstr
+                    If versionText = "10" AndAlso _SQLServerRawVersion.StartsWith("10.5", StringComparison.Ordinal) Then versionText = "10.5"
+                    Select Case versionText
                         Case "6"
                             _SQLServerVersion = SQLServerVersion_Enum.Version_SQL_Server_6_5
                         Case "7"
@@ -489,35 +484,35 @@ Partial Public Class SqlLib
                     End Select
 
                     'figure out the architecture
-                    Dim tmpEdition As String = rowVersionInfo("SQLEdition")
+                    Dim editionText As String = rowVersionInfo("SQLEdition")
                     ' Architecture is inferred from the edition text. Anything without "64-bit"
                     ' counts as 32-bit.
-                    If tmpEdition.Contains("64-bit") Then
+                    If editionText.Contains("64-bit") Then
                         _SQLServerArchitecture = SQLServerArchitecture_Enum.Architecture_64Bit
                     Else
                         _SQLServerArchitecture = SQLServerArchitecture_Enum.Architecture_32Bit
                     End If
 
                     'figure out edition
-                    If tmpEdition.Contains("Standard") Then
+                    If editionText.Contains("Standard") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Standard
-                    ElseIf tmpEdition.Contains("Enterprise") Then
+                    ElseIf editionText.Contains("Enterprise") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Enterprise
-                    ElseIf tmpEdition.Contains("Beta") Then
+                    ElseIf editionText.Contains("Beta") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Beta
-                    ElseIf tmpEdition.Contains("MSDE") Then
+                    ElseIf editionText.Contains("MSDE") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_MSDE
-                    ElseIf tmpEdition.Contains("Personal") Then
+                    ElseIf editionText.Contains("Personal") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Personal
-                    ElseIf tmpEdition.Contains("Workgroup") Then
+                    ElseIf editionText.Contains("Workgroup") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_WorkGroup
-                    ElseIf tmpEdition.Contains("Express") Then
+                    ElseIf editionText.Contains("Express") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Express
-                    ElseIf tmpEdition.Contains("Web") Then
+                    ElseIf editionText.Contains("Web") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Web
-                    ElseIf tmpEdition.Contains("Developer") Then
+                    ElseIf editionText.Contains("Developer") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Developer
-                    ElseIf tmpEdition.Contains("Azure") Then
+                    ElseIf editionText.Contains("Azure") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Azure
                     Else
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Unknown
@@ -527,15 +522,15 @@ Partial Public Class SqlLib
 
                 ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then
                     'mysql version info
-                    Dim getVersionName As String = Config.sql_GetVersion_MySQL
-                    Dim dt As DataTable = OpenDataTable(getVersionName, "", -1, False, Nothing, False)
-                    Dim convstr As String = ""
+                    Dim versionSql As String = Config.sql_GetVersion_MySQL
+                    Dim dt As DataTable = OpenDataTable(versionSql, "", -1, False, Nothing, False)
+                    Dim versionText As String = ""
 
                     ' Only leading characters are compared. "5.0.13-community-nt-max" gives MySQL
                     ' 5 and "5.1" gives 5.1, while "5.5", "8.0" or "10.1" fall to Unknown. Edition
                     ' matches only lower-case "community" or "enterprise"; otherwise the previous
                     ' edition value stays.
-                    convstr = dt.Rows(0)("@@VERSION")
+                    versionText = dt.Rows(0)("@@VERSION")
                     'sample mysql versions
                     '3.23.faq
                     '4.0.6-nt-max-log
@@ -544,52 +539,52 @@ Partial Public Class SqlLib
                     '6.0
                     '7.0?
 
-                    If Microsoft.VisualBasic.Left(convstr, 1) = "3" Then
+                    If Microsoft.VisualBasic.Left(versionText, 1) = "3" Then
                         _SQLServerVersion = SQLServerVersion_Enum.Version_MYSQL_3
-                    ElseIf Microsoft.VisualBasic.Left(convstr, 1) = "4" Then
+                    ElseIf Microsoft.VisualBasic.Left(versionText, 1) = "4" Then
                         _SQLServerVersion = SQLServerVersion_Enum.Version_MYSQL_4
-                    ElseIf Microsoft.VisualBasic.Left(convstr, 3) = "5.0" Then
+                    ElseIf Microsoft.VisualBasic.Left(versionText, 3) = "5.0" Then
                         _SQLServerVersion = SQLServerVersion_Enum.Version_MYSQL_5
-                    ElseIf Microsoft.VisualBasic.Left(convstr, 3) = "5.1" Then
+                    ElseIf Microsoft.VisualBasic.Left(versionText, 3) = "5.1" Then
                         _SQLServerVersion = SQLServerVersion_Enum.Version_MYSQL_5_1
-                    ElseIf Microsoft.VisualBasic.Left(convstr, 1) = "6" Then
+                    ElseIf Microsoft.VisualBasic.Left(versionText, 1) = "6" Then
                         _SQLServerVersion = SQLServerVersion_Enum.Version_MYSQL_6
-                    ElseIf Microsoft.VisualBasic.Left(convstr, 1) = "7" Then
+                    ElseIf Microsoft.VisualBasic.Left(versionText, 1) = "7" Then
                         _SQLServerVersion = SQLServerVersion_Enum.Version_MYSQL_7
                     Else
                         _SQLServerVersion = SQLServerVersion_Enum.Version_MYSQL_Unknown
                     End If
 
                     'figure out edition
-                    If convstr.Contains("community") Then
+                    If versionText.Contains("community") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Community
-                    ElseIf convstr.Contains("enterprise") Then
+                    ElseIf versionText.Contains("enterprise") Then
                         _SQLServerEdition = SQLServerEdition_Enum.Edition_Enterprise
                     End If
 
-                    _SQLServerVersionString = convstr
+                    _SQLServerVersionString = versionText
 
 
                 ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Firebird Then
                     ' postgresql version info; OpenDataTable has no Firebird branch, so Firebird
                     ' gets no table and ends as Version_Firebird_Unknown below.
-                    Dim getVersionName As String = Config.sql_GetVersion_PostgreSQL
-                    Dim dt As DataTable = OpenDataTable(getVersionName, "", -1, False, Nothing, False)
-                    Dim convstr As String = ""
+                    Dim versionSql As String = Config.sql_GetVersion_PostgreSQL
+                    Dim dt As DataTable = OpenDataTable(versionSql, "", -1, False, Nothing, False)
+                    Dim versionText As String = ""
                     If dt Is Nothing = False Then
                         ' Versions are matched by "PostgreSQL N" substrings for 7 to 10 only, so
                         ' 11 and later give Unknown.
-                        convstr = dt.Rows(0)("version")
+                        versionText = dt.Rows(0)("version")
                         'sample postgresql versions
                         '7.3.1on i686-pc-linux-gnu, compiled by GCC 2.96 20000731(RedHat Linux 7.1-7)
 
-                        If convstr.Contains("PostgreSQL 10") Then
+                        If versionText.Contains("PostgreSQL 10") Then
                             _SQLServerVersion = SQLServerVersion_Enum.Version_PostgreSQL_10
-                        ElseIf convstr.Contains("PostgreSQL 9") Then
+                        ElseIf versionText.Contains("PostgreSQL 9") Then
                             _SQLServerVersion = SQLServerVersion_Enum.Version_PostgreSQL_9
-                        ElseIf convstr.Contains("PostgreSQL 8") Then
+                        ElseIf versionText.Contains("PostgreSQL 8") Then
                             _SQLServerVersion = SQLServerVersion_Enum.Version_PostgreSQL_8
-                        ElseIf convstr.Contains("PostgreSQL 7") Then
+                        ElseIf versionText.Contains("PostgreSQL 7") Then
                             _SQLServerVersion = SQLServerVersion_Enum.Version_PostgreSQL_7
                         Else
                             _SQLServerVersion = SQLServerVersion_Enum.Version_PostgreSQL_Unknown
@@ -607,34 +602,34 @@ Partial Public Class SqlLib
 
                     'no edition on postgresql
                 ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_Oracle Then
-                    Dim getVersionname As String = Config.sql_GetVersion_Oracle
-                    Dim dt As DataTable = OpenDataTable(getVersionname, "", -1, False, Nothing, False)
-                    Dim convstr As String = ""
+                    Dim versionSql As String = Config.sql_GetVersion_Oracle
+                    Dim dt As DataTable = OpenDataTable(versionSql, "", -1, False, Nothing, False)
+                    Dim versionText As String = ""
                     If dt Is Nothing = False Then
                         ' Only a value containing "Release" is parsed. For example, "Release
                         ' 11.1.0.6.0 - Production" contains " 11." and gives 11g. The leading
                         ' space keeps " 8." from matching inside numbers such as "18.".
-                        convstr = dt.Rows(0)(0)
+                        versionText = dt.Rows(0)(0)
                         'sample oracle versions (no functional sql via pgm)
                         'Oracle Database 11g Enterprise Edition Release 11.1.0.6.0 - Production 
                         'PL/SQL Release 11.1.0.6.0 - Production 
                         'CORE    11.1.0.6.0      Production 
                         'TNS for IBM/AIX RISC System/6000: Version 11.1.0.6.0 - Production 
                         'NLSRTL Version 11.1.0.6.0 - Production 
-                        If convstr.Contains("Release") Then
+                        If versionText.Contains("Release") Then
                             'it's got the version info
-                            If convstr.Contains(" 8.") Then
+                            If versionText.Contains(" 8.") Then
                                 _SQLServerVersion = SQLServerVersion_Enum.Version_Oracle_8g
-                            ElseIf convstr.Contains(" 9.") Then
+                            ElseIf versionText.Contains(" 9.") Then
                                 _SQLServerVersion = SQLServerVersion_Enum.Version_Oracle_9g
-                            ElseIf convstr.Contains(" 10.") Then
+                            ElseIf versionText.Contains(" 10.") Then
                                 _SQLServerVersion = SQLServerVersion_Enum.Version_Oracle_10g
-                            ElseIf convstr.Contains(" 11.") Then
+                            ElseIf versionText.Contains(" 11.") Then
                                 _SQLServerVersion = SQLServerVersion_Enum.Version_Oracle_11g
                             Else
                                 _SQLServerVersion = SQLServerVersion_Enum.Version_Oracle_Unknown
                             End If
-                            _SQLServerVersionString = convstr
+                            _SQLServerVersionString = versionText
                         End If
                     End If
 

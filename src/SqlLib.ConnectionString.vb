@@ -6,10 +6,9 @@ Imports System.Xml.XPath
 Imports Microsoft.Win32
 
 Partial Public Class SqlLib
-    Implements ICloneable
 
     ''' <summary>
-    ''' Opens a temprorary connection in order to validate the connection status
+    ''' Opens a temporary connection in order to validate the connection status
     ''' </summary>
     Public Function ValidateConnectionStatus() As Connection_Status_Enum
         ' function name
@@ -31,8 +30,6 @@ Partial Public Class SqlLib
             If _ConnectionString <> "" Then
 
                 If (Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb) Then
-                    cnTemp = New SqlClient.SqlConnection(ConnectionString)
-                ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
                     cnTemp = New SqlClient.SqlConnection(ConnectionString)
                 ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer_OLAP Then
                     cnOLEDBTemp = New OleDb.OleDbConnection(ConnectionString)
@@ -114,7 +111,7 @@ Partial Public Class SqlLib
                         End With
                     End If
                 Catch ex As SqlClient.SqlException
-                    _LastConnectionStatusString = ex.Message.ToString
+                    _LastConnectionStatusString = ex.Message
                     _CurrentConnectionStatus = parseConnectionStatusErrorMessage(_LastConnectionStatusString)
                     _setConnectionStatus(_CurrentConnectionStatus)
                     _LastException = ex
@@ -129,7 +126,7 @@ Partial Public Class SqlLib
                     ' cases.
                     Return _CurrentConnectionStatus
                 Catch ex As Exception
-                    _LastConnectionStatusString = ex.Message.ToString
+                    _LastConnectionStatusString = ex.Message
                     _CurrentConnectionStatus = parseConnectionStatusErrorMessage(_LastConnectionStatusString)
                     _setConnectionStatus(_CurrentConnectionStatus)
                     _LastException = ex
@@ -141,19 +138,19 @@ Partial Public Class SqlLib
                     swMonitoring.Stop()
                     WriteToLog("OpenConnection duration: " & swMonitoring.Elapsed.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Verbose, "")
                     If Not cnTemp Is Nothing Then
-                        ' State 0 is ConnectionState.Closed. Any other state is closed here,
-                        ' so a connection left open by an exception above is released.
-                        If Not cnTemp.State = 0 Then
+                        ' Any state but Closed is closed here, so a connection left open by
+                        ' an exception above is released.
+                        If cnTemp.State <> ConnectionState.Closed Then
                             cnTemp.Close()
                         End If
                     End If
                     If Not cnOLEDBTemp Is Nothing Then
-                        If Not cnOLEDBTemp.State = 0 Then
+                        If cnOLEDBTemp.State <> ConnectionState.Closed Then
                             cnOLEDBTemp.Close()
                         End If
                     End If
                     If Not cnODBCTemp Is Nothing Then
-                        If Not cnODBCTemp.State = 0 Then
+                        If cnODBCTemp.State <> ConnectionState.Closed Then
                             cnODBCTemp.Close()
                         End If
                     End If
@@ -219,8 +216,8 @@ Partial Public Class SqlLib
 
             ' The thread discards the function's return value; the outcome is read from
             ' _CurrentConnectionStatus when this method returns.
-            Dim tmp = New Threading.Thread(AddressOf Me.ValidateConnectionStatus)
-            tmp.Start()
+            Dim validationThread = New Threading.Thread(AddressOf Me.ValidateConnectionStatus)
+            validationThread.Start()
             ' Gives the new thread time to leave the Unstarted state; the loop below waits
             ' only while the thread is Running or WaitSleepJoin, so a thread that has not
             ' started yet would end the wait at once.
@@ -230,8 +227,8 @@ Partial Public Class SqlLib
             ' Settings.ConnectionTimeout is in seconds; 15 gives a 15000 ms polling limit.
             ' With 0 the loop is skipped and only the one-second Join below waits.
             Dim ConnectionTimeoutMs As Integer = Settings.ConnectionTimeout * 1000
-            WriteDebug("ValidateConnectionStatusAsync thread state:" & CInt(tmp.ThreadState), DLLogger.LogSeverity_Enum.LogSeverity_Verbose, "")
-            Do While (tmp.ThreadState = Threading.ThreadState.Running Or tmp.ThreadState = Threading.ThreadState.WaitSleepJoin) And sw.ElapsedMilliseconds < ConnectionTimeoutMs
+            WriteDebug("ValidateConnectionStatusAsync thread state:" & CInt(validationThread.ThreadState), DLLogger.LogSeverity_Enum.LogSeverity_Verbose, "")
+            Do While (validationThread.ThreadState = Threading.ThreadState.Running Or validationThread.ThreadState = Threading.ThreadState.WaitSleepJoin) And sw.ElapsedMilliseconds < ConnectionTimeoutMs
                 ' The caller's thread stays in this loop, but pumping messages every 50 ms
                 ' keeps the form repainting; other UI events can run here too, so their
                 ' handlers must tolerate being entered during validation.
@@ -240,17 +237,17 @@ Partial Public Class SqlLib
             Loop
             ' Waits at most one more second beyond the polling limit before the attempt is
             ' treated as a timeout.
-            tmp.Join(1000)
+            validationThread.Join(1000)
             Application.DoEvents()
             ' A worker still alive, running or blocked in a wait, has timed out.
-            If tmp.IsAlive Then
+            If validationThread.IsAlive Then
                 ' A background thread does not keep the process alive at exit, so a connection
                 ' attempt that never returns cannot block shutdown.
-                tmp.IsBackground = True
-                tmp.Priority = Threading.ThreadPriority.Lowest
+                validationThread.IsBackground = True
+                validationThread.Priority = Threading.ThreadPriority.Lowest
                 _setConnectionStatus(Connection_Status_Enum.Connection_Status_Timeout)
             End If
-            tmp = Nothing
+            validationThread = Nothing
         Catch ex As Exception
             ReportError(ex, "ValidateConnectionStatusAsync", DLLogger.LogSeverity_Enum.LogSeverity_Error, False, Nothing)
             _setConnectionStatus(Connection_Status_Enum.Connection_Status_Unknown)
@@ -277,7 +274,6 @@ Partial Public Class SqlLib
             ElseIf (.Server_Address = "" And .Server_Type <> SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MSAccess And .Server_Type <> SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb) Then
                 'if server address is empty and its not access database
                 Return ""
-            ElseIf (.Database = "") Then
             End If
 
             WriteDebug("Building Connection String", DLLogger.LogSeverity_Enum.LogSeverity_Verbose, methodName)
@@ -328,7 +324,7 @@ Partial Public Class SqlLib
                             If .Authentication_Type = SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_SQL Then
                                 'this can not be Nothing; in order to connect to sql server server
                                 If .Username = "" Then Return ""
-                                connectionString = Config.SQLConnString_OLEDB_2008_SQLAuthentication.ToString
+                                connectionString = Config.SQLConnString_OLEDB_2008_SQLAuthentication
                                 connectionString = Replace(connectionString, "{Username}", .Username)
                                 connectionString = Replace(connectionString, "{Password}", .Password)
                             Else
@@ -372,11 +368,7 @@ Partial Public Class SqlLib
                                 connectionString = connectionString.Replace("{Encrypt}", "")
                             End If
 
-                            If .Server_Protocol = SQLLibConnectionSettings.Server_Protocol_Enum.adProtocolSharedMemory Then
-                                connectionString = Replace(connectionString, ";{Protocol}", "")
-                            Else
-                                connectionString = Replace(connectionString, ";{Protocol}", "")
-                            End If
+                            connectionString = Replace(connectionString, ";{Protocol}", "")
 
                             If .Use_Mars = True Then
                                 connectionString = Replace(connectionString, "{Mars}", "MultipleActiveResultSets=True;Asynchronous Processing=True")
@@ -415,11 +407,7 @@ Partial Public Class SqlLib
                         connectionString = Replace(connectionString, ";{DatabaseName}", "")
                     End If
 
-                    If .Server_Protocol = SQLLibConnectionSettings.Server_Protocol_Enum.adProtocolSharedMemory Then
-                        connectionString = Replace(connectionString, ";{Protocol}", "")
-                    Else
-                        connectionString = Replace(connectionString, ";{Protocol}", "")
-                    End If
+                    connectionString = Replace(connectionString, ";{Protocol}", "")
 
                     If .Use_Mars = True Then
                         connectionString = Replace(connectionString, "{Mars}", "MultipleActiveResultSets=True")
@@ -494,7 +482,7 @@ Partial Public Class SqlLib
                     ' ends in the Catch below.
                     sqlCB.ConnectTimeout = .ConnectionTimeout
                     sqlCB.IntegratedSecurity = (.Authentication_Type = SQLLibConnectionSettings.Authentication_Type_Enum.Authentication_Type_Windows)
-                    connectionString = sqlCB.ConnectionString.ToString
+                    connectionString = sqlCB.ConnectionString
                 End If
 
             End If
@@ -502,7 +490,7 @@ Partial Public Class SqlLib
             ' These server-type checks are independent Ifs, so only the one matching
             ' Server_Type runs; the SQL Server branch above passes through them unchanged.
             If .Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
-                connectionString = Config.SQLConnString_LocalDb.ToString
+                connectionString = Config.SQLConnString_LocalDb
                 ' Only Nothing drops the AttachDbFileName key; an empty Database is
                 ' substituted as empty text.
                 If Not .Database Is Nothing Then
@@ -576,9 +564,8 @@ Partial Public Class SqlLib
         Dim cnn = OpenConnectionAsync()
 
         If Not cnn Is Nothing Then
-            ' State 0 is ConnectionState.Closed; a connection handed back closed is opened
-            ' here.
-            If cnn.State = 0 Then
+            ' A connection handed back closed is opened here.
+            If cnn.State = ConnectionState.Closed Then
                 cnn.Open()
             End If
 

@@ -150,8 +150,8 @@ Partial Public Class SqlLib
             ' The flag is set before the fetch, so a read of this property made while
             ' GetSQLServerVersion is running does not start a second fetch. While the flag stays
             ' True, this getter returns the stored edition without fetching.
-            If _SQLServerVersion = SQLServerVersion_Enum.Version_SQL_Server_NotChecked And __FetchingSQLServerEdition = False Then
-                __FetchingSQLServerEdition = True
+            If _SQLServerVersion = SQLServerVersion_Enum.Version_SQL_Server_NotChecked And _FetchingSQLServerEdition = False Then
+                _FetchingSQLServerEdition = True
                 GetSQLServerVersion(-1)
             End If
             SQLServerEdition = _SQLServerEdition
@@ -193,7 +193,7 @@ Partial Public Class SqlLib
         End Set
     End Property
     Public Function EnableDAC() As Boolean
-        Dim sCommand As String = Config.sqlConfig_EnableDAC.ToString
+        Dim sCommand As String = Config.sqlConfig_EnableDAC
 
         Return ExecuteCommand(sCommand, False)
     End Function
@@ -315,7 +315,6 @@ Partial Public Class SqlLib
         Return result
     End Function
     Private Function buildConnectionStringForOracle() As String
-        Dim sOriginalConnectionString As String = _ConnectionString
         Dim SQLConnString As String = Config.SQLConnString_Oracle_OLEDB
         With Settings
             Dim FullConnectionString As String = Replace(SQLConnString, "{ServerName}", .Server_Address)
@@ -375,7 +374,6 @@ Partial Public Class SqlLib
 
         If result = "" Then
             'rely on registry method... 32-bit keys first
-            potentials = Nothing
             potentials = GetAllOdbcOledbDrivers_RegistryMethod(RegistryView.Registry32)
             For Each potential As String In potentials
                 If potential.Contains("PostgreSQL") Then
@@ -387,7 +385,6 @@ Partial Public Class SqlLib
 
         If result = "" Then
             'now try [HKLM:SOFTWARE\ODBC\ODBCINST.INI] @ 64-bit view
-            potentials = Nothing
             potentials = GetAllOdbcOledbDrivers_RegistryMethod(RegistryView.Registry64)
             For Each potential As String In potentials
                 If potential.Contains("PostgreSQL") Then
@@ -415,9 +412,8 @@ Partial Public Class SqlLib
 
         ' OpenSubKey returns Nothing when ODBCINST.INI is absent in the chosen view, which gives
         ' an empty list. Both keys are closed when the list has been read.
-        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, defaultRegistryView), k As RegistryKey = baseKey.OpenSubKey("SOFTWARE\ODBC\ODBCINST.INI", False)
-            Dim key As RegistryKey = k
-            If key IsNot Nothing Then result = key.GetSubKeyNames.ToList
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, defaultRegistryView), odbcInstKey As RegistryKey = baseKey.OpenSubKey("SOFTWARE\ODBC\ODBCINST.INI", False)
+            If odbcInstKey IsNot Nothing Then result = odbcInstKey.GetSubKeyNames.ToList
         End Using
 
         Return result
@@ -447,7 +443,6 @@ Partial Public Class SqlLib
     End Function
     Private Function buildConnectionStringForMySQL() As String
 
-        Dim sOriginalConnectionString As String = _ConnectionString
         Dim SQLConnString As String = Config.SQLConnString_MySQL_Provider
         With Settings
             Dim FullConnectionString As String = Replace(SQLConnString, "{ServerName}", .Server_Address)
@@ -466,7 +461,6 @@ Partial Public Class SqlLib
     End Function
     Private Function buildConnectionStringForNuoDB() As String
 
-        Dim sOriginalConnectionString As String = _ConnectionString
         Dim SQLConnString As String = Config.SQLConnString_NuoDB_ODBC
         With Settings
             Dim FullConnectionString As String = Replace(SQLConnString, "{ServerName}", .Server_Address)
@@ -550,7 +544,7 @@ Partial Public Class SqlLib
     End Function
     Private Function buildConnectionStringForFirebird() As String
 
-        Dim SQLConnString As String = Config.SQLConnString_FireBird_ODBC.ToString
+        Dim SQLConnString As String = Config.SQLConnString_FireBird_ODBC
         With Settings
             ' Unlike the other builders, Firebird has no "master" mapping, so Database is passed
             ' through exactly as set.
