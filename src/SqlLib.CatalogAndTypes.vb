@@ -1,12 +1,10 @@
 Imports System.Data.SqlClient
 Imports System.Data.Common
 Imports GalteZa.Common
-Imports SQLServerVersion_Enum = GalteZa.SqlLib.SQLServerVersion_Enum
 Imports Newtonsoft.Json
 
 
 Partial Public Class SqlLib
-    Implements ICloneable
     Protected _CurrentConnectionStatus As Connection_Status_Enum = Connection_Status_Enum.Connection_Status_Unknown
     Private _LastConnectionStatusString As String = ""
     Private _Settings As SQLLibConnectionSettings = New SQLLibConnectionSettings
@@ -18,7 +16,7 @@ Partial Public Class SqlLib
     Private _SQLServerVersionString As String = ""
     Private _SQLServerRawVersion As String = ""
     Private _MaxNumberOfThreads As Integer = 5
-    Private __FetchingSQLServerEdition As Boolean = False
+    Private _FetchingSQLServerEdition As Boolean = False
 
     Public Sub New()
         ThreadCollection = New List(Of System.Threading.Thread)
@@ -130,7 +128,7 @@ Partial Public Class SqlLib
                 conn.Close()
                 Return RetVal
             Catch myException As DataException
-                Me.WriteToLog(myException.Message.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
+                Me.WriteToLog(myException.Message, DLLogger.LogSeverity_Enum.LogSeverity_Error, "")
                 Return False
             Finally
                 ' Also reached when the command's error is rethrown.
@@ -147,7 +145,7 @@ Partial Public Class SqlLib
 
     Public Function ExecuteCommandOnAllDatabases(SQLText As String) As Dictionary(Of String, Boolean)
         Dim Result As New Dictionary(Of String, Boolean)
-        Dim strDB As String = ""
+        Dim databaseSql As String = ""
         Dim lastResult As Boolean = False
 
         ' Each database in the list becomes Settings.Database in turn. After the loop
@@ -155,10 +153,10 @@ Partial Public Class SqlLib
         For i = 0 To Cache.DatabasesList(False, True).Rows.Count - 1
             Settings.Database = CType(Cache.DatabasesList(False, True).Rows(i)("DBName"), String)
             _ConnectionString = BuildConnectionString(True, EnumSQLServerConnectionStringProvider.ProviderDotNet)
-            strDB = Replace(SQLText, "{db_name}", Settings.Database)
+            databaseSql = Replace(SQLText, "{db_name}", Settings.Database)
             ' Errors other than DataException propagate and stop the loop. A database name that
             ' repeats in the list makes Dictionary.Add throw.
-            lastResult = ExecuteCommand(strDB, False)
+            lastResult = ExecuteCommand(databaseSql, False)
             Result.Add(Settings.Database, lastResult)
         Next
         Return Result
@@ -166,11 +164,11 @@ Partial Public Class SqlLib
     Public Function getAllDatabasesSize(Optional excludeSystemDatabases As Boolean = True) As DataTable
         Dim dt As DataTable = Nothing
         Try
-            dt = OpenDataTable(Config.sql_GetAllDatabasesSize.ToString, "", -1, False, Nothing, False)
+            dt = OpenDataTable(Config.sql_GetAllDatabasesSize, "", -1, False, Nothing, False)
             ' An empty result from the first query is repeated with the permission-override
             ' statement.
             If dt.Rows.Count = 0 Then
-                dt = OpenDataTable(Config.sql_GetAllDatabasesSize_permissionOverride.ToString, "", -1, False, Nothing, False)
+                dt = OpenDataTable(Config.sql_GetAllDatabasesSize_permissionOverride, "", -1, False, Nothing, False)
             End If
             If excludeSystemDatabases Then
                 ' The matching rows are collected first and removed afterwards, because removing
@@ -189,7 +187,7 @@ Partial Public Class SqlLib
     Public Function GetDatabaseProperties() As DataTable
         Dim dt As DataTable = Nothing
         Try
-            dt = OpenDataTable(Config.sql_GetDatabaseProperties.ToString, "", -1, False, Nothing, False)
+            dt = OpenDataTable(Config.sql_GetDatabaseProperties, "", -1, False, Nothing, False)
         Catch ex As Exception
             ReportError(ex, "", DLLogger.LogSeverity_Enum.LogSeverity_Error, False, Nothing)
         End Try
@@ -198,7 +196,7 @@ Partial Public Class SqlLib
     Public Function GetAllDatabasesProperties(Optional excludeSystemDatabases As Boolean = True) As DataTable
         Dim dt As DataTable = Nothing
         Try
-            dt = OpenDataTable(Config.sql_GetDatabaseProperties_All.ToString, "", -1, False, Nothing, False)
+            dt = OpenDataTable(Config.sql_GetDatabaseProperties_All, "", -1, False, Nothing, False)
             If excludeSystemDatabases Then
                 ' This filter uses the Database_name column; getAllDatabasesSize filters on
                 ' dbname.

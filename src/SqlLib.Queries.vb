@@ -1,12 +1,10 @@
 Imports GalteZa.DLLogger
-Imports DLPipeClientServer
 Imports System.Threading
 Imports Microsoft.Win32
 Imports Newtonsoft.Json.Linq
 Imports System.Data.SqlClient
 
 Partial Public Class SqlLib
-    Implements ICloneable
 
     ''' <summary>
     ''' Returns Nothing on any failure unless ThrowException is True; the connection is closed in
@@ -15,8 +13,7 @@ Partial Public Class SqlLib
     Public Function OpenDataTable(SQLText As String, Optional ReturnTableName As String = "", Optional QueryTimeOut As Integer = -1, Optional ThrowException As Boolean = False, Optional ForceDatabaseName As String = Nothing, Optional SuppressEvents As Boolean = False) As DataTable
         Const CurrentFunctionName As String = "OpenDataTable"
 
-        Dim mycon, myadapter
-        Dim myreader As SqlDataReader
+        Dim mycon
         Dim objSqlCommand As SqlCommand
         Dim mydatatable As New DataTable
 
@@ -67,8 +64,8 @@ Partial Public Class SqlLib
                 Return Nothing
             End If
 
-            ' Opens only when closed (state 0); a connection returned already open is used as is.
-            If mycon.State = 0 Then mycon.Open() 'ConnectionState.Closed
+            ' Opens only when closed; a connection returned already open is used as is.
+            If mycon.State = ConnectionState.Closed Then mycon.Open()
 
             If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
                 objSqlCommand = New SqlCommand(SQLText, mycon)
@@ -162,7 +159,7 @@ Partial Public Class SqlLib
     ''' </summary>
     Public Function OpenDataTableAsync(SQLText As String, Optional ReturnTableName As String = "", Optional QueryTimeOut As Integer = -1, Optional ThrowException As Boolean = False) As DataTable
         Const CurrentFunctionName As String = "OpenDataTable"
-        Dim mycon, myadapter
+        Dim mycon
         Dim myreader As SqlDataReader
         Dim objSqlCommand As SqlCommand
         Dim mydatatable As New DataTable
@@ -278,7 +275,6 @@ Partial Public Class SqlLib
     ''' <remarks></remarks>
     Public Function OpenDataTableOleDb(SQLText As String, Optional ReturnTableName As String = "", Optional QueryTimeOut As Integer = -1, Optional ThrowException As Boolean = False) As DataTable
         Dim mycon
-        Dim myadapter
         Dim myreader As OleDb.OleDbDataReader
         Dim mydatatable As New DataTable
         Dim objOleDbCommand As OleDb.OleDbCommand
@@ -344,12 +340,7 @@ Partial Public Class SqlLib
     ''' <remarks></remarks>
     Public Function OpenDataTableODBC(SQLText As String, Optional ReturnTableName As String = "", Optional QueryTimeOut As Integer = -1, Optional ThrowException As Boolean = False) As DataTable
         Dim mycon
-        Dim myadapter
-        Dim myreader As Odbc.OdbcDataReader
         Dim mydatatable As New DataTable
-        Dim objodbcCommand As Odbc.OdbcCommand
-
-        myreader = Nothing
 
         'Forz custom timeout can be modified before each command execution
         If QueryTimeOut = -1 Then
@@ -385,10 +376,6 @@ Partial Public Class SqlLib
 
             OpenDataTableODBC = mydatatable
 
-            If myreader IsNot Nothing Then
-                myreader.Close()
-            End If
-
             RaiseEvent ServerQueryExecutionResult(QueryExecutionResultEnum.QueryResultOK, Settings, SQLText, "")
         Catch ex As Exception
             ReportError(ex, "OpenDataTableODBC", LogSeverity_Enum.LogSeverity_Error, False, Nothing)
@@ -402,7 +389,6 @@ Partial Public Class SqlLib
             If mycon IsNot Nothing Then
                 mycon.Close()
             End If
-            myreader = Nothing
         End Try
     End Function
 
@@ -417,7 +403,6 @@ Partial Public Class SqlLib
         Dim i As Integer
         Dim myreader As SqlDataReader
         Dim asyncResults As IAsyncResult()
-        Dim mydatatables As DataTable()
         Dim arrayResult As StructOpenDataTableArrayResult()
 
         Dim addedTables As Integer = 0
@@ -614,7 +599,7 @@ Partial Public Class SqlLib
             Catch ex As Exception
                 ' Errors are only logged; the caller gets an empty or partly loaded table, which
                 ' looks the same as an empty result.
-                WriteToLog(ex.Message.ToString, LogSeverity_Enum.LogSeverity_Error, "")
+                WriteToLog(ex.Message, LogSeverity_Enum.LogSeverity_Error, "")
             Finally
                 If mycon IsNot Nothing Then mycon.Close()
                 mycon = Nothing
@@ -630,9 +615,6 @@ Partial Public Class SqlLib
 
     Public Function ExecuteCommandWithParametersReturnScalar(mycmd As SqlCommand) As Boolean
         Dim mycon As SqlConnection
-        Dim myreader As SqlDataReader = Nothing
-        Dim mydatatable As New DataTable
-        Dim currValue As Object = Nothing
 
         ' Starts as True and turns False only when the call throws; for server types other than
         ' SQL Server nothing runs and True is returned. The scalar value itself is not returned.
@@ -647,11 +629,11 @@ Partial Public Class SqlLib
                 mycmd.CommandType = CommandType.StoredProcedure
                 mycmd.Connection = mycon
 
-                currValue = mycmd.ExecuteScalar
+                mycmd.ExecuteScalar()
 
                 mycon.Close()
             Catch ex As Exception
-                WriteToLog(ex.Message.ToString, LogSeverity_Enum.LogSeverity_Error, "")
+                WriteToLog(ex.Message, LogSeverity_Enum.LogSeverity_Error, "")
                 ExecuteCommandWithParametersReturnScalar = False
             Finally
                 If mycon IsNot Nothing Then mycon.Close()
