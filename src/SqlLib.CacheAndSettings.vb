@@ -6,20 +6,14 @@ Imports System.Text
 Imports System.Threading
 Imports System.Collections.Generic
 Imports Microsoft.Win32
-Imports GalteZa.Constants.CONNECTION_SETTINGS.DEFAULTS
 Imports GalteZa.DLLogger
 Imports System.Xml
 Imports System.Xml.Serialization
-Imports DLPipeClientServer
 Imports GalteZa.SQLLibConnectionSettings
 Imports System.Data.SqlClient
 
 Partial Public Class SqlLib
-    Implements ICloneable
 
-    ' Private Declarations
-
-    ' Public declarations
     Public Enum EnumSearchWildCardSwitch
         ExactMatch = 1
         Contains = 2
@@ -234,13 +228,13 @@ Partial Public Class SqlLib
             Return result
         End Function
         Public Sub DatabaseObjectsChecksumSet(WhichDatabase As String)
-            Dim sbQuery As String
+            Dim query As String
             Dim dtResult As DataTable
-            sbQuery = Config.sql_ObjectsChecksum_SqlServer.ToString
+            query = Config.sql_ObjectsChecksum_SqlServer
             ' The database name is written into the {db_name} placeholder as plain text.
-            sbQuery = Replace(sbQuery, "{db_name}", WhichDatabase)
+            query = Replace(query, "{db_name}", WhichDatabase)
 
-            dtResult = _ParentSqlLib.OpenDataTable(sbQuery, "ObjectsChecksum", -1, False, Nothing, False)
+            dtResult = _ParentSqlLib.OpenDataTable(query, "ObjectsChecksum", -1, False, Nothing, False)
 
             ' Rows for each database share one table. A reload replaces the database's row, so a
             ' lookup reads the newest checksum.
@@ -260,7 +254,6 @@ Partial Public Class SqlLib
 
     End Class
 
-    ' Public Declarations
     Public Delegate Sub ConnectionStatusChangedEventHandler(cs As Connection_Status_Enum)
     Public Delegate Sub PermissionWarningEventHandler()
     Public Delegate Sub CancelRequestAcceptedEventHandler(ByVal FunctionName As String, ByVal CancelMessage As String)
@@ -269,13 +262,13 @@ Partial Public Class SqlLib
 
 
     Public Function GetNumberOfCpu() As Integer
-        Dim sbQuery As String
+        Dim query As String
         Dim dtResult As DataTable
         Dim result As Integer = -1
 
         Try
-            sbQuery = Config.sql_getNumberOfCPU.ToString
-            dtResult = OpenDataTable(sbQuery, "", -1, False, Nothing, False)
+            query = Config.sql_getNumberOfCPU
+            dtResult = OpenDataTable(query, "", -1, False, Nothing, False)
             If Not (dtResult Is Nothing) Then
                 ' An empty result makes Rows(0) throw. The error is logged and -1 is returned.
                 result = dtResult.Rows(0).Item("Internal_Value")
@@ -287,12 +280,12 @@ Partial Public Class SqlLib
         Return result
     End Function
     Public Function getSqlServiceRunningTime() As DataTable
-        Dim sbQuery As String
+        Dim query As String
         Dim dtResult As DataTable = Nothing
 
         Try
-            sbQuery = Config.sql_getSqlServiceRunningTime.ToString
-            dtResult = OpenDataTable(sbQuery, "", -1, False, Nothing, False)
+            query = Config.sql_getSqlServiceRunningTime
+            dtResult = OpenDataTable(query, "", -1, False, Nothing, False)
         Catch ex As Exception
             ReportError(ex, "", LogSeverity_Enum.LogSeverity_Error, False, Nothing)
         End Try
@@ -599,8 +592,8 @@ Partial Public Class SqlLib
 
             ' Let's run Fail-safe in case of listed limitations
             If (result Is Nothing) OrElse (result.Rows.Count = 0) Then
-                Dim sbQuery As String = Config.sql_GetDrivesTotalFreeSpace
-                result = OpenDataTable(sbQuery, "", -1, False, Nothing, False)
+                Dim query As String = Config.sql_GetDrivesTotalFreeSpace
+                result = OpenDataTable(query, "", -1, False, Nothing, False)
             End If
 
             If Not (specificDrive Is Nothing) Then
@@ -730,12 +723,12 @@ Partial Public Class SqlLib
     End Function
 
     Public Function GetObjects(ByVal bRunOnAllDatabases As Boolean) As DataTable
-        Dim sbQuery As String = Config.sql_GetObjects.ToString
+        Dim query As String = Config.sql_GetObjects
         Dim dtResult As DataTable = Nothing
         If Not bRunOnAllDatabases Then
-            dtResult = OpenDataTable(sbQuery, "listObjects", -1, False, Nothing, False)
+            dtResult = OpenDataTable(query, "listObjects", -1, False, Nothing, False)
         Else
-            dtResult = OpenDataTableOnAllDatabases(sbQuery, "listObjects", -1, False, True, False)
+            dtResult = OpenDataTableOnAllDatabases(query, "listObjects", -1, False, True, False)
         End If
 
         Return dtResult
@@ -804,7 +797,6 @@ Partial Public Class SqlLib
     Public Function DeSerializeSettingsFromXml(ByVal xmlString As String) As SQLLibConnectionSettings
         Dim xmlStream As MemoryStream
         Dim xmlSerializer As XmlSerializer
-        Dim result As New SQLLibConnectionSettings
 
         xmlSerializer = New XmlSerializer(_Settings.GetType)
         xmlStream = New MemoryStream(Encoding.UTF8.GetBytes(xmlString))

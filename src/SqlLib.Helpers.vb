@@ -4,14 +4,8 @@ Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports System.Windows.Forms
 Imports Newtonsoft.Json
-Imports SIL.DLCore.DLPipes
 
 Partial Public Class SqlLib
-    Implements ICloneable
-
-#Region "  PRIVATE DECLARATIONS"
-
-#End Region
 
 #Region "  PRIVATE METHODS"
 
@@ -223,13 +217,13 @@ Partial Public Class SqlLib
         If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL Then
             sOut = Config.sql_SearchString_Template_Basic_MySQL
         ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL Then
-            sOut = Config.sql_SearchString_Template_Basic_PostgreSQL.ToString
+            sOut = Config.sql_SearchString_Template_Basic_PostgreSQL
         Else
             sOut = Config.sql_SearchString_Template_Basic_SQLServer
 
-            ' A mask equal to exactly 1073741824 turns name matching off by replacing that
-            ' predicate with "0=1".
-            If objectTypesBitwise = 1073741824 Then
+            ' A mask of exactly CODE_SCRIPT turns name matching off by replacing that predicate
+            ' with "0=1".
+            If objectTypesBitwise = EnumDatabaseObjectInternalType.CODE_SCRIPT Then
                 sOut = Replace(sOut, "so.name like '{search_string}'", "0=1")
             End If
             ' Definitions are searched when the mask asks for code.
@@ -252,25 +246,22 @@ Partial Public Class SqlLib
         searchString = Replace(searchString, "'", "''")
         sOut = Replace(sOut, "{search_string}", searchString)
 
-        Dim tmpObjectTypeFilterClause As String = SearchConvertTypeToString(objectTypesBitwise)
+        Dim objectTypeFilterClause As String = SearchConvertTypeToString(objectTypesBitwise)
         ' No matching type bit yields an empty clause, so "1=1" keeps the WHERE valid and applies
         ' no type filter.
-        If tmpObjectTypeFilterClause = "" Then tmpObjectTypeFilterClause = "1=1"
-        sOut = Replace(sOut, "{object_type_filter}", tmpObjectTypeFilterClause)
+        If objectTypeFilterClause = "" Then objectTypeFilterClause = "1=1"
+        sOut = Replace(sOut, "{object_type_filter}", objectTypeFilterClause)
 
         Return sOut
 
     End Function
 
     Private Function SearchConvertTypeToString(CombinedBitwiseTypes As Int64) As String
-        Dim t As DataTable = New DataTable
         Dim vOut As String = ""
-
-        t = DTObjectTypes
 
         Dim r As DataRow
         Dim bw As Int64
-        For Each r In t.Rows
+        For Each r In DTObjectTypes.Rows
             bw = r.Item(2)
             ' Column 2 is ObjectEnum and column 0 is ObjectCode, read by position, so the column
             ' order in Populate_DT_ObjectTypes must not change. DTObjectTypes must be populated
@@ -287,38 +278,34 @@ Partial Public Class SqlLib
         Next
         If vOut <> "" Then vOut = vOut & ") "
 
-        t = Nothing
-
         Return vOut
     End Function
 
     Private Function MakeDataTableUnique(inDT As DataTable) As DataTable
-        Dim vOut As DataTable = inDT
         ' Every column becomes part of the key, so fully identical rows are rejected afterwards.
         ' Setting the key throws if the table already holds duplicates. The table passed in is
         ' changed and returned.
-        Dim pk(vOut.Columns.Count - 1) As DataColumn
-        For i = 0 To vOut.Columns.Count - 1
-            pk(i) = vOut.Columns(i)
+        Dim pk(inDT.Columns.Count - 1) As DataColumn
+        For i = 0 To inDT.Columns.Count - 1
+            pk(i) = inDT.Columns(i)
         Next
-        vOut.PrimaryKey = pk
-        Return vOut
+        inDT.PrimaryKey = pk
+        Return inDT
     End Function
 
     Private Function setDatatablePrimarykey(inDT As DataTable, columnNames() As String) As DataTable
-        Dim vOut As DataTable = inDT
         ' Any failure, such as a duplicate key value, is reported, and the table is returned with
         ' its previous key.
         Try
             Dim pk(columnNames.Count - 1) As DataColumn
             For i = 0 To columnNames.Count - 1
-                pk(i) = vOut.Columns(columnNames(i))
+                pk(i) = inDT.Columns(columnNames(i))
             Next
-            vOut.PrimaryKey = pk
+            inDT.PrimaryKey = pk
         Catch ex As Exception
             ReportError(ex, "", DLLogger.LogSeverity_Enum.LogSeverity_Error, False, Nothing)
         End Try
-        Return vOut
+        Return inDT
     End Function
 
     Private Sub Populate_DT_ObjectTypes()
@@ -429,22 +416,22 @@ Partial Public Class SqlLib
         Dim vOut As String = sqlText
 
         Try
-            Dim tmpRemove As New List(Of String)
+            Dim textsToRemove As New List(Of String)
             ' The longer forms are removed before the shorter ones they contain, so "with
             ' (nolock)" loses its WITH keyword and "master.." leaves no stray dot. Replace is
             ' case-sensitive, so only these exact spellings are removed.
-            tmpRemove.Add("with (nolock)")
-            tmpRemove.Add("(nolock)")
-            tmpRemove.Add("WITH (NOLOCK)")
-            tmpRemove.Add("(NOLOCK)")
+            textsToRemove.Add("with (nolock)")
+            textsToRemove.Add("(nolock)")
+            textsToRemove.Add("WITH (NOLOCK)")
+            textsToRemove.Add("(NOLOCK)")
             'on-prem uses full db names (to allow querying against remote databases via their names).
             'In azure the linked server concept was removed so we fix the syntax up.
-            tmpRemove.Add("master..")
-            tmpRemove.Add("master.")
-            tmpRemove.Add("tempdb..")
-            tmpRemove.Add("msdb..")
-            For Each s As String In tmpRemove
-                vOut = vOut.Replace(s.ToString, "")
+            textsToRemove.Add("master..")
+            textsToRemove.Add("master.")
+            textsToRemove.Add("tempdb..")
+            textsToRemove.Add("msdb..")
+            For Each s As String In textsToRemove
+                vOut = vOut.Replace(s, "")
             Next
 
             'sys.destination_data_spaces is - for whatever reason - NOT reporting tables in sys.tables.
@@ -473,7 +460,7 @@ Partial Public Class SqlLib
 #Region "  PUBLIC METHODS"
 
     Public Function GetMissingIndexes(Optional specificTable As String = Nothing) As DataTable
-        Dim tsql As String = Config.SQL_GetMissingIndexes.ToString
+        Dim tsql As String = Config.SQL_GetMissingIndexes
         Dim dt As DataTable = Nothing
         Try
             dt = OpenDataTable(tsql, "", -1, False, Nothing, False)
@@ -494,7 +481,7 @@ Partial Public Class SqlLib
     End Function
 
     Public Function GetUnusedIndexList(Optional specificTable As String = Nothing) As DataTable
-        Dim tsql As String = Config.sql_GetUnusedIndexes.ToString
+        Dim tsql As String = Config.sql_GetUnusedIndexes
         Dim dt As DataTable = Nothing
         Try
             dt = OpenDataTable(tsql, "", -1, False, Nothing, False)

@@ -3,11 +3,9 @@ Imports Newtonsoft.Json
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Security.Cryptography
 Imports System.Windows.Forms
-Imports DLPipeClientServer
 Imports System.Management
 
 Partial Public Class SqlLib
-    Implements ICloneable
 
 #Region "Return MSSQL Create table SQL syntax"
     ''' <summary>
@@ -24,7 +22,7 @@ Partial Public Class SqlLib
 
         Try
             Dim DT As DataTable
-            Dim intSkip As Boolean = False
+            Dim skipColumn As Boolean = False
 
             If bIsGetSchemaTable = False Then
                 DT = DTInput.Clone
@@ -44,14 +42,14 @@ Partial Public Class SqlLib
             strSQL = strSQL & "( "
             Dim Max As Integer = 0
             If CreateIdentityColumn Then
-                Dim objDCy As System.Data.DataColumn
-                objDCy = New System.Data.DataColumn("id", System.Type.GetType("System.Int32"))
-                objDCy.AutoIncrement = True
+                Dim identityColumn As System.Data.DataColumn
+                identityColumn = New System.Data.DataColumn("id", System.Type.GetType("System.Int32"))
+                identityColumn.AutoIncrement = True
 
-                objDCy.AutoIncrementSeed = 1
-                objDCy.AutoIncrementStep = 1
-                objDCy.Unique = True
-                DT.Columns.Add(objDCy)
+                identityColumn.AutoIncrementSeed = 1
+                identityColumn.AutoIncrementStep = 1
+                identityColumn.Unique = True
+                DT.Columns.Add(identityColumn)
                 ' Ensure setting IncludePrimaryKeyStatement to false - since we are creating with the identity
                 If IncludePrimaryKeyStatement = True Then
                     ReportError(New Exception("IncludePrimaryKeyStatement set to false since CreateIdentityColumn=true."), "ShowCreateTableSQLSyntaxFromDataTable", DLLogger.LogSeverity_Enum.LogSeverity_Warning, False, Nothing)
@@ -69,7 +67,7 @@ Partial Public Class SqlLib
 
             For i = 0 To Max
                 If bIsGetSchemaTable = False Then
-                    CurColName = DT.Columns(i).ColumnName.ToString
+                    CurColName = DT.Columns(i).ColumnName
                     If AvoidDuplicateColumnNames Then ' Avoid duplicate field names for CREATE TABLE sql
                         If DictColumnNames Is Nothing Then DictColumnNames = New Dictionary(Of String, Integer)
                         If DictColumnNames.ContainsKey(CurColName.ToLower) = False Then
@@ -125,15 +123,15 @@ Partial Public Class SqlLib
                                 End If
                             End If
                         Else
-                            intSkip = True
+                            skipColumn = True
                         End If
                     End With
                 End If
                 If i < Max Then
-                    If intSkip = False Then
+                    If skipColumn = False Then
                         strSQL = strSQL & ", " & vbCrLf
                     End If
-                    intSkip = False
+                    skipColumn = False
                 End If
             Next
             If IncludePrimaryKeyStatement And strKeyFields <> "" Then
@@ -269,8 +267,7 @@ Partial Public Class SqlLib
                 For CurrRowIndex As Long = 0 To CalculateSizeFromRows - 1
                     Dim rowObject As Object() = dt.Rows(CInt(CurrRowIndex)).ItemArray
                     For Each field In rowObject
-                        Dim CurrBaseObject As Object = field
-                        lSize += Len(CurrBaseObject.ToString)
+                        lSize += Len(field.ToString)
                     Next
                 Next
                 ' Derive the size as an average of the sampleSize
@@ -440,7 +437,7 @@ Partial Public Class SqlLib
 
                 Dim ServerIs2008AndGreater As Boolean = False
                 If Settings IsNot Nothing Then
-                    If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer And CInt(Me.SQLServerVersion) >= 100 Then
+                    If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer And Me.SQLServerVersion >= SQLServerVersion_Enum.Version_SQL_Server_2008 Then
                         ServerIs2008AndGreater = True
                     End If
                 End If
@@ -608,11 +605,7 @@ Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_
                     strSQL = Config.sql_ListTables_Simple_MySQL
                 End If
             ElseIf Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_PostgreSQL Then
-                If bGetExtendedDetails = True Then
-                    strSQL = Config.sql_ListTables_Simple_PostgreSQL
-                Else
-                    strSQL = Config.sql_ListTables_Simple_PostgreSQL
-                End If
+                strSQL = Config.sql_ListTables_Simple_PostgreSQL
             End If
             Return OpenDataTable(strSQL, "Tables", -1, True, Nothing, False)
         Catch ex As Exception
@@ -625,9 +618,9 @@ Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_
     Public Function GetTableProperties(ByVal tableName As String) As DataSet
         Dim ds As New DataSet
         Try
-            Dim strSQL As String = Config.sql_GetTableProperties.ToString()
+            Dim strSQL As String = Config.sql_GetTableProperties
             strSQL = strSQL.Replace("{table}", Replace(tableName, "'", "''"))
-            If SQLServerVersion < 100 Then
+            If SQLServerVersion < SQLServerVersion_Enum.Version_SQL_Server_2008 Then
                 ' count referencing objects
                 strSQL = strSQL.Replace("SELECT COUNT(1) AS referencing_entities FROM sys.dm_sql_referencing_entities(@TheTable,'OBJECT')", "SELECT 0 AS referencing_entities")
                 Dim indexRefStart As Integer = strSQL.IndexOf("----- Ref's")
@@ -635,7 +628,7 @@ Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_
                 Dim longSubstring As String = strSQL.Substring(indexRefStart, indexEndRef - indexRefStart)
                 strSQL = strSQL.Replace(longSubstring, "select 'N/A' AS RefObject, 'N/A' AS RefObjectType, 'N/A' AS type_desc")
             End If
-            If CInt(SQLServerVersion) >= 120 Then
+            If SQLServerVersion >= SQLServerVersion_Enum.Version_SQL_Server_2014 Then
                 strSQL = strSQL.Replace("--{sql2014}", "")
                 strSQL = strSQL.Replace("SELECT 0 AS is_memory_optimized,'N/A' AS durability_desc", "-- SELECT 0 AS is_memory_optimized,'N/A' AS durability_desc")
             End If

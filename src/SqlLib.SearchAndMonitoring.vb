@@ -10,16 +10,6 @@ Imports System.IO
 
 
 Partial Public Class SqlLib
-    Implements ICloneable
-
-#Region "Declarations and Events"
-
-#End Region  'Declarations and Events
-
-
-#Region "Configuration"
-
-#End Region  'Configuration
 
 #Region "Search"
     Public Function ObjectSearch(ObjectSearchParameters As StructObjectSearchParameters, Optional bRunAsync As Boolean = True, Optional bUseUNION As Boolean = True) As DataTable
@@ -267,21 +257,21 @@ Partial Public Class SqlLib
 #Region "Resource Usage"
 
     Public Function GetMemoryInfo() As DataTable
-        Dim sql2 As String = ""
+        Dim memoryInfoSql As String = ""
         Dim dt As DataTable
         If Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Or Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServerLocalDb Then
             If _SQLServerVersion = SQLServerVersion_Enum.Version_SQL_Server_NotChecked Then
                 GetSQLServerVersion(-1)
             End If
-            If SQLServerVersion < 100 Then
-                sql2 = Config.sql_memoryinfo_SQLServer_2005.ToString
-            ElseIf SQLServerVersion < 110 Then
-                sql2 = Config.sql_memoryinfo_SQLServer_2008.ToString
+            If SQLServerVersion < SQLServerVersion_Enum.Version_SQL_Server_2008 Then
+                memoryInfoSql = Config.sql_memoryinfo_SQLServer_2005
+            ElseIf SQLServerVersion < SQLServerVersion_Enum.Version_SQL_Server_2012 Then
+                memoryInfoSql = Config.sql_memoryinfo_SQLServer_2008
             Else
-                sql2 = Config.sql_memoryinfo_SQLServer_2012.ToString
+                memoryInfoSql = Config.sql_memoryinfo_SQLServer_2012
             End If
 
-            dt = OpenDataTable(sql2, "MemoryInfo", -1, False, Nothing, False)
+            dt = OpenDataTable(memoryInfoSql, "MemoryInfo", -1, False, Nothing, False)
         Else
             WriteDebug("GetMemoryInfo not supported for " + Settings.Server_Type.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Verbose, "")
             dt = Nothing
@@ -297,13 +287,13 @@ Partial Public Class SqlLib
                 GetSQLServerVersion(-1)
             End If
             If Not bIsQuery Then
-                If SQLServerVersion > 80 Then
-                    sSql = Config.sql_rowcount_table_quick_SQLServer.ToString
+                If SQLServerVersion > SQLServerVersion_Enum.Version_SQL_Server_2000 Then
+                    sSql = Config.sql_rowcount_table_quick_SQLServer
                 Else
-                    sSql = Config.sql_rowcount_table_regular_SQLServer.ToString
+                    sSql = Config.sql_rowcount_table_regular_SQLServer
                 End If
             Else
-                sSql = Config.sql_rowcount_tablequery_SQLServer.ToString
+                sSql = Config.sql_rowcount_tablequery_SQLServer
             End If
         Else
             sSql = If(bIsQuery, Config.sql_rowcount_tablequery_SQLServer, Config.sql_rowcount_table_regular_SQLServer).ToString
@@ -321,7 +311,7 @@ Partial Public Class SqlLib
 #Region "Server State"
 
     Public Function GetCpuUsage() As Double
-        Dim qrystr As String = Config.sql_cpu_SQLServer.ToString
+        Dim qrystr As String = Config.sql_cpu_SQLServer
         Dim dblCpuUsageResult As Double = CDbl(ExecuteCommand_GetSingleResult(qrystr))
         If dblCpuUsageResult > 100 Then dblCpuUsageResult = 100
         Return dblCpuUsageResult
@@ -351,7 +341,7 @@ Partial Public Class SqlLib
 
     Public Function GetDatabaseFileStats(Optional bRunOnAllDatabases As Boolean = False, Optional ThrowEx As Boolean = False) As DataTable
         Try
-            Dim sSql As String = Config.sql_Database_File_FileGroup_Stats_SQLServer.ToString
+            Dim sSql As String = Config.sql_Database_File_FileGroup_Stats_SQLServer
             Dim dt As DataTable
             If Not bRunOnAllDatabases Then
                 dt = OpenDataTable(sSql, "", -1, ThrowEx, Nothing, False)
@@ -437,7 +427,7 @@ Partial Public Class SqlLib
 
     Public Function GetTableListForFileGroup(sFileGroup As String) As DataTable
         Dim sSql As String = Replace(Config.sql_ListTables_PerFileGroup_SQLServer, "{filegroup}", sFileGroup)
-        If SQLServerVersion >= 120 Then
+        If SQLServerVersion >= SQLServerVersion_Enum.Version_SQL_Server_2014 Then
             sSql = sSql.Replace("-- {sql2014}", "")
             sSql = sSql.Replace("CROSS JOIN (SELECT 'N/A'", "-- CROSS JOIN (SELECT 'N/A'")
         End If
@@ -445,7 +435,7 @@ Partial Public Class SqlLib
     End Function
 
     Public Function GetCpuUsage(WaitForDelayOverrideString As String) As Double
-        Dim qrystr As String = Replace(Config.sql_cpu_SQLServer.ToString, "'0:00:01.000'", "'" + WaitForDelayOverrideString + "'") 'increase latency from time to time based on current server load. see SQL file for more info
+        Dim qrystr As String = Replace(Config.sql_cpu_SQLServer, "'0:00:01.000'", "'" + WaitForDelayOverrideString + "'") 'increase latency from time to time based on current server load. see SQL file for more info
         Dim dblCpuUsageResult As Double = CDbl(ExecuteCommand_GetSingleResult(qrystr))
         If dblCpuUsageResult > 100 Then dblCpuUsageResult = 100
         Return dblCpuUsageResult
@@ -456,17 +446,17 @@ Partial Public Class SqlLib
 #Region "Transactions and Workload"
 
     Public Function GetOrphanTablesList() As DataTable
-        Dim sql As String = Config.sql_GetOrphanTablesList.ToString
+        Dim sql As String = Config.sql_GetOrphanTablesList
         Return OpenDataTable(sql, "", -1, False, Nothing, False)
     End Function
 
     Public Function GetMasterBlockerInfo() As DataTable
-        Dim sql As String = Config.sql_GetMasterBlockersInfo.ToString
+        Dim sql As String = Config.sql_GetMasterBlockersInfo
         Return OpenDataTable(sql, "", -1, False, Nothing, False)
     End Function
 
     Public Function GetActiveSQLCommands() As DataTable
-        Dim sql As String = Config.sql_GetActiveSQLCommands_SQLServer.ToString
+        Dim sql As String = Config.sql_GetActiveSQLCommands_SQLServer
         Return OpenDataTable(sql, "", -1, False, Nothing, False)
     End Function
 
@@ -481,12 +471,12 @@ Partial Public Class SqlLib
 #Region "Job scheduling"
 
     Public Function GetJobsOutlook() As DataTable
-        Dim sql As String = Config.sql_GetJobsOutlook_SqlServer.ToString
+        Dim sql As String = Config.sql_GetJobsOutlook_SqlServer
         Return OpenDataTable(sql, "", -1, False, Nothing, False)
     End Function
 
     Public Function GetJobsCurrentlyRunning() As DataTable
-        Dim sql As String = Config.sql_GetJobsCurrentlyRunning_SqlServer.ToString
+        Dim sql As String = Config.sql_GetJobsCurrentlyRunning_SqlServer
         Return OpenDataTable(sql, "", -1, False, Nothing, False)
     End Function
 
@@ -495,7 +485,7 @@ Partial Public Class SqlLib
 #Region "Execution Statistics"
 
     Public Function GeLiveExecutionStatsCount(Optional sampleSeconds As Integer = 1) As DataTable
-        Dim sql As String = Config.sql_GetLiveExecutionStatsCount.ToString
+        Dim sql As String = Config.sql_GetLiveExecutionStatsCount
         If sampleSeconds > 1 And sampleSeconds < 10 Then
             sql = sql.Replace("'0:00:01'", "'0:00:0" + sampleSeconds.ToString + "'")
         End If
@@ -507,7 +497,7 @@ Partial Public Class SqlLib
 #Region "Long Running Jobs"
 
     Public Function GetJobsLongRunning() As DataTable
-        Dim sql As String = Config.sql_GetJobsLongRunning_SqlServer.ToString
+        Dim sql As String = Config.sql_GetJobsLongRunning_SqlServer
         Return OpenDataTable(sql, "", -1, False, Nothing, False)
     End Function
 
@@ -516,32 +506,32 @@ Partial Public Class SqlLib
 #Region "Resources"
 
     Public Function GetIOActivity() As DataTable
-        Dim sql As String = Config.sql_GetIOActivity.ToString
+        Dim sql As String = Config.sql_GetIOActivity
         Return OpenDataTable(sql, "", -1, False, Nothing, False)
     End Function
 
     Public Function GetIOActivityHighLevel() As DataTable
-        Dim sql As String = Config.sql_GetIOActivityHighLevel.ToString
+        Dim sql As String = Config.sql_GetIOActivityHighLevel
         Return OpenDataTable(sql, "", -1, False, Nothing, False)
     End Function
 
     Public Function GetIPAddress() As String
-        Dim sql As String = Config.sql_getIPAddress.ToString
+        Dim sql As String = Config.sql_getIPAddress
         Dim sResult As String = ""
         sResult = CStr(ExecuteCommand_GetSingleResult(sql))
         If sResult = "" Then
-            sql = Config.sql_getIPAddress2.ToString
+            sql = Config.sql_getIPAddress2
             sResult = CStr(ExecuteCommand_GetSingleResult(sql))
         End If
         Return sResult
     End Function
 
     Public Function getMachineName() As String
-        Dim sql As String = Config.sql_getMachineName.ToString
+        Dim sql As String = Config.sql_getMachineName
         Dim sResult As String = ""
         sResult = CStr(ExecuteCommand_GetSingleResult(sql))
         If sResult = "" Then
-            sql = Config.sql_getMachineName2.ToString
+            sql = Config.sql_getMachineName2
             sResult = CStr(ExecuteCommand_GetSingleResult(sql))
         End If
         Return sResult
@@ -551,9 +541,9 @@ Partial Public Class SqlLib
         Dim sql As String = ""
         Try
             If specificDriveLetter = Nothing Then
-                sql = Config.sql_getCurrentDatabaseSize.ToString
+                sql = Config.sql_getCurrentDatabaseSize
             Else
-                sql = Replace(Config.sql_getCurrentDatabaseSize_SpecificDrive.ToString, "{%1}", CStr(specificDriveLetter))
+                sql = Replace(Config.sql_getCurrentDatabaseSize_SpecificDrive, "{%1}", CStr(specificDriveLetter))
             End If
             Dim dt As DataTable = OpenDataTable(sql, "", -1, False, Nothing, False)
             If Not IsDBNull(dt.Rows(0)("size_mb")) Then
@@ -567,7 +557,7 @@ Partial Public Class SqlLib
     End Function
 
     Public Function getCurrentDatabaseSizeDetailed(Optional includeSystemObjects As Boolean = False) As Object
-        Dim sql As String = Config.sql_getCurrentDatabaseSize_Detailed.ToString
+        Dim sql As String = Config.sql_getCurrentDatabaseSize_Detailed
         If Not includeSystemObjects Then
             sql = sql.Replace("/*--<sys> ", "--<sys> ")
             sql = sql.Replace("--<sys>*/", "--<sys>")
