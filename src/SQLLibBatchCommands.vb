@@ -1,4 +1,3 @@
-Imports DLPipeClientServer
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -58,8 +57,7 @@ Public Class SQLLibBatchCommands
         Get
             Return _SqlLib
         End Get
-        Set(ByVal Value As SqlLib
-        )
+        Set(ByVal Value As SqlLib)
             _SqlLib = Value
         End Set
     End Property
@@ -68,8 +66,7 @@ Public Class SQLLibBatchCommands
         Get
             Return _BatchCommandTreeNode
         End Get
-        Set(ByVal Value As TreeNode
-        )
+        Set(ByVal Value As TreeNode)
             _BatchCommandTreeNode = Value
         End Set
     End Property
@@ -80,11 +77,7 @@ Public Class SQLLibBatchCommands
     ''' </summary>
     Public Property BatchStatements() As Dictionary(Of String, BatchCommand)
         Get
-            Dim Result As Dictionary(Of String, BatchCommand)
-
-            Result = _BatchStatements
-
-            Return Result
+            Return _BatchStatements
         End Get
         Set(ByVal Value As Dictionary(Of String, BatchCommand))
             _BatchStatements = Value
@@ -105,7 +98,6 @@ Public Class SQLLibBatchCommands
         Dim BC As BatchCommand
         Dim FoundNodes() As TreeNode = Nothing
         Dim ParentKey As String = ""
-        Dim TN As New TreeNode
 
         Try
             For Each BP As KeyValuePair(Of String, BatchCommand) In batchStatements
@@ -196,77 +188,73 @@ Public Class SQLLibBatchCommands
     ''' </summary>
     Public Function ExecuteBatchCommands() As Boolean
 
-        Dim KeyEnlist As New Dictionary(Of String, IAsyncResult)
-        Dim BCString() As String = Nothing
-        Dim KeyString() As String = Nothing
-        Dim cntro As Integer = 0
-        Dim cnt As Integer = 0
+        Dim sqlTexts() As String = Nothing
+        Dim batchKeys() As String = Nothing
+        Dim keyIndex As Integer = 0
+        Dim sentCount As Integer = 0
 
-        Dim RT_Result() As SqlLib.StructOpenDataTableArrayResult = Nothing
+        Dim results() As SqlLib.StructOpenDataTableArrayResult = Nothing
 
         ' Starts with one empty slot, so with no New commands the submitted array holds a single
         ' Nothing entry.
-        ReDim BCString(0)
-        cntro = 0
+        ReDim sqlTexts(0)
+        keyIndex = 0
         ' Keys are copied to an array first because writing a value back into the dictionary
         ' during a For Each over it would throw. An empty batch gives an empty array, and both
         ' loops are skipped.
-        ReDim KeyString(_BatchStatements.Count - 1)
+        ReDim batchKeys(_BatchStatements.Count - 1)
 
         Try
-            Dim Dicto As Dictionary(Of String, BatchCommand) = _BatchStatements                              ' Dictionary with all to do tasks and dependency graph
-
             For Each KP In _BatchStatements
-                KeyString(cntro) = KP.Key
-                cntro = cntro + 1
+                batchKeys(keyIndex) = KP.Key
+                keyIndex = keyIndex + 1
             Next
-            Dim cntmax As Integer = UBound(KeyString)
-            cntro = 0
+            Dim lastKeyIndex As Integer = UBound(batchKeys)
+            keyIndex = 0
             Dim BC As BatchCommand
-            While cntro <= cntmax
+            While keyIndex <= lastKeyIndex
 
-                BC = _BatchStatements(KeyString(cntro))
-                ' For example, keys A (New), B (Success) and C (New) get ExecIndex 0, -1 and 1,
-                ' and BCString holds the SQL of A and C.
+                BC = _BatchStatements(batchKeys(keyIndex))
+                ' For example, batchKeys A (New), B (Success) and C (New) get ExecIndex 0, -1 and 1,
+                ' and sqlTexts holds the SQL of A and C.
                 If BC.BatchExecutionStatus = EnumBatchExecutionStatus.BatchExecutionStatusNew Then
-                    ReDim Preserve BCString(cnt)
-                    BC.ExecIndex = cnt
-                    BCString(cnt) = BC.SQLText
-                    cnt = cnt + 1
+                    ReDim Preserve sqlTexts(sentCount)
+                    BC.ExecIndex = sentCount
+                    sqlTexts(sentCount) = BC.SQLText
+                    sentCount = sentCount + 1
                 Else
                     BC.ExecIndex = -1
 
                 End If
 
-                _BatchStatements(KeyString(cntro)) = BC
+                _BatchStatements(batchKeys(keyIndex)) = BC
 
-                cntro = cntro + 1
+                keyIndex = keyIndex + 1
             End While
 
             Dim TN As New TreeNode
             ' The tree is built from the dependencies before any query runs.
             TN = convertBatchStatementsToHierarchyTree(TN, _BatchStatements, 0)
-            BatchCommandTreeNode = New TreeNode
             BatchCommandTreeNode = TN
-            ' Results are read by ExecIndex, so this relies on RT_Result having one entry per
-            ' BCString item in the same order.
-            RT_Result = SqlLib.OpenDataTableArrayAsync(BCString, "")
+            ' Results are read by ExecIndex, so this relies on results having one entry per
+            ' sqlTexts item in the same order.
+            results = SqlLib.OpenDataTableArrayAsync(sqlTexts, "")
 
 
-            cntro = 0
-            While cntro <= cntmax
-                Dim DoneBC As BatchCommand = _BatchStatements(KeyString(cntro))
+            keyIndex = 0
+            While keyIndex <= lastKeyIndex
+                Dim DoneBC As BatchCommand = _BatchStatements(batchKeys(keyIndex))
 
                 If DoneBC.ExecIndex >= 0 Then
-                    DoneBC.DTResult = RT_Result(DoneBC.ExecIndex).dt
+                    DoneBC.DTResult = results(DoneBC.ExecIndex).dt
                     DoneBC.ExecIndex = -1
                     DoneBC.BatchExecutionStatus = EnumBatchExecutionStatus.BatchExecutionStatusSuccess
                     ' This is the row count of the returned table. A missing table throws here and
                     ' the method returns False.
                     DoneBC.RowsAffected = DoneBC.DTResult.Rows.Count
-                    BatchStatements(KeyString(cntro)) = DoneBC
+                    BatchStatements(batchKeys(keyIndex)) = DoneBC
                 End If
-                cntro = cntro + 1
+                keyIndex = keyIndex + 1
             End While
 
         Catch ex As Exception
