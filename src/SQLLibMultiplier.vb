@@ -10,8 +10,8 @@ Public Class SQLLibMultiplier
     Public Sub New()
     End Sub
     ''' <summary>
-    ''' The logger is pushed into DLT and WR here, so thread waits and error reports log to the same
-    ''' place.
+    ''' The logger is pushed into DLT and ProjectWrapper here, so thread waits and error reports log
+    ''' to the same place.
     ''' </summary>
     Public Sub New(ByVal LoggerObject As DLLogger)
         MyLogger = LoggerObject
@@ -20,10 +20,10 @@ Public Class SQLLibMultiplier
             DLT.MyLogger = LoggerObject
         End If
 
-        If WR Is Nothing Then
-            WR = New DLProjectWrapper(LoggerObject)
+        If ProjectWrapper Is Nothing Then
+            ProjectWrapper = New DLProjectWrapper(LoggerObject)
         Else
-            WR.myLogger = LoggerObject
+            ProjectWrapper.myLogger = LoggerObject
         End If
 
     End Sub
@@ -37,7 +37,7 @@ Public Class SQLLibMultiplier
 
     Public WithEvents DLT As New DLThreading
 
-    Private WithEvents WR As DLProjectWrapper
+    Private WithEvents ProjectWrapper As DLProjectWrapper
 
     Private _LastException As Exception
 
@@ -126,10 +126,10 @@ Public Class SQLLibMultiplier
             If DLT IsNot Nothing Then
                 DLT.MyLogger = value
             End If
-            If WR Is Nothing Then
-                WR = New DLProjectWrapper(value)
+            If ProjectWrapper Is Nothing Then
+                ProjectWrapper = New DLProjectWrapper(value)
             Else
-                WR.myLogger = value
+                ProjectWrapper.myLogger = value
             End If
         End Set
     End Property
@@ -182,11 +182,12 @@ Public Class SQLLibMultiplier
     Public Event BulkCopyProgressChanged(ByVal TableName As String, ByVal RowsCopied As Long, ByVal TotalRows As Long)
 
     ''' <summary>
-    ''' While WR is Nothing, as after the parameterless constructor, errors are silently dropped.
+    ''' While ProjectWrapper is Nothing, as after the parameterless constructor, errors are silently
+    ''' dropped.
     ''' </summary>
     Private Sub ReportError(ex As Exception, Optional ByVal sName As String = "", Optional overrideDefaultSeverity As DLLogger.LogSeverity_Enum = DLLogger.LogSeverity_Enum.LogSeverity_Error, Optional includeMsgBox As Boolean = False, Optional extraInfo As String = Nothing)
-        If WR IsNot Nothing Then
-            WR.ReportError(ex, sName, overrideDefaultSeverity, includeMsgBox, extraInfo, False)
+        If ProjectWrapper IsNot Nothing Then
+            ProjectWrapper.ReportError(ex, sName, overrideDefaultSeverity, includeMsgBox, extraInfo, False)
         End If
     End Sub
 
@@ -369,9 +370,7 @@ Public Class SQLLibMultiplier
         Dim openhint As String = "["
         Dim closehint As String = "]"
 
-        Dim msql As SqlLib = _SQLLibCollection(serverIndex)
-
-        Select Case msql.Settings.Server_Type
+        Select Case _SQLLibCollection(serverIndex).Settings.Server_Type
             Case SQLLibConnectionSettings.Server_Type_Enum.Server_Type_MySQL
                 openhint = "`"
                 closehint = "`"
@@ -401,7 +400,6 @@ Public Class SQLLibMultiplier
             End If
         End If
 
-        msql = Nothing
         Return wrappedTname
 
     End Function
@@ -461,12 +459,11 @@ Public Class SQLLibMultiplier
 
             'check if destination table exists? DB Dependant?
             Dim destinationTableExists As Boolean = SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).ObjectExists(CopyObjectParameters.DestinationObjectName)
-            Dim destSQLConnection = New SqlConnection()
             Dim BulkCopyOptions = SqlBulkCopyOptions.Default
             ' This connection belongs to the source server and feeds the reader. SqlBulkCopy opens
             ' its own connection to the destination from destConnString.
-            destSQLConnection = _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).OpenSqlConnection(True)
-            Dim cmd = New SqlCommand(_MakeSureValidSelect(CopyObjectParameters.SourceObjectNameOrQuery), destSQLConnection)
+            Dim sourceSQLConnection = _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).OpenSqlConnection(True)
+            Dim cmd = New SqlCommand(_MakeSureValidSelect(CopyObjectParameters.SourceObjectNameOrQuery), sourceSQLConnection)
             Dim reader = cmd.ExecuteReader()
             Dim destConnString = _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).ConnectionString
 
@@ -478,8 +475,8 @@ Public Class SQLLibMultiplier
                 WriteDebug("Desination already exists: " & CopyObjectParameters.DestinationObjectName, DLLogger.LogSeverity_Enum.LogSeverity_Warning)
                 copier = Nothing
                 reader.Close()
-                destSQLConnection.Close()
-                destSQLConnection = Nothing
+                sourceSQLConnection.Close()
+                sourceSQLConnection = Nothing
                 If CopyObjectParameters.CopyOverwritePolicy = EnumCopyOverwritePolicy.RaiseError Then
                     ' This exception is not caught here or in CopyObjectBetweenServers, so it
                     ' reaches the caller.
@@ -562,8 +559,8 @@ Public Class SQLLibMultiplier
                 copier.Close()
                 reader.Close()
                 reader = Nothing
-                destSQLConnection.Close()
-                destSQLConnection = Nothing
+                sourceSQLConnection.Close()
+                sourceSQLConnection = Nothing
             End Try
             Return New StructCopyStats With {.CopyOk = True}
         End If
@@ -584,7 +581,7 @@ Public Class SQLLibMultiplier
 
         ' NotSet chooses BulkCopy only when both source and destination are SQL Server. Any other
         ' pairing gets TwoDataTables.
-        If CopyObjectParameters.CopyMethod = 0 Then
+        If CopyObjectParameters.CopyMethod = EnumCopyMethod.NotSet Then
             If _SQLLibCollection(CopyObjectParameters.SourceServerCollectionIndex).Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer And _
                 _SQLLibCollection(CopyObjectParameters.DestinationServerCollectionIndex).Settings.Server_Type = SQLLibConnectionSettings.Server_Type_Enum.Server_Type_SQLServer Then
                 CopyObjectParameters.CopyMethod = EnumCopyMethod.BulkCopy
@@ -625,20 +622,18 @@ Public Class SQLLibMultiplier
 
 
     Public Function CanSourceSeeDestination(SourceServerCollectionIndex As Integer, DestinationServerCollectionIndex As Integer) As Boolean
-        Dim SQLText As String = Config.sql_openrowset_test.ToString
-        ' CInt on the version runs outside the Try, so a non-numeric version throws to the caller
-        ' instead of returning False.
+        Dim SQLText As String = Config.sql_openrowset_test
         Dim sqlversion = _SQLLibCollection(SourceServerCollectionIndex).SQLServerVersion
         Dim ConnectionStringType As SqlLib.EnumSQLServerConnectionStringProvider
         Dim ProviderString As String = ""
 
         'determine which provider string to use based on server versions
-        If CInt(sqlversion) >= 100 Then
-            ' A version of 100 or above uses SQLNCLI10, 90 to 99 uses SQLNCLI, and anything lower
-            ' uses SQLOLEDB.
+        If sqlversion >= SqlLib.SQLServerVersion_Enum.Version_SQL_Server_2008 Then
+            ' SQL Server 2008 and later use SQLNCLI10, 2005 uses SQLNCLI, and anything older uses
+            ' SQLOLEDB.
             ConnectionStringType = SqlLib.EnumSQLServerConnectionStringProvider.ProviderNativeClient10
             ProviderString = "SQLNCLI10"
-        ElseIf CInt(sqlversion) >= 90 Then
+        ElseIf sqlversion >= SqlLib.SQLServerVersion_Enum.Version_SQL_Server_2005 Then
             ConnectionStringType = SqlLib.EnumSQLServerConnectionStringProvider.ProviderNativeClient9
             ProviderString = "SQLNCLI"
         Else
@@ -657,7 +652,7 @@ Public Class SQLLibMultiplier
             _SQLLibCollection(SourceServerCollectionIndex).Settings.AsyncConnection = False
             ' ThrowException is True, so a failed open arrives as an exception and the method
             ' returns False. The timeout is 10 seconds.
-            _SQLLibCollection(SourceServerCollectionIndex).OpenDataTable(SQLText.ToString, "", 10, True, Nothing, False)
+            _SQLLibCollection(SourceServerCollectionIndex).OpenDataTable(SQLText, "", 10, True, Nothing, False)
 
         Catch ex As Exception
             'failed to open datatable
@@ -732,7 +727,7 @@ Public Class SQLLibMultiplier
                     _ObjectSearchThread(ObjectSearchParameters, bRunAsync, bUseUNION)
                 End While
             Else
-                Dim cnt As Integer = 0
+                Dim runningCount As Integer = 0
                 Dim tasks(_SQLLibCollection.Count - 1) As Task
 
                 For i = 0 To _SQLLibCollection.Count - 1
@@ -741,9 +736,9 @@ Public Class SQLLibMultiplier
                         ' server. After each launch, if MaximumThreads tasks are running, the loop
                         ' blocks until one started task completes before launching the next.
                         tasks(i) = Task.Factory.StartNew(Sub() _ObjectSearchThread(ObjectSearchParameters, bRunAsync, bUseUNION))
-                        cnt = _runningTasks(tasks)
+                        runningCount = _runningTasks(tasks)
 
-                        If MaximumThreads <= cnt Then
+                        If MaximumThreads <= runningCount Then
                             'wait for one to finish
                             Task.WaitAny(tasks.Where(Function(startedTask) startedTask IsNot Nothing).ToArray())
                         End If
@@ -784,7 +779,7 @@ Public Class SQLLibMultiplier
         _useUnion = UseUnion
         _excludeSystemDatabases = ExcludeSystemDatabases
 
-        '01 - reset cancel request
+        'reset cancel request
         _RequestCancel = False
 
         With _SQLLibCollection
@@ -1092,7 +1087,6 @@ Public Class SQLLibMultiplier
     End Function
 
     Private Sub initConnectionStatusAndVersion()
-        dtConnectionStatusAndVersion = Nothing
         dtConnectionStatusAndVersion = New DataTable
         With dtConnectionStatusAndVersion.Columns
             .Add("ServerName", Type.GetType("System.String"))
@@ -1105,7 +1099,6 @@ Public Class SQLLibMultiplier
 
 
     Private Sub initServerStatusDataTable()
-        dtConnectionStatus = Nothing
         dtConnectionStatus = New DataTable
         With dtConnectionStatus.Columns
             .Add("ServerName", Type.GetType("System.String"))
@@ -1250,7 +1243,6 @@ Public Class SQLLibMultiplier
         _RequestCancel = False
         _excludeSystemDatabases = excludeSystemDatabases
 
-        _InitNewQueue()
         _InitDTArray()
         Dim dtAllDatabasesProperties As New DataTable
 
