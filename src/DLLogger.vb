@@ -81,7 +81,7 @@ Public Class DLLogger
                 If ((_LogType And LogDataType_Enum.LogToExternalLogger) > 0) Then
                     'Try to get an instance of an external verint logger...
                     Const clsname As String = "Verint.SDK.Logger"
-                    const progid As String = "Verint.SDK.LoggerClient"
+                    Const progid As String = "Verint.SDK.LoggerClient"
                     ExternalLogger = GetObjectFromLateBinding("LoggerClient.LoggerClient")
                     If ExternalLogger Is Nothing Then
                         ExternalLogger = GetObjectFromLateBinding(progid)
@@ -146,13 +146,13 @@ Public Class DLLogger
     ''' </summary>
     Private Function ConvertLogSeverityToDatabaseSeverity(ByVal LogSev As LogSeverity_Enum) As Integer
         Select Case LogSev
-            Case 2 ' verbose
+            Case LogSeverity_Enum.LogSeverity_Verbose
                 Return 1
-            Case 4 ' Info
+            Case LogSeverity_Enum.LogSeverity_Information
                 Return 2
-            Case 8 ' Warning
+            Case LogSeverity_Enum.LogSeverity_Warning
                 Return 3
-            Case 16 ' Error
+            Case LogSeverity_Enum.LogSeverity_Error
                 Return 4
             Case Else
                 Return 5
@@ -209,22 +209,19 @@ Public Class DLLogger
     ''' An empty sName falls back to ex.Source. The text becomes "Source.Message", or only the
     ''' message when both are empty.
     ''' </summary>
-    Sub ReportError(ex As System.Exception, Optional sName As String = "", Optional includeMsgBox As Boolean = false)
+    Sub ReportError(ex As System.Exception, Optional sName As String = "", Optional includeMsgBox As Boolean = False)
         Dim msg As String = ""
         If sName = "" Then sName = ex.Source
         If sName <> "" Then msg &= sName & "."
-        msg &= ex.Message.ToString
+        msg &= ex.Message
 
-        Dim sOutput As String
-        sOutput = msg.ToString
-
-        Me.WriteToLog(sOutput, DLLogger.LogSeverity_Enum.LogSeverity_Error, ex.Source)
+        Me.WriteToLog(msg, DLLogger.LogSeverity_Enum.LogSeverity_Error, ex.Source)
         If includeMsgBox = True Then
-            MsgBox(msg.ToString, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
+            MsgBox(msg, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
         End If
     End Sub
 
-    Sub WriteDebug(message As string, Optional messageSource As String = "", Optional severity As LogSeverity_Enum = LogSeverity_Enum.LogSeverity_Verbose)
+    Sub WriteDebug(message As String, Optional messageSource As String = "", Optional severity As LogSeverity_Enum = LogSeverity_Enum.LogSeverity_Verbose)
         WriteToLog(message, severity, messageSource)
     End Sub
 
@@ -289,9 +286,6 @@ Public Class DLLogger
             End If
             If (Me.LogType And LogDataType_Enum.LogToExternalLogger) > 0 And ExternalLogger IsNot Nothing Then
                 Try
-                    Dim verlogger As Object
-                    verlogger = ExternalLogger
-
                     ' Custom matches no case and leaves the value at 0.
                     Dim verintSev As Integer
                     Select Case Severity
@@ -301,9 +295,7 @@ Public Class DLLogger
                         Case LogSeverity_Enum.LogSeverity_Verbose : verintSev = 0
                     End Select
 
-                    verlogger.Print(2, verintSev, sText)
-
-                    verlogger = Nothing
+                    ExternalLogger.Print(2, verintSev, sText)
                 Catch ex As Exception
                     Console.WriteLine("ERROR! Could not write to DLPipe: " & ex.Message)
                 End Try

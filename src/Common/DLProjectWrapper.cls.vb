@@ -33,7 +33,7 @@ Namespace Common
         ''' Spaces are dropped from the name: "Database Control Center" becomes
         ''' DatabaseControlCenter.log.
         ''' </summary>
-        Public Function InitLog(ProjectName As String, Optional LogTypeCombo As Integer = 128) As DLLogger
+        Public Function InitLog(ProjectName As String, Optional LogTypeCombo As Integer = DLLogger.LogDataType_Enum.LogToGalteZaPipe) As DLLogger
             If myLogger Is Nothing Then
                 myLogger = New DLLogger()
             End If
@@ -76,14 +76,14 @@ Namespace Common
             If sName <> "" Then
                 returnMsg = returnMsg & sName & "."
             End If
-            returnMsg = returnMsg & ex.Message.ToString
+            returnMsg = returnMsg & ex.Message
 
             If Not extraInfo Is Nothing Then
                 returnMsg = returnMsg & vbNewLine & extraInfo
             End If
 
             If Not myLogger Is Nothing Then
-                myLogger.WriteToLog(returnMsg.ToString, overrideDefaultSeverity, ex.Source)
+                myLogger.WriteToLog(returnMsg, overrideDefaultSeverity, ex.Source)
             End If
 
             If includeStackTrace = True Then
@@ -91,7 +91,7 @@ Namespace Common
                     If ex.StackTrace Is Nothing Then
                         myLogger.WriteToLog("No Stack Trace!", DLLogger.LogSeverity_Enum.LogSeverity_Warning, "")
                     Else
-                        myLogger.WriteToLog("Stack Trace: " & ex.StackTrace.ToString, DLLogger.LogSeverity_Enum.LogSeverity_Warning, ex.TargetSite.ToString)
+                        myLogger.WriteToLog("Stack Trace: " & ex.StackTrace, DLLogger.LogSeverity_Enum.LogSeverity_Warning, ex.TargetSite.ToString)
                     End If
                 Else
                     ' With no logger, only the stack trace reaches the console. The message itself
