@@ -6,7 +6,7 @@ Imports System.Threading
 ''' </summary>
 Public Class DLThreading
     Inherits System.Windows.Forms.Form
-    Private WithEvents WR As GalteZa.Common.DLProjectWrapper
+    Private WithEvents ProjectWrapper As GalteZa.Common.DLProjectWrapper
     Public Property hostForm As System.Windows.Forms.Form
     Public Property boundListView As ListView
 
@@ -19,17 +19,17 @@ Public Class DLThreading
         Get
 
             ' Logging lives on the wrapper; without one, nothing is logged.
-            If WR IsNot Nothing Then Return WR.myLogger Else Return Nothing
+            If ProjectWrapper IsNot Nothing Then Return ProjectWrapper.myLogger Else Return Nothing
 
         End Get
         Set(value As DLLogger)
 
-            If WR Is Nothing Then
+            If ProjectWrapper Is Nothing Then
                 ' Setting a logger is enough to create the wrapper, even after the parameterless
                 ' constructor.
-                WR = New GalteZa.Common.DLProjectWrapper(value)
+                ProjectWrapper = New GalteZa.Common.DLProjectWrapper(value)
             Else
-                WR.myLogger = value
+                ProjectWrapper.myLogger = value
             End If
 
         End Set
@@ -41,9 +41,9 @@ Public Class DLThreading
                                Optional includeMsgBox As Boolean = False,
                                Optional extraInfo As String = Nothing)
 
-        If Not WR Is Nothing Then
+        If Not ProjectWrapper Is Nothing Then
             ' Errors are dropped when no wrapper exists.
-            WR.ReportError(ex, sName, overrideDefaultSeverity, includeMsgBox, extraInfo, False)
+            ProjectWrapper.ReportError(ex, sName, overrideDefaultSeverity, includeMsgBox, extraInfo, False)
         End If
 
     End Sub
@@ -75,8 +75,7 @@ Public Class DLThreading
                 For Each t In ActiveThreads
                     ' Only named threads are logged, but unnamed ones are still aborted below.
                     If t IsNot Nothing AndAlso Not t.Name Is Nothing Then
-                        Dim sON_Text As String = "Aborting " & t.Name
-                        If MyLogger IsNot Nothing Then MyLogger.WriteToLog(sON_Text, DLLogger.LogSeverity_Enum.LogSeverity_Warning, "")
+                        If MyLogger IsNot Nothing Then MyLogger.WriteToLog("Aborting " & t.Name, DLLogger.LogSeverity_Enum.LogSeverity_Warning, "")
                     End If
 
                     If Not t Is Nothing Then t.Abort()
@@ -105,7 +104,7 @@ Public Class DLThreading
         Dim CheckedThreads As Boolean() = New Boolean(Threads.Count - 1) {}
         ' This is the same array object, so entries cleared below are also skipped by
         ' KillAllActiveThreads.
-        ActiveThreads = Threads 'keep this outside so that the lhost can fetch it to attempt to kill threads
+        ActiveThreads = Threads 'keep this outside so that the host can fetch it to attempt to kill threads
         While bLoopJoinForAllThreads
             bLoopJoinForAllThreads = False
             For ThreadIndex As Integer = 0 To Threads.Count - 1
@@ -218,7 +217,7 @@ Public Class DLThreading
 
 
     Public Sub New(LoggerObject As DLLogger)
-        WR = New Common.DLProjectWrapper(LoggerObject)
+        ProjectWrapper = New Common.DLProjectWrapper(LoggerObject)
     End Sub
 
 

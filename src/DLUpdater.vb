@@ -21,27 +21,24 @@ Public Class DLUpdater
     Public Event DownloadStarting(downloadedFile As String)
     Public Event DownloadCompleted(isSuccess As Boolean)
 
-    Private WithEvents WR As DLProjectWrapper
-    Dim LastPR As Integer = -1
-    '-------------------------------
-    'Shortcuts
+    Private WithEvents ProjectWrapper As DLProjectWrapper
+    Dim lastProgressPercent As Integer = -1
     Public Property MyLogger As DLLogger
         Get
-            If (Not WR Is Nothing) Then
-                Return WR.myLogger
+            If (Not ProjectWrapper Is Nothing) Then
+                Return ProjectWrapper.myLogger
             Else
                 Return Nothing
             End If
         End Get
         Set(value As DLLogger)
-            If (WR Is Nothing) Then
-                WR = New DLProjectWrapper(value)
+            If (ProjectWrapper Is Nothing) Then
+                ProjectWrapper = New DLProjectWrapper(value)
             Else
-                WR.myLogger = value
+                ProjectWrapper.myLogger = value
             End If
         End Set
     End Property
-    '-------------------------------
 
     Private Function ProductVersionToDouble() As Double
         Dim dRet As Double = 0
@@ -82,8 +79,8 @@ Optional ByVal overrideDefaultSeverity As DLLogger.LogSeverity_Enum = DLLogger.L
 Optional ByVal includeMsgBox As Boolean = False,
 Optional ByVal extraInfo As String = Nothing)
 
-        If (Not WR Is Nothing) Then
-            WR.ReportError(ex, sName, overrideDefaultSeverity, includeMsgBox, extraInfo, False)
+        If (Not ProjectWrapper Is Nothing) Then
+            ProjectWrapper.ReportError(ex, sName, overrideDefaultSeverity, includeMsgBox, extraInfo, False)
         End If
     End Sub
 
@@ -147,17 +144,17 @@ Optional ByVal FunctionName As String = "")
 
     Public Function DownloadNewVersion() As Boolean
 
-        'check if the download path has a backslask at the end, if not, add one
+        'check if the download path has a backslash at the end, if not, add one
 
         If (Right(LocalDownloadPath, 1) <> "\") Then LocalDownloadPath = LocalDownloadPath + "\"
         LocalFile = LocalDownloadPath
 
         'find the filename of the update
-        Dim dLoc As Integer
-        dLoc = InStrRev(downloadlink, "/")
+        Dim lastSlashPosition As Integer
+        lastSlashPosition = InStrRev(downloadlink, "/")
         ' Only the file name is kept, so backslashes or parent-folder parts in the link's last
         ' segment cannot move the download out of LocalDownloadPath.
-        LocalFile = LocalFile & System.IO.Path.GetFileName(Replace(Right(downloadlink, Len(downloadlink) - dLoc), "\", "/"))
+        LocalFile = LocalFile & System.IO.Path.GetFileName(Replace(Right(downloadlink, Len(downloadlink) - lastSlashPosition), "\", "/"))
 
         'download the file
         WriteDebug("Downloading: " & LocalFile)
@@ -191,21 +188,21 @@ Optional ByVal FunctionName As String = "")
 
     End Sub
     ' The DownloadFileCompleted event handler.
-    Private Sub DownloadCompletedCallback(ender As Object, e As AsyncCompletedEventArgs)
-        If LastPR < 100 Then
-            For i = LastPR + 1 To 100
+    Private Sub DownloadCompletedCallback(sender As Object, e As AsyncCompletedEventArgs)
+        If lastProgressPercent < 100 Then
+            For i = lastProgressPercent + 1 To 100
                 RaiseEvent DownloadProgress(i)
             Next
-            LastPR = 0
+            lastProgressPercent = 0
         End If
         RaiseEvent DownloadCompleted(e.Error Is Nothing AndAlso Not e.Cancelled)
     End Sub
     ' The DownloadProgressChanged event handler.
     Private Sub DownloadProgressCallback(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
 
-        If (e.ProgressPercentage <> LastPR) Then
+        If (e.ProgressPercentage <> lastProgressPercent) Then
             RaiseEvent DownloadProgress(e.ProgressPercentage)
-            LastPR = e.ProgressPercentage
+            lastProgressPercent = e.ProgressPercentage
         End If
 
     End Sub

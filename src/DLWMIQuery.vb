@@ -70,9 +70,9 @@ Public Class DLWMIQuery
             Dim path As String = "\\" & If(String.IsNullOrEmpty(CStr(ServerAddress)), ".", ServerAddress) & "\root\cimv2"
 
             Dim options As New ObjectGetOptions()
-            Dim nopath As New ManagementObject(path, options)
+            Dim wmiNamespace As New ManagementObject(path, options)
             ' Any exception while binding the namespace makes this return False.
-            nopath.Get()
+            wmiNamespace.Get()
 
             retVal = True
 

@@ -3,7 +3,7 @@ Imports System.Diagnostics.Debug
 
 Public Class DLWebServices
     Public Property ProjectWrapper As GalteZa.Common.DLProjectWrapper
-    Private WithEvents WebClient As WebBrowser
+    Private WithEvents Browser As WebBrowser
 
     ''' <summary>
     ''' The property is always Nothing at this point, so this constructor always builds its own
@@ -34,23 +34,23 @@ Public Class DLWebServices
             If callerForm Is Nothing Then callerForm = Application.OpenForms(0)
 
             If callerForm.InvokeRequired = False Then
-                WebClient = New WebBrowser
-                WebClient.ScriptErrorsSuppressed = True
+                Browser = New WebBrowser
+                Browser.ScriptErrorsSuppressed = True
                 Dim site As String = "http://www.usage-analytics.example/app_usage.html?product=" & Replace(ProductName, " ", "")
                 If IsDebug = True Then site = site & "Debug"
-                WebClient.Navigate(site)
-                WebClient.Refresh(WebBrowserRefreshOption.Completely)
+                Browser.Navigate(site)
+                Browser.Refresh(WebBrowserRefreshOption.Completely)
                 ProjectWrapper.WriteDebug("Touching " & site, "", DLLogger.LogSeverity_Enum.LogSeverity_Verbose)
                 Dim sw As Stopwatch = New Stopwatch
                 sw.Start()
-                While WebClient.ReadyState <> WebBrowserReadyState.Complete And sw.ElapsedMilliseconds < 10000
+                While Browser.ReadyState <> WebBrowserReadyState.Complete And sw.ElapsedMilliseconds < 10000
                     Application.DoEvents()
                 End While
                 sw.Stop()
 
                 ProjectWrapper.myLogger.WriteToLog("TOA: Render complete after " & sw.ElapsedMilliseconds & "ms", DLLogger.LogSeverity_Enum.LogSeverity_Verbose, "LoadOnlineResources")
-                WebClient.Dispose()
-                WebClient = Nothing
+                Browser.Dispose()
+                Browser = Nothing
             Else
                 ' From another thread the call is re-posted to the UI thread and returns at once.
                 ' callerForm is not passed on.
