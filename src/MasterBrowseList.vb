@@ -187,12 +187,11 @@ Public Class MasterBrowseList
         Dim si101 As New SERVER_INFO_101
         Dim dwEntriesRead As Integer
         Dim dwTotalEntries As Integer
-        Dim dwTotalCount As Integer
         Dim sz As Integer
         sz = Marshal.SizeOf(si101)
         Dim alMachines As New ArrayList
-        ' 3 is Workstation Or Server (1 Or 2), so machines with either bit set are listed.
-        Dim svType As Integer = 3
+        ' Machines with either the workstation or the server bit set are listed.
+        Dim svType As Integer = SV_TYPE_WORKSTATION Or SV_TYPE_SERVER
         Dim svDomain As IntPtr
         Dim rtn As Integer
         Dim i As Integer
@@ -273,12 +272,12 @@ Public Class MasterBrowseList
             ' GetHostAddresses returns an IP literal as it is, with no reverse lookup that could
             ' fail. When DNS gives no address, the text is parsed as an IP literal, and a parse
             ' failure goes to the Catch.
-            Dim rI As New System.Net.IPHostEntry With {.AddressList = System.Net.Dns.GetHostAddresses(ServerAddr)}
-            If rI.AddressList.Length = 0 Then
+            Dim addresses() As System.Net.IPAddress = System.Net.Dns.GetHostAddresses(ServerAddr)
+            If addresses.Length = 0 Then
                 rAddress = System.Net.IPAddress.Parse(ServerAddr)
             Else
                 ' Uses the last resolved address.
-                rAddress = rI.AddressList(rI.AddressList.Length - 1)
+                rAddress = addresses(addresses.Length - 1)
             End If
 
             portClient.SendTimeout = 2

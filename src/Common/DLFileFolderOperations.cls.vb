@@ -9,9 +9,9 @@ Namespace Common
     ''' FolderAdded for each folder found, on worker threads when UseThreads is True.
     ''' </summary>
     Public Class DLFileFolderOperations
-        Private ReadOnly com As New DLCommonFunctions
-        Private ReadOnly dlt As New DLThreading()
-        Private tList As Thread()
+        Private ReadOnly commonFunctions As New DLCommonFunctions
+        Private ReadOnly threadHelper As New DLThreading()
+        Private threadList As Thread()
 
         ' properties
         Public Property loggerObject As DLLogger
@@ -70,7 +70,7 @@ Namespace Common
         Private ReadOnly listLock As New Object
 
         Friend Function distanceFromRoot(ByVal dir As String) As Integer
-            Return com.StringOccurance(dir, "\") - com.StringOccurance(RootPath, "\")
+            Return commonFunctions.StringOccurance(dir, "\") - commonFunctions.StringOccurance(RootPath, "\")
         End Function
 
         ''' <summary>
@@ -104,7 +104,6 @@ Namespace Common
             _folderNum = 0
             _numErrors = 0
             _id = 0
-            folderList.Clear()
         End Sub
 
         ''' <summary>
@@ -143,12 +142,12 @@ Namespace Common
 
             Try
 
-                Dim o() As String
-                o = Directory.GetDirectories(p.startPath)
+                Dim subFolders() As String
+                subFolders = Directory.GetDirectories(p.startPath)
                 ' p.id is moved to each subfolder below, so the parent's id is kept for its siblings.
                 Dim parentId As Integer = p.id
 
-                For Each d In o
+                For Each d In subFolders
                     f.folderName = d
                     f.parentId = parentId
                     f.distanceFromRoot = distanceFromRoot(d)
@@ -170,25 +169,24 @@ Namespace Common
                     Else
                         ' A negative index means no free slot, so the folder is scanned inline
                         ' below.
-                        tIndex = dlt.GetNextAvailableThread(tList, True, True)
+                        tIndex = threadHelper.GetNextAvailableThread(threadList, True, True)
 
                         If tIndex >= 0 Then
-                            tList(tIndex) = Nothing
-                            ' The boxed gap arrives as p with isMain False, so a worker never
-                            ' waits on the thread list.
-                            tList(tIndex) = New Thread(Sub(gapParams As Object) GetAllFolders(CType(gapParams, getAllFoldersParams)))
-                            tList(tIndex).Name = "T" & tIndex
-                            Dim gap As New getAllFoldersParams
-                            gap.clearExistingList = False
-                            gap.parentId = p.id
+                            ' The boxed workerParams arrive as p with isMain False, so a worker
+                            ' never waits on the thread list.
+                            threadList(tIndex) = New Thread(Sub(startParams As Object) GetAllFolders(CType(startParams, getAllFoldersParams)))
+                            threadList(tIndex).Name = "T" & tIndex
+                            Dim workerParams As New getAllFoldersParams
+                            workerParams.clearExistingList = False
+                            workerParams.parentId = p.id
                             ' p.id now holds this subfolder's id, so the worker's children get it
                             ' as their parent.
-                            gap.id = p.id
-                            gap.startPath = p.startPath
-                            gap.WorkerId = tList(tIndex).Name
+                            workerParams.id = p.id
+                            workerParams.startPath = p.startPath
+                            workerParams.WorkerId = threadList(tIndex).Name
 
                             Try
-                                tList(tIndex).Start(gap)
+                                threadList(tIndex).Start(workerParams)
                             Catch ex As ThreadStateException
                                 loggerObject.ReportError(ex, "{0}", False)
                                 ' If the thread cannot start, the same folder is scanned on the
@@ -211,7 +209,7 @@ Namespace Common
             End Try
 
             If (isMain) Then
-                If dlt.WaitForAllThreads(tList, True, 0, True) >= 10 Then
+                If threadHelper.WaitForAllThreads(threadList, True, 0, True) >= 10 Then
                     res = False
                 End If
             End If
@@ -223,7 +221,7 @@ Namespace Common
         Private Sub initThreadList()
             If (UseThreads) Then
                 ' With UseThreads False the array is left as it is.
-                ReDim tList(_maxThreads)
+                ReDim threadList(_maxThreads)
             End If
         End Sub
 

@@ -22,14 +22,14 @@ Namespace Common
         ''' </summary>
         Private Function getSqlStripesExec() As Object
             Dim res As String = ""
-            Dim t As String = ""
-            Dim k As Object = Nothing
+            Dim savedKeyPrefix As String = ""
+            Dim savedRoot As Object = Nothing
             ProjectWrapper.InitReg("SQLStripes")
 
             With ProjectWrapper.Reg
                 Try
-                    t = .keyPrefix
-                    k = .Root
+                    savedKeyPrefix = .keyPrefix
+                    savedRoot = .Root
                     .Root = Microsoft.Win32.Registry.LocalMachine
                     .keyPrefix = "SOFTWARE\Wow6432Node\"
                     res = .GetValue("EXEFullPath", Nothing, False)
@@ -40,11 +40,11 @@ Namespace Common
                 Finally
                     ' An empty saved prefix or a Nothing root is not restored, so the HKLM
                     ' settings stay on Reg.
-                    If t <> "" Then
-                        .keyPrefix = t
+                    If savedKeyPrefix <> "" Then
+                        .keyPrefix = savedKeyPrefix
                     End If
-                    If Not k Is Nothing Then
-                        .Root = k
+                    If Not savedRoot Is Nothing Then
+                        .Root = savedRoot
                     End If
                 End Try
             End With
@@ -138,7 +138,7 @@ Namespace Common
             ' is always created.
             If ProjectWrapper Is Nothing Then
                 ProjectWrapper = New DLProjectWrapper
-                ProjectWrapper.InitLog("DLProductInfo", 128)
+                ProjectWrapper.InitLog("DLProductInfo", DLLogger.LogDataType_Enum.LogToGalteZaPipe)
 
                 ProjectWrapper.InitReg()
             End If

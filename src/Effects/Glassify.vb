@@ -21,8 +21,7 @@ Public Class Glassify
     Private Sub ExtendFrame(Area As MARGINS, OwnerForm As Form)
         Try
 
-            Dim MN As MARGINS = Area
-            DwmExtendFrameIntoClientArea(OwnerForm.Handle, MN)
+            DwmExtendFrameIntoClientArea(OwnerForm.Handle, Area)
 
 
         Catch ex As Exception

@@ -9,7 +9,7 @@ Public Structure DLGlobalInterfaces
     ''' This is a value type, so assigning or passing it copies every field, and changes to a copy
     ''' do not reach the original.
     ''' </summary>
-    Public structure IRepositoryServer
+    Public Structure IRepositoryServer
         Public Property serverGuid As Guid
         Public Property serverAddress As String
         Public Property serverLogicalname As String
@@ -65,12 +65,12 @@ Public Structure DLGlobalInterfaces
 
     End Structure
 
-    Public structure IRepositoryGroup
+    Public Structure IRepositoryGroup
         Public Property groupGuid As Guid
         Public Property groupName As String
         Public Property parentGroupName As String
         Public Property lastUpdated As DateTime
-    End structure
+    End Structure
 
 End Structure
 End Namespace
