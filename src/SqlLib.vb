@@ -16,9 +16,10 @@ Partial Public Class SqlLib
     Implements ICloneable
 
     ''' <summary>
-    ''' Shared, so every SqlLib instance reads the same configuration templates.
+    ''' Shared, so every SqlLib instance reads the same configuration templates; synchronized,
+    ''' since instances on several threads read it at once.
     ''' </summary>
-    Private Shared Config As New SQLLibConfig
+    Private Shared Config As SQLLibConfig = CType(Configuration.ApplicationSettingsBase.Synchronized(New SQLLibConfig), SQLLibConfig)
 
 
 
@@ -407,14 +408,21 @@ Partial Public Class SqlLib
 
         Return result
     End Function
+    ''' <summary>
+    ''' Shared by every instance: Mono's registry can throw when several threads open and close
+    ''' the same key at once.
+    ''' </summary>
+    Private Shared ReadOnly OdbcDriverListLock As New Object
     Private Function GetAllOdbcOledbDrivers_RegistryMethod(Optional defaultRegistryView As Microsoft.Win32.RegistryView = RegistryView.Registry32) As List(Of String)
         Dim result As New List(Of String)
 
         ' OpenSubKey returns Nothing when ODBCINST.INI is absent in the chosen view, which gives
         ' an empty list. Both keys are closed when the list has been read.
-        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, defaultRegistryView), odbcInstKey As RegistryKey = baseKey.OpenSubKey("SOFTWARE\ODBC\ODBCINST.INI", False)
-            If odbcInstKey IsNot Nothing Then result = odbcInstKey.GetSubKeyNames.ToList
-        End Using
+        SyncLock OdbcDriverListLock
+            Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, defaultRegistryView), odbcInstKey As RegistryKey = baseKey.OpenSubKey("SOFTWARE\ODBC\ODBCINST.INI", False)
+                If odbcInstKey IsNot Nothing Then result = odbcInstKey.GetSubKeyNames.ToList
+            End Using
+        End SyncLock
 
         Return result
 

@@ -111,6 +111,18 @@ Public Class MultiplierTests
         Assert.NotEqual(SqlLib.Connection_Status_Enum.Connection_Status_Online, fresh.SQLLibCollection(2).CurrentConnectionStatus)
     End Sub
 
+    <Fact>
+    Public Sub OpensManyConnectionsAtOnce()
+        For run = 1 To 10
+            Dim multi As New SQLLibMultiplier(New DLLogger(DLLogger.LogDataType_Enum.LogNULL))
+            For i = 0 To 15
+                multi.SQLLibCollection.Add(Connect(If(i Mod 2 = 0, "PostgreSQL", "MySQL")))
+            Next
+            multi.OpenMultipleConnections()
+            Assert.All(multi.SQLLibCollection.Cast(Of SqlLib), Sub(s) Assert.Equal(SqlLib.Connection_Status_Enum.Connection_Status_Online, s.CurrentConnectionStatus))
+        Next
+    End Sub
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
